@@ -32,4 +32,17 @@ Namespace My
 End Namespace
 
 Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.albefen.LicenseCore.General.My.MySettings
+            Get
+                Return Global.albefen.LicenseCore.General.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

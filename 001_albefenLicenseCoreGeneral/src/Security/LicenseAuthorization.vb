@@ -135,7 +135,6 @@ Namespace Security
             End Property
 
             Public Function GetLicenseString() As String
-                Dim s As MemoryStream
                 Dim licString As String
                 Using s = New MemoryStream
                     Dim f As New BinaryFormatter
@@ -146,7 +145,6 @@ Namespace Security
             End Function
 
             Public Function GetLicenseData() As Byte()
-                Dim s As MemoryStream
                 Dim licData() As Byte
                 Using s = New MemoryStream
                     Dim f As New BinaryFormatter
@@ -157,7 +155,6 @@ Namespace Security
             End Function
 
             Friend Shared Function FromString(ByVal licenseTerms As String) As LicenseTerms
-                Dim s As MemoryStream
                 Dim terms As Object
                 Using s = New MemoryStream(Convert.FromBase64String(licenseTerms))
                     Dim b As New BinaryFormatter
