@@ -1328,8 +1328,8 @@ Public Class MVProject
 		Return 1
 	End Function
 	Private Sub CheckIdentify(ByVal intIdentifyType As IdentifyTypeEnum)
-		If Not intIdentifyType = IdentifyTypeEnum.IdentifyNothing Then
-			' Never clears. Any type other than IdentifyNothing turns identify on, and the
+		If Not intIdentifyType = IdentifyTypeEnum.IdentifyNone Then
+			' Never clears. Any type other than IdentifyNone turns identify on, and the
 			' chart type also turns chart identify on.
 			If Not _blnHasIdentifies Then _blnHasIdentifies = True
 			If intIdentifyType = IdentifyTypeEnum.IdentifyAsChart Then _blnHasIdentifiesAsChart = True

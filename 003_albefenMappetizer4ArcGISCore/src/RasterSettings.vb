@@ -115,10 +115,9 @@ Public Class RasterSettings
     Private Sub UpdateRasterLayers()
         For Each rasterLayer As Layers.MVRasterLayer In _objProject.Layers(LayerTypeEnum.LayerTypeRaster, True, True)
             ' The "auto" test is case-sensitive and leaves each layer's own format untouched.
-            ' Enum.Parse is also case-sensitive and throws ArgumentException for a name that
-            ' is not a RasterFormatEnum member.
+            ' Enum.Parse ignores case ("jpg" gives Jpg) and throws for any other name.
             If _strRasterFormat <> "auto" Then
-                rasterLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat), RasterFormatEnum)
+                rasterLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat, True), RasterFormatEnum)
             End If
             rasterLayer.RasterTileSize = RasterTileSize
             rasterLayer.RasterCompressionRate = RasterCompressionRate
@@ -126,7 +125,7 @@ Public Class RasterSettings
         Next
         For Each rasterCatalogLayer As Layers.MVRasterCatalogLayer In _objProject.Layers(LayerTypeEnum.LayerTypeRasterCatalog, True, True)
             If _strRasterFormat <> "auto" Then
-                rasterCatalogLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat), RasterFormatEnum)
+                rasterCatalogLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat, True), RasterFormatEnum)
             End If
             rasterCatalogLayer.RasterTileSize = RasterTileSize
             rasterCatalogLayer.RasterCompressionRate = RasterCompressionRate

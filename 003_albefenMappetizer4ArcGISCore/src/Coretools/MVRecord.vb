@@ -777,10 +777,10 @@ Friend Class MVRecord
         End If
 
         Select Case Me.LegendEntry.SymbolStyle
-            Case SymbolStyleeEnum.SymbolStyleSolid, _
+            Case SymbolStyleeEnum.SymbolStyleCSS, _
             SymbolStyleeEnum.SymbolStylePicture, _
-            SymbolStyleeEnum.SymbolStyleNone, _
-            SymbolStyleeEnum.SymbolStyleTexture
+            SymbolStyleeEnum.SymbolStyleGradient, _
+            SymbolStyleeEnum.SymbolStyleHatching
                 If Me.LegendEntry.HasCSSEntries Or Me.GraphicShapeType = GraphicShapeEnum.GraphicShapePropSymbol Then
                     pElement.Add(New XAttribute("class", Me.LegendEntry.ClassIDForMap & "MAP"))
                 End If
@@ -1558,8 +1558,8 @@ Friend Class MVRecord
             Case ShapeTypeEnum.ShapeTypeChart, ShapeTypeEnum.ShapeTypePolygon
                 styleName = "fill"
                 Select Case Me.LegendEntry.SymbolStyle
-                    Case SymbolStyleeEnum.SymbolStyleTexture, SymbolStyleeEnum.SymbolStylePicture, _
-                        SymbolStyleeEnum.SymbolStyleNone
+                    Case SymbolStyleeEnum.SymbolStyleHatching, SymbolStyleeEnum.SymbolStylePicture, _
+                        SymbolStyleeEnum.SymbolStyleGradient
                         styleValue = "url(#" & LegendEntry.ID & "MAP)"
                     Case Else
                         styleValue = LegendEntry.FillColor

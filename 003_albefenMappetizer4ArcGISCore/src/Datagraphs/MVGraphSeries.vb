@@ -90,7 +90,7 @@ Namespace Datagraphs
     Public ReadOnly Property LineColor() As String
       Get
         If IsNothing(Me._objSeriesProperties.PenProperties) = False Then
-          Return GetRGBString(Me._objSeriesProperties.PenProperties.Color)
+          Return GetRGBStringFromColor(Me._objSeriesProperties.PenProperties.Color)
         Else
           Return String.Empty
         End If
@@ -212,7 +212,7 @@ Namespace Datagraphs
 
         Case DatagraphTypeEnum.AreaGraph
           'Fill
-          objHashReturn.Add("fill", GetRGBString(Me._objSeriesProperties.CustomColor))
+          objHashReturn.Add("fill", GetRGBStringFromColor(Me._objSeriesProperties.CustomColor))
 
           'Stroke
           If Me.LineWidth > 0 Then
@@ -231,13 +231,13 @@ Namespace Datagraphs
           objPointSeries = TryCast(Me._objSeriesProperties, IPointSeriesProperties)
 
           If objPointSeries IsNot Nothing Then
-            objHashReturn.Add("markerStroke", GetRGBString(objPointSeries.SymbolProperties.BorderProperties.Color))
+            objHashReturn.Add("markerStroke", GetRGBStringFromColor(objPointSeries.SymbolProperties.BorderProperties.Color))
           Else
             objHashReturn.Add("markerStroke", Me.LineColor)
           End If
 
           'Fill
-          objHashReturn.Add("fill", GetRGBString(Me._objSeriesProperties.CustomColor))
+          objHashReturn.Add("fill", GetRGBStringFromColor(Me._objSeriesProperties.CustomColor))
 
           'Marker
           objHashReturn.Add("marker", Me.GetMarker())
@@ -280,14 +280,14 @@ Namespace Datagraphs
     Friend Function GetColor(ByVal recordID As Integer) As String
       Select Case Me._objSeriesProperties.ColorType
         Case esriGraphColorType.esriGCTCustomColor
-          Return GetRGBString(Me._objSeriesProperties.CustomColor)
+          Return GetRGBStringFromColor(Me._objSeriesProperties.CustomColor)
 
         Case Else
           ' A negative recordID falls back to the custom colour instead of indexing Color.
           If recordID > -1 Then
-            Return GetRGBString(Me._objSeriesProperties.Color(recordID))
+            Return GetRGBStringFromColor(Me._objSeriesProperties.Color(recordID))
           Else
-            Return GetRGBString(Me._objSeriesProperties.CustomColor)
+            Return GetRGBStringFromColor(Me._objSeriesProperties.CustomColor)
           End If
       End Select
 

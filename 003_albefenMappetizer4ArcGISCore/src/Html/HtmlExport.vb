@@ -31,7 +31,7 @@ Namespace Html
             End If
 
             'Open stream
-            Using objWrite As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(Helpers.EncodingEnum.EncodingUTF8WithoutBOM))
+            Using objWrite As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(EncodingEnum.EncodingUTF8WithoutBOM))
                 WriteHtmlHeader(objWrite, blnFullHeader)
                 ' A GPX project with a data name is treated as a travel diary. The same test picks
                 ' the page heading, the print heading, the "Info" and "About" tab titles and the
@@ -154,7 +154,7 @@ Namespace Html
                 If .Query.IsActivated Or .ZoomTo.IsActivated Or .Gazetteer.IsActivated Or .HasIdentifies Or .ParcelSearch.IsActivated Then
                     objWrite.WriteLine("<script src=""embfiles/selrecords.js"" type=""text/javascript""></script>")
                 End If
-                If .HasIdentifies Or (.Gazetteer.IsActivated And .Gazetteer.ShowAttributes) Or (.ParcelSearch.IsActivated And .ParcelSearch.ShowAttributes) Or .HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeWikipedia) Or .HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeRouting) Then
+                If .HasIdentifies Or (.Gazetteer.IsActivated And .Gazetteer.ShowAttributes) Or (.ParcelSearch.IsActivated And .ParcelSearch.ShowAttributes) Or .HasWebService(WebServiceTypeEnum.WebServiceTypeWikipedia) Or .HasWebService(WebServiceTypeEnum.WebServiceTypeRouting) Then
                     objWrite.WriteLine("<script src=""embfiles/identify.js"" type=""text/javascript""></script>")
                 End If
                 If .DatabaseSettings.IsActivated Then
@@ -382,7 +382,7 @@ Namespace Html
             End If
             ' The tools tab is written when any of these tools is on. Which tools go into it is
             ' decided again inside WriteDivTools.
-            If Me.Project.ScalingTool.MapscaleChangeable Or Me.Project.ToolbarTemplate.ShowMeasurement Or Me.Project.ToolbarTemplate.ShowCoordinates Or (Me.Project.ZoomTo.IsActivated And (Not Me.Project.ZoomTo.ShowInToolbar(Me.Project) Or Me.Project.ZoomTo.Advanced)) Or Me.Project.Gazetteer.IsActivated Or Me.Project.ParcelSearch.IsActivated Or Me.Project.HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeRouting) Then
+            If Me.Project.ScalingTool.MapscaleChangeable Or Me.Project.ToolbarTemplate.ShowMeasurement Or Me.Project.ToolbarTemplate.ShowCoordinates Or (Me.Project.ZoomTo.IsActivated And (Not Me.Project.ZoomTo.ShowInToolbar(Me.Project) Or Me.Project.ZoomTo.Advanced)) Or Me.Project.Gazetteer.IsActivated Or Me.Project.ParcelSearch.IsActivated Or Me.Project.HasWebService(WebServiceTypeEnum.WebServiceTypeRouting) Then
                 WriteDivTools(objWrite)
             End If
             If Me.Project.Query.IsActivated Then
@@ -576,17 +576,17 @@ Namespace Html
             End If
 
             'Route
-            If Me.Project.Gazetteer.IsActivated Or Me.Project.HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeRouting) Then
+            If Me.Project.Gazetteer.IsActivated Or Me.Project.HasWebService(WebServiceTypeEnum.WebServiceTypeRouting) Then
                 strTitle = StringHelpers.GetLanguageText(Me.Project.Language, "Routing/Title")
                 objWrite.WriteLine("<div id=""MVrouteContainer"" data-dojo-type=""dijit/TitlePane"" data-dojo-props=""title:'" & strTitle.Replace("'", "\'") & "',open:false"">")
             End If
             If Me.Project.Gazetteer.IsActivated Then
                 Me.Project.Gazetteer.Save(objWrite, Me.Project)
             End If
-            If Me.Project.HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeRouting) Then
-                Me.Project.WebServices.Save(objWrite, Me.Project, Helpers.WebServiceTypeEnum.WebServiceTypeRouting)
+            If Me.Project.HasWebService(WebServiceTypeEnum.WebServiceTypeRouting) Then
+                Me.Project.WebServices.Save(objWrite, Me.Project, WebServiceTypeEnum.WebServiceTypeRouting)
             End If
-            If Me.Project.Gazetteer.IsActivated Or Me.Project.HasWebService(Helpers.WebServiceTypeEnum.WebServiceTypeRouting) Then
+            If Me.Project.Gazetteer.IsActivated Or Me.Project.HasWebService(WebServiceTypeEnum.WebServiceTypeRouting) Then
                 objWrite.WriteLine("</div>")
             End If
 
@@ -614,7 +614,7 @@ Namespace Html
                 ' help.html goes to the embfiles path from ExportFactory, not under ExportFolder,
                 ' and overwrites any earlier copy.
                 Dim strPath As String = System.IO.Path.Combine(ExportFactory.GetProjectPath(ExportPathEnum.ExportPathEmbfiles), "help.html")
-                Using objWriteTemp As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(Helpers.EncodingEnum.EncodingUTF8WithoutBOM))
+                Using objWriteTemp As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(EncodingEnum.EncodingUTF8WithoutBOM))
                     WriteHelpThings(objWriteTemp)
                     objWriteTemp.Close()
                 End Using
@@ -770,7 +770,7 @@ Namespace Html
 
         Private Sub WriteSiteinfoWithoutTab(ByVal objWrite As System.IO.StreamWriter)
             Dim strPath As String = System.IO.Path.Combine(ExportFactory.GetProjectPath(ExportPathEnum.ExportPathEmbfiles), "info.html")
-            Using objWriteTemp As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(Helpers.EncodingEnum.EncodingUTF8WithoutBOM))
+            Using objWriteTemp As New System.IO.StreamWriter(strPath, False, IOHelpers.GetEncoding(EncodingEnum.EncodingUTF8WithoutBOM))
                 ' Passing False writes the viewer form of the site info. The print page passes
                 ' True.
                 Me.Project.SiteInfo.Save(objWriteTemp, Me.Project, False)
@@ -925,7 +925,7 @@ Namespace Html
                 objWrite.WriteLine("<div id=""MVidentifyContainer""></div>")
             End If
             Dim intDivCount As Integer = 0
-            If Not Me.Project.HasDatagraphs Then
+            If Me.Project.HasDatagraphs Then
                 For Each objGraph As MVGraph In Me.Project(False)
                     objWrite.WriteLine("<div id=""MVdatagraph" & intDivCount.ToString & """></div>")
                     intDivCount += 1

@@ -244,9 +244,9 @@ Namespace Html
                            objLay.Legend IsNot Nothing) AndAlso
                            (objLay.Legend.CanExpanded Or Not blnPrintPage) Then
 
-                            ' Rasters whose opacity is shown as a slider write no legend settings
+                            ' Rasters set to the shared slider (even without slider capability) write no legend settings
                             ' here.
-                            If Not (objLay.LayerType = LayerTypeEnum.LayerTypeRaster AndAlso CType(objLay, MVRasterLayer).DoSliderForOpacity(True) = SharedGeometryEnum.SharedGeomAsSlider) Then
+                            If Not (objLay.LayerType = LayerTypeEnum.LayerTypeRaster AndAlso CType(objLay, MVRasterLayer).SharedGeometryType(True) = SharedGeometryEnum.SharedGeomAsSlider) Then
                                 objWrite.Write(objLay.Legend.GetJSSettings)
                             End If
                         End If
@@ -320,14 +320,14 @@ Namespace Html
                     ' With several datagraph layers, swapping is only hooked up when shared layers
                     ' offer a combobox. The Else branch reads item 0, so it needs at least one
                     ' datagraph layer.
-                    If Project.Layers(LayerTypeEnum.LayerTypeDatagraphs).Count > 1 Then
+                    If Project.DataGraphs(False).Count > 1 Then
                         If Project.SharedLayers.HasLayersInCombobox Then
                             .WriteLine("  dojo.connect(dijit.byId(""MVgraphContainer""),""onShow"",mv_swapDatagraph);")
                         End If
                     Else
                         ' The hash is the layer ID plus ",g0". For example, LayerID "L3" gives
                         ' "L3,g0".
-                        Dim strHash As String = Project.Layers(LayerTypeEnum.LayerTypeDatagraphs)(0).LayerID & ",g0"
+                        Dim strHash As String = Project.DataGraphs(False)(0).LayerID & ",g0"
                         .WriteLine("  dojo.connect(dijit.byId(""MVgraphContainer""),""onShow"",function() {mv_makeDatagraph('" & strHash & "');});")
                     End If
                 End If
@@ -765,8 +765,8 @@ Namespace Html
                 If Project.HasDatagraphs And Project.MainTemplate.DatagraphsAlwaysVisible Then
                     ' Only a single datagraph layer is drawn at startup. With several, nothing is
                     ' drawn here.
-                    If Project.Layers(LayerTypeEnum.LayerTypeDatagraphs).Count = 1 Then
-                        Dim strHash As String = Project.Layers(LayerTypeEnum.LayerTypeDatagraphs)(0).LayerID & ",g0"
+                    If Project.DataGraphs(False).Count = 1 Then
+                        Dim strHash As String = Project.DataGraphs(False)(0).LayerID & ",g0"
                         .WriteLine("  mv_makeDatagraph('" & strHash & "');")
                     End If
                 End If

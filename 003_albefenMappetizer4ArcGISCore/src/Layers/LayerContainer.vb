@@ -71,7 +71,7 @@ Public Class LayerContainer
         objBackgroundGroup = <g id=<%= _objMVProject.BackgroundGroupID %> display="inline"
                                  mvns:minscale=<%= Constants.LowerScalerangeValue %>
                                  mvns:maxscale=<%= Constants.UpperScalerangeValue %>
-                                 mvns:ScaleEle="" mvns:styleprop=""
+                                 mvns:scaleEle="" mvns:styleprop=""
                                  xmlns:mvns="http://www.mapns.example"
                                  xmlns="http://www.w3.org/2000/svg">
                              </g>
@@ -240,7 +240,7 @@ Public Class LayerContainer
             If objMvLayer.IsActiveAndValid Then LookForTiledLayer(objMvLayer, strExportPath, lstConfigs, False)
         Next
 
-        For Each objMvLayer As MVLayer In _objMVProject.Graphics.GetGraphicLayers(True)
+        For Each objMvLayer As MVLayer In _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True)
             If objMvLayer.IsActiveAndValid Then LookForTiledLayer(objMvLayer, strExportPath, lstConfigs, True)
         Next
     End Sub
@@ -321,8 +321,8 @@ Public Class LayerContainer
 
         ' Graphic layers are appended after all map layers and in reverse order as well. They
         ' therefore draw above the map, and the first graphic layer ends up on top.
-        For index As Integer = _objMVProject.Graphics.GetGraphicLayers(True).Count - 1 To 0 Step -1
-            Dim objLayer As MVLayer = _objMVProject.Graphics.GetGraphicLayers(True).Item(index)
+        For index As Integer = _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True).Count - 1 To 0 Step -1
+            Dim objLayer As MVLayer = _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True).Item(index)
 
             If objLayer.IsActiveAndValid Then lstSvgCode.AddRange(objLayer.GetSvgCodeForGraphics(_objMVProject))
         Next
@@ -340,7 +340,7 @@ Public Class LayerContainer
         End If
 
         'Background color is written here only
-        Dim strBackgroundColor As String = _objMVProject.GetMapBackgroundColorAsHtml
+        Dim strBackgroundColor As String = AOHelpers.GetMapBackgroundColorAsHtml(_objMVProject, String.Empty)
         ' This value ends up as the background rect's fill-opacity. Without a map background color
         ' the rect is white but fully transparent (0); with a color it is opaque (1).
         Dim blnUseBackgroundColor As Integer = 0

@@ -586,6 +586,10 @@ Namespace Layers
     Public Function Fields(ByVal intValueType As FieldValueTypeEnum) As ReadOnlyCollection(Of MVFieldInfo)
       Return New ReadOnlyCollection(Of MVFieldInfo)(_lstFields.FindAll(Function(l) l.ValueType = intValueType))
     End Function
+    ' Fields whose unique values can form classes (auto combobox): text and whole numbers.
+    Public Function GetClassFields() As List(Of MVFieldInfo)
+      Return _lstFields.FindAll(Function(l) l.ValueType = FieldValueTypeEnum.ValueTypeString Or l.ValueType = FieldValueTypeEnum.ValueTypeInteger Or l.ValueType = FieldValueTypeEnum.ValueTypeLong)
+    End Function
     Friend Overrides Function GetGeometriesAsSvg(ByVal mvProject As MVProject) As List(Of XElement)
       'drawing
       Dim lstSVGElements As List(Of XElement) = MyBase.GetGeometriesAsSvg(mvProject)
@@ -1102,7 +1106,7 @@ Namespace Layers
         objSvgRecord.ReferenceScaleRatio = Me.ReferenceScaleRatio
         objSvgRecord.HasTable = Me.HasTable
 
-        If Not GeoSimplificationMode = GeoSimplificationEnum.GeoSimplificationNothing Then _
+        If Not GeoSimplificationMode = GeoSimplificationEnum.GeoSimplificationNone Then _
               objSvgRecord.SimplifyGeometry(GeoSimplificationMode, GeoSimplificationValue)
 
         ' Simplification can make a geometry invalid. Such features are skipped.
@@ -1907,7 +1911,7 @@ Namespace Layers
       End If
     End Sub
     Private Sub InitializeSharedLayerID(ByVal objProject As MVProject)
-      If objProject.SharedLayers(Me) Then
+      If objProject.SharedLayers.IsLayerWithSharedGeometry(Me) Then
         _strSharedLayerID = objProject.SharedLayers.GetSharedLayerIDForLayer(Me)
       Else
         _strSharedLayerID = String.Empty

@@ -201,7 +201,7 @@ Namespace Layers
             Get
                 Dim blnVisible As Boolean = MyBase.IsLayerVisible(mapScale)
                 If _objRelationLayer IsNot Nothing Then
-                    If _objRelationLayer.SharedGeometryType <> SharedGeometryEnum.None Then
+                    If _objRelationLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing Then
                         blnVisible = False
                     End If
                 End If
@@ -285,7 +285,7 @@ Namespace Layers
                     End If
                     Return svgGraphics
 
-                Case LayerTypeEnum.LayerTypeElementChart, LayerTypeEnum.LayerTypeSymbolChart
+                Case LayerTypeEnum.LayerTypeElementChart
 
                     ' Chart types use _objRelationLayer without a null check, so these layers need
                     ' a feature relation layer.

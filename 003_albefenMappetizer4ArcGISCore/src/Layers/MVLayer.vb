@@ -1,4 +1,3 @@
-Imports esri = ESRI.ArcGIS
 Imports System.Xml
 Imports System.Xml.Linq
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
@@ -28,8 +27,8 @@ Namespace Layers
         Private _intLayerType As LayerTypeEnum
         Private _lstValidationMessages As List(Of ValidationMessage)
         Private _strID As String
-        Private _objLayer As esri.Carto.ILayer
-        Private _objSaveLayer As esri.Carto.ILayer
+        Private _objLayer As ESRI.ArcGIS.Carto.ILayer
+        Private _objSaveLayer As ESRI.ArcGIS.Carto.ILayer
 
 #End Region
 
@@ -39,6 +38,27 @@ Namespace Layers
         Public Event HasGraphicsChangedEvent(ByVal hasGraphics As Boolean)
 #End Region
 
+        Public Sub New(ByVal layer As ESRI.ArcGIS.Carto.ILayer, ByVal layerType As LayerTypeEnum, ByVal ID As String)
+            _objLayer = layer
+            _intLayerType = layerType
+            _lstGraphicLayers = New List(Of MVGraphicsLayer)
+            _lstValidationMessages = New List(Of ValidationMessage)
+            _intID = -9
+            SetID(ID)
+            _blnIsValid = layer IsNot Nothing AndAlso layer.Valid
+            _blnIsActive = layer IsNot Nothing AndAlso layer.Visible
+            _blnDoLayerVisible = True
+            _blnCanTile = True
+            _blnCanLayerPartOfLegend = True
+            _blnDoLayerIsPartOfLeg = True
+            ReferenceScaleRatio = Double.NaN
+            TilingMode = TilingModeEnum.TilinModeAuto
+            MaximumScale = Constants.LowerScalerangeValue
+            MinimumScale = Constants.UpperScalerangeValue
+            DefineMinAndMaxZoomScale()
+            DefineCredits()
+        End Sub
+
 #Region "Shared Members"
         ''' <summary>
         ''' The order of the checks matters, because ArcObjects layers implement several of these
@@ -46,39 +66,39 @@ Namespace Layers
         ''' sublayers is handled as a single annotation layer, not a group. A null layer gives
         ''' Nothing.
         ''' </summary>
-        Public Shared Function CreateLayer(ByVal layer As esri.Carto.ILayer, ByVal ID As String) As MVLayer
+        Public Shared Function CreateLayer(ByVal layer As ESRI.ArcGIS.Carto.ILayer, ByVal ID As String) As MVLayer
             If layer Is Nothing Then
                 Return Nothing
-            ElseIf TypeOf layer Is esri.Carto.IBasemapLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IBasemapLayer Then
                 Return New MVMapTileServer(layer, layer.Visible)
-            ElseIf TypeOf layer Is esri.Carto.ICompositeLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.ICompositeLayer Then
                 If MVMapTileServer.IsArcGISBasemap(layer) Then
                     Return New MVMapTileServer(layer, layer.Visible)
                 Else
-                    If TypeOf layer Is esri.Carto.IAnnotationLayer AndAlso CType(layer, esri.Carto.ICompositeLayer).Count = 0 Then
+                    If TypeOf layer Is ESRI.ArcGIS.Carto.IAnnotationLayer AndAlso CType(layer, ESRI.ArcGIS.Carto.ICompositeLayer).Count = 0 Then
                         Return New MVAnnotationLayer(layer, ID, False)
                     Else
                         Return New MVGroupLayer(layer, ID)
                     End If
                 End If
-            ElseIf TypeOf layer Is esri.Carto.IBasemapSubLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IBasemapSubLayer Then
                 Return New MVMapTileServer(layer, layer.Visible)
-            ElseIf TypeOf layer Is esri.Carto.IAnnotationSublayer Then
-                Return New MVAnnotationLayer(CType(layer, esri.Carto.IAnnotationSublayer), ID)
-            ElseIf TypeOf layer Is esri.Carto.ICoverageAnnotationLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IAnnotationSublayer Then
+                Return New MVAnnotationLayer(CType(layer, ESRI.ArcGIS.Carto.IAnnotationSublayer), ID)
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.ICoverageAnnotationLayer Then
                 Return New MVAnnotationLayer(layer, ID, False)
-            ElseIf TypeOf layer Is esri.Carto.IRasterLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IRasterLayer Then
                 Return New MVRasterLayer(layer, ID)
-            ElseIf TypeOf layer Is esri.Carto.IRasterCatalogLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IRasterCatalogLayer Then
                 Return New MVRasterCatalogLayer(layer, ID)
-            ElseIf TypeOf layer Is esri.Carto.IGdbRasterCatalogLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IGdbRasterCatalogLayer Then
                 Return New MVRasterCatalogLayer(layer, ID)
-            ElseIf TypeOf layer Is esri.Carto.IWMSLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IWMSLayer Then
                 Return New MVWmsLayer(layer, ID)
-            ElseIf TypeOf layer Is esri.Carto.IWMTSLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IWMTSLayer Then
                 Return New MVWmtsLayer(layer, ID)
-            ElseIf TypeOf layer Is esri.Carto.IFeatureLayer And Not TypeOf layer Is esri.Carto.IGdbRasterCatalogLayer _
-                And Not TypeOf layer Is esri.Carto.ICoverageAnnotationLayer And Not TypeOf layer Is esri.Carto.IFDOGraphicsLayer Then
+            ElseIf TypeOf layer Is ESRI.ArcGIS.Carto.IFeatureLayer And Not TypeOf layer Is ESRI.ArcGIS.Carto.IGdbRasterCatalogLayer _
+                And Not TypeOf layer Is ESRI.ArcGIS.Carto.ICoverageAnnotationLayer And Not TypeOf layer Is ESRI.ArcGIS.Carto.IFDOGraphicsLayer Then
                 Return New MVFeatureLayer(layer, ID)
             Else
                 Return New MVLayer(layer, LayerTypeEnum.LayerTypeUnknown, ID)
@@ -89,7 +109,7 @@ Namespace Layers
         ''' Only annotation, feature, raster and raster catalog types are created. Any other type
         ''' gives Nothing.
         ''' </summary>
-        Public Shared Function CreateLayer(ByVal layer As esri.Carto.ILayer, ByVal layerType As LayerTypeEnum, ByVal ID As String) As MVLayer
+        Public Shared Function CreateLayer(ByVal layer As ESRI.ArcGIS.Carto.ILayer, ByVal layerType As LayerTypeEnum, ByVal ID As String) As MVLayer
             Select Case layerType
                 Case LayerTypeEnum.LayerTypeAnnotation
                     Return New MVAnnotationLayer(layer, ID, False)
@@ -176,7 +196,7 @@ Namespace Layers
                 ' Only in the remaining mode does the stored flag count.
                 If Not Me.CanTile Then
                     Return False
-                ElseIf Me.TilingMode = TilingModeEnum.TilingModeForced Then
+                ElseIf Me.TilingMode = TilingModeEnum.TilingModeAlways Then
                     Return True
                 ElseIf Me.TilingMode = TilingModeEnum.TilingModeNone Then
                     Return False
@@ -231,7 +251,7 @@ Namespace Layers
 
         Public Overridable ReadOnly Property Description() As String
             Get
-                Dim genProp As esri.Carto.ILayerGeneralProperties = TryCast(Me.Layer, esri.Carto.ILayerGeneralProperties)
+                Dim genProp As ESRI.ArcGIS.Carto.ILayerGeneralProperties = TryCast(Me.Layer, ESRI.ArcGIS.Carto.ILayerGeneralProperties)
                 If genProp IsNot Nothing Then
                     Return genProp.LayerDescription
                 Else
@@ -264,7 +284,7 @@ Namespace Layers
 
         Public ReadOnly Property HasFieldlessHyperlinks() As Boolean
             Get
-                Dim hyperlinks As esri.Carto.IHyperlinkContainer = TryCast(Me.Layer, esri.Carto.IHyperlinkContainer)
+                Dim hyperlinks As ESRI.ArcGIS.Carto.IHyperlinkContainer = TryCast(Me.Layer, ESRI.ArcGIS.Carto.IHyperlinkContainer)
                 ' True when the layer has at least one hyperlink.
                 If hyperlinks IsNot Nothing AndAlso hyperlinks.HyperlinkCount > 0 Then
                     Return True
@@ -351,7 +371,7 @@ Namespace Layers
             End Get
         End Property
 
-        Friend ReadOnly Property Layer() As esri.Carto.ILayer
+        Friend ReadOnly Property Layer() As ESRI.ArcGIS.Carto.ILayer
             Get
                 Return _objLayer
             End Get
@@ -387,7 +407,7 @@ Namespace Layers
                 ElseIf LayerType = LayerTypeEnum.LayerTypeElementChart Then
                     Return 1
                 Else
-                    Dim supportTrans As esri.Carto.ILayerEffects = TryCast(_objLayer, esri.Carto.ILayerEffects)
+                    Dim supportTrans As ESRI.ArcGIS.Carto.ILayerEffects = TryCast(_objLayer, ESRI.ArcGIS.Carto.ILayerEffects)
                     If supportTrans Is Nothing Then
                         Return 1
                     ElseIf supportTrans.SupportsTransparency = True Then
@@ -447,7 +467,7 @@ Namespace Layers
             End Get
         End Property
 
-        Default Friend Overridable ReadOnly Property FeatureCount(ByVal queryFilter As esri.Geodatabase.IQueryFilter) As Integer
+        Default Friend Overridable ReadOnly Property FeatureCount(ByVal queryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter) As Integer
             Get
                 Return -1
             End Get
@@ -566,7 +586,7 @@ Namespace Layers
                 If Not Me.CanTile Then
                     Me.DoTile = False
                     Return False
-                ElseIf Me.TilingMode = TilingModeEnum.TilingModeForced Then
+                ElseIf Me.TilingMode = TilingModeEnum.TilingModeAlways Then
                     Return True
                 ElseIf Me.TilingMode = TilingModeEnum.TilingModeNone Then
                     Return False
@@ -657,7 +677,7 @@ Namespace Layers
 
             Dim lngMaxScale As Long = Me.MaximumScale
             Dim lngMinScale As Long = Me.MinimumScale
-            If mvProject.MapUnits = esri.esriSystem.esriUnits.esriDecimalDegrees Then
+            If mvProject.MapUnits = ESRI.ArcGIS.esriSystem.esriUnits.esriDecimalDegrees Then
                 If lngMaxScale <> Constants.LowerScalerangeValue Then
                     ' In decimal-degree projects, both scale limits are divided by 1.11195, for
                     ' example 100000 becomes CLng(100000 / 1.11195) = 89932. The "no limit" values
@@ -789,14 +809,14 @@ Namespace Layers
         ''' spatial reference and renderer, and keeps the original so that ChangeLayer() can restore
         ''' it. Non-feature layers and a null class are left alone.
         ''' </summary>
-        Protected Sub ChangeLayer(ByVal newFeatureClass As esri.Geodatabase.IFeatureClass)
+        Protected Sub ChangeLayer(ByVal newFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass)
             If newFeatureClass Is Nothing OrElse LayerType <> LayerTypeEnum.LayerTypeFeature Then Return
-            Dim newFeatureLayer As esri.Carto.IFeatureLayer = New esri.Carto.FeatureLayer()
+            Dim newFeatureLayer As ESRI.ArcGIS.Carto.IFeatureLayer = New ESRI.ArcGIS.Carto.FeatureLayer()
             newFeatureLayer.Name = _objLayer.Name
             newFeatureLayer.MinimumScale = _objLayer.MinimumScale
             newFeatureLayer.MaximumScale = _objLayer.MaximumScale
-            newFeatureLayer.SpatialReference = CType(_objLayer, esri.Geodatabase.IGeoDataset).SpatialReference
-            CType(newFeatureLayer, esri.Carto.IGeoFeatureLayer).Renderer = CType(_objLayer, esri.Carto.IGeoFeatureLayer).Renderer
+            newFeatureLayer.SpatialReference = CType(_objLayer, ESRI.ArcGIS.Geodatabase.IGeoDataset).SpatialReference
+            CType(newFeatureLayer, ESRI.ArcGIS.Carto.IGeoFeatureLayer).Renderer = CType(_objLayer, ESRI.ArcGIS.Carto.IGeoFeatureLayer).Renderer
             newFeatureLayer.FeatureClass = newFeatureClass
             _objSaveLayer = _objLayer
             _objLayer = newFeatureLayer
@@ -810,7 +830,7 @@ Namespace Layers
                 ' unchanged.
                 If mvGraphic.TilingMode = TilingModeEnum.TilingModeNone Then
                     Return False
-                ElseIf mvGraphic.TilingMode = TilingModeEnum.TilingModeForced Then
+                ElseIf mvGraphic.TilingMode = TilingModeEnum.TilingModeAlways Then
                     Return True
                 End If
                 If Not mvGraphic.IsLayerVisible(mapScale, forceMapScale) Then
@@ -858,12 +878,12 @@ Namespace Layers
             End If
         End Function
 
-        Protected Sub CorrectGeometry(ByVal objElement As esri.Carto.IElement, ByVal objClipGeometry As esri.Geometry.IGeometry)
+        Protected Sub CorrectGeometry(ByVal objElement As ESRI.ArcGIS.Carto.IElement, ByVal objClipGeometry As ESRI.ArcGIS.Geometry.IGeometry)
             ' Locked elements and a missing clip geometry leave the element unchanged. Any failure
             ' also keeps the original geometry.
             If objClipGeometry IsNot Nothing And Not objElement.Locked Then
                 Try
-                    Dim objGeometry As esri.Geometry.IGeometry = objElement.Geometry
+                    Dim objGeometry As ESRI.ArcGIS.Geometry.IGeometry = objElement.Geometry
                     CorrectGeometry(objGeometry, objClipGeometry)
                     objElement.Geometry = objGeometry
                 Catch ex As Exception
@@ -871,9 +891,9 @@ Namespace Layers
             End If
         End Sub
 
-        Protected Sub CorrectGeometry(ByRef objGeometry As esri.Geometry.IGeometry, ByVal objClipGeometry As esri.Geometry.IGeometry)
+        Protected Sub CorrectGeometry(ByRef objGeometry As ESRI.ArcGIS.Geometry.IGeometry, ByVal objClipGeometry As ESRI.ArcGIS.Geometry.IGeometry)
             If objClipGeometry IsNot Nothing AndAlso objGeometry IsNot Nothing AndAlso Not objGeometry.IsEmpty Then
-                Dim topoOperator As esri.Geometry.ITopologicalOperator = CType(objGeometry, esri.Geometry.ITopologicalOperator)
+                Dim topoOperator As ESRI.ArcGIS.Geometry.ITopologicalOperator = CType(objGeometry, ESRI.ArcGIS.Geometry.ITopologicalOperator)
                 ' Simplify runs before the intersection. It changes the geometry in place even
                 ' when the intersection later fails.
                 topoOperator.Simplify()
@@ -882,17 +902,17 @@ Namespace Layers
                     ' multipatches give 3, bags give no dimension, and everything else, such as
                     ' lines, gives 1.
                     Select Case objGeometry.GeometryType
-                        Case esri.Geometry.esriGeometryType.esriGeometryPoint, esri.Geometry.esriGeometryType.esriGeometryMultipoint
-                            objGeometry = topoOperator.Intersect(objClipGeometry, esri.Geometry.esriGeometryDimension.esriGeometry0Dimension)
-                        Case esri.Geometry.esriGeometryType.esriGeometryPolygon, esri.Geometry.esriGeometryType.esriGeometryEnvelope, _
-                             esri.Geometry.esriGeometryType.esriGeometryRing
-                            objGeometry = topoOperator.Intersect(objClipGeometry, esri.Geometry.esriGeometryDimension.esriGeometry2Dimension)
-                        Case esri.Geometry.esriGeometryType.esriGeometryMultiPatch
-                            objGeometry = topoOperator.Intersect(objClipGeometry, esri.Geometry.esriGeometryDimension.esriGeometry3Dimension)
-                        Case esri.Geometry.esriGeometryType.esriGeometryBag
-                            objGeometry = topoOperator.Intersect(objClipGeometry, esri.Geometry.esriGeometryDimension.esriGeometryNoDimension)
+                        Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryMultipoint
+                            objGeometry = topoOperator.Intersect(objClipGeometry, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry0Dimension)
+                        Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryEnvelope, _
+                             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryRing
+                            objGeometry = topoOperator.Intersect(objClipGeometry, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry2Dimension)
+                        Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryMultiPatch
+                            objGeometry = topoOperator.Intersect(objClipGeometry, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry3Dimension)
+                        Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryBag
+                            objGeometry = topoOperator.Intersect(objClipGeometry, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometryNoDimension)
                         Case Else
-                            objGeometry = topoOperator.Intersect(objClipGeometry, esri.Geometry.esriGeometryDimension.esriGeometry1Dimension)
+                            objGeometry = topoOperator.Intersect(objClipGeometry, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry1Dimension)
                     End Select
                 Catch ex As Exception
                 End Try
@@ -905,11 +925,11 @@ Namespace Layers
         Private Sub DefineCredits()
             _strCredits = String.Empty
             If Me.Layer IsNot Nothing Then
-                Dim layerExtensions As esri.Carto.ILayerExtensions = TryCast(Me.Layer, esri.Carto.ILayerExtensions)
+                Dim layerExtensions As ESRI.ArcGIS.Carto.ILayerExtensions = TryCast(Me.Layer, ESRI.ArcGIS.Carto.ILayerExtensions)
                 If layerExtensions IsNot Nothing Then
                     For i As Integer = 0 To layerExtensions.ExtensionCount - 1
-                        If TypeOf layerExtensions.Extension(i) Is esri.Carto.IServerLayerExtension Then
-                            Dim serverProps As esri.esriSystem.IPropertySet = CType(layerExtensions.Extension(i), esri.Carto.IServerLayerExtension).ServerProperties
+                        If TypeOf layerExtensions.Extension(i) Is ESRI.ArcGIS.Carto.IServerLayerExtension Then
+                            Dim serverProps As ESRI.ArcGIS.esriSystem.IPropertySet = CType(layerExtensions.Extension(i), ESRI.ArcGIS.Carto.IServerLayerExtension).ServerProperties
                             Dim objNames As Object = Nothing
                             Dim objValues As Object = Nothing
                             serverProps.GetAllProperties(objNames, objValues)
@@ -933,7 +953,7 @@ Namespace Layers
         Private Function HasLabels() As Boolean
             Select Case Me.LayerType
                 Case LayerTypeEnum.LayerTypeFeature
-                    Return CType(CType(Me, MVFeatureLayer).Layer, esri.Carto.IGeoFeatureLayer).DisplayAnnotation
+                    Return CType(CType(Me, MVFeatureLayer).Layer, ESRI.ArcGIS.Carto.IGeoFeatureLayer).DisplayAnnotation
                 Case LayerTypeEnum.LayerTypeLabel
                     Return True
                 Case Else

@@ -86,6 +86,27 @@ Namespace Layers
 #End Region
 
 #Region "methods"
+        'Initialize: reads the service description, falling back to the capabilities document
+        Private Sub Initialize(ByVal objWmtsLayer As IWMTSLayer)
+            Dim blnSuccess As Boolean = False
+            Try
+                Dim objServiceDesc As IWMTSServiceDescription = objWmtsLayer.WMTSServiceDescription
+                Dim objLayerDesc As IWMTSLayerDescription = objWmtsLayer.WMTSLayerDescription
+                Dim strCapabilitiesUrl As String = objServiceDesc.GetOperationUrl("GetCapabilities")
+                If (strCapabilitiesUrl & objLayerDesc.Identifier).ToLower.Contains("swisstopo") Then
+                    blnSuccess = GetCapabilitiesSwisstopo(objLayerDesc) OrElse GetCapabilitiesFromFileSwisstopo(strCapabilitiesUrl, objLayerDesc.Identifier)
+                Else
+                    blnSuccess = GetCapabilities(objServiceDesc, objLayerDesc, "1.0.0") OrElse GetCapabilitiesFromFile(strCapabilitiesUrl, objLayerDesc.Identifier)
+                End If
+            Catch ex As Exception
+                blnSuccess = False
+            End Try
+            If Not blnSuccess Then
+                Me.Valid = False
+                Me.ValidationMessages.Add(New Coretools.ValidationMessage With {.ValidationType = ValidationTypeEnum.ValidationError, .Message = My.Resources.Strings.MVLayer_NotValid})
+            End If
+        End Sub
+
         'GetJSSettingsAsList
         Protected Overrides Function GetJSSettingsAsList() As String
             Dim strResult As String

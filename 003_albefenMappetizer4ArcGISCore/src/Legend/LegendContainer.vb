@@ -171,7 +171,7 @@ Namespace Legend
                         ' The range takes every enum value from SharedGeomAsSlider through
                         ' SharedGeomScaledLegend. Other shared geometry types get no HTML legend
                         ' here.
-                        Case SharedGeometryEnum.NoSharedGeom, SharedGeometryEnum.SharedGeomAsSlider To SharedGeometryEnum.SharedGeomScaledLegend
+                        Case SharedGeometryEnum.SharedGeomNothing, SharedGeometryEnum.SharedGeomAsSlider To SharedGeometryEnum.SharedGeomScaledLegend
                             If (objMVLayer.LayerType <> LayerTypeEnum.LayerTypeGPX) Then
                                 Dim objMVLegend = objMVLayer.Legend
                                 If (objMVLegend IsNot Nothing) Then
@@ -245,7 +245,7 @@ Namespace Legend
                         Dim objMVFeatureLayer As MVFeatureLayer = TryCast(objMVLayer, albefen.Mappetizer4ArcGIS.Core.Layers.MVFeatureLayer)
                         If (objMVFeatureLayer Is Nothing OrElse objMVFeatureLayer.DatabaseAccessUseLegendRendering = False) Then
                             If Not (objMVLayer.LayerType = LayerTypeEnum.LayerTypeWMS Or objMVLayer.LayerType = LayerTypeEnum.LayerTypeWMTS) Then
-                                If (objMVLayer.SharedGeometryType <> SharedGeometryEnum.NoSharedGeom) Then
+                                If (objMVLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing) Then
                                     'handling left for shared layers
                                     If (Not objMVProject.SharedLayers.LegendCanExpanded) Then
                                         ' A shared layer whose legend may not expand gets neither

@@ -964,7 +964,7 @@ Public Class MVLegend
                 Dim objFillSym As ISimpleFillSymbol = New SimpleFillSymbolClass
                 objFillSym.Color = noColor
                 objFillSym.Outline.Color = noColor
-                legEntry.Initialize(objFillSym)
+                legEntry.Initialize(CType(objFillSym, ISymbol))
         End Select
         Return legEntry
     End Function

@@ -453,6 +453,15 @@ Partial Public Class MVLegendEntry
     End Sub
 
     ''' <summary>
+    ''' Representation rules are not analysed; the entry becomes a plain CSS box without fill or
+    ''' stroke.
+    ''' </summary>
+    Private Sub InitializeRepresentations(legendClass As IRepresentationLegendClass)
+        ShapeType = ShapeTypeEnum.ShapeTypePolygon
+        _intSymbolStyle = SymbolStyleeEnum.SymbolStyleCSS
+    End Sub
+
+    ''' <summary>
     ''' Only the background or base symbol of proportional, class-breaks and chart renderers is
     ''' analysed. For any other renderer the entry stays without a symbol and IsValid is False.
     ''' </summary>
@@ -2184,7 +2193,7 @@ Partial Public Class MVLegendEntry
             ' Only the pixel size is taken here and a file name reserved. The picture itself is
             ' written later by MakePictureStuff under this name, with the raster format extension
             ' added.
-            Using bmp As Bitmap = (New ImageConvert)(objPicture)
+            Using bmp As Bitmap = (New ImageConvert).GetImage(objPicture)
                 _objPatterns.SetWidth(bmp.Width)
                 _objPatterns.SetHeight(bmp.Height)
 
@@ -2233,7 +2242,7 @@ Partial Public Class MVLegendEntry
         _objPatterns.YScale = objPictureLineSymbol.YScale
         Dim objPicture As stdole.IPictureDisp = objPictureLineSymbol.Picture
         If objPicture Is Nothing = False Then
-            Using bmp As Bitmap = (New ImageConvert)(objPicture)
+            Using bmp As Bitmap = (New ImageConvert).GetImage(objPicture)
                 _objPatterns.SetWidth(bmp.Width)
                 _objPatterns.SetHeight(bmp.Height)
 
@@ -2323,7 +2332,7 @@ Partial Public Class MVLegendEntry
 
         If objPic Is Nothing = False Then
             Dim objImageConverter As New ImageConvert
-            Using objBitmap As Bitmap = objImageConverter(objPic)
+            Using objBitmap As Bitmap = objImageConverter.GetImage(objPic)
                 If Not coForeGroundColor.IsEmpty Then objImageConverter.ChangeForegroundColor(objBitmap, coForeGroundColor)
                 If blnSwapColors = True Then objImageConverter.SwapColors(objBitmap)
                 If Not objBackgroundColor.IsEmpty Then objBitmap.MakeTransparent(objBackgroundColor)

@@ -1,10 +1,7 @@
 Imports System.Xml.Linq
-Imports albefen.Mappetizer4ArcGIS.Core.Charts
 Imports albefen.Mappetizer4ArcGIS.Core.Coretools
-Imports albefen.Mappetizer4ArcGIS.Core.Extentions
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
 Imports albefen.Mappetizer4ArcGIS.Core.Layers
-Imports PPH = albefen.Mappetizer4ArcGIS.Core.Layers.MVPointPopupHintSettings
 Imports System.IO
 Imports albefen.Mappetizer4ArcGIS.Core.Tools
 Imports ESRI.ArcGIS.Carto
@@ -43,7 +40,7 @@ Public Class ProjectFactory
     ''' The local variant uses the local application data folder; the other uses the roaming user
     ''' application data folder.
     ''' </summary>
-    Public Shared ReadOnly Property AddInPath(ByVal local As Boolean) As String
+    Public Shared ReadOnly Property AddInPath(Optional ByVal local As Boolean = False) As String
         Get
             If (local) Then
                 Return IO.Path.Combine(IOHelpers.LocalAppDataPath, "albefen\Mappetizer4ArcGIS")

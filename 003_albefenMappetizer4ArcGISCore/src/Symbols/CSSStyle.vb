@@ -202,7 +202,7 @@ Namespace Symbols
 #Region "Public methods"
         ''' <summary>
         ''' Builds a single rule such as ".L1LEG { fill:none;stroke:black }" for ID "L1" in the
-        ''' legend. The "LEG"/"MAP" suffix keeps map and legend classes apart. Character and none
+        ''' legend. The "LEG"/"MAP" suffix keeps map and legend classes apart. Character and multi-line
         ''' styles return an empty string.
         ''' </summary>
         Friend Function GetCSSStyle(ID As String, forLegend As Boolean) As String
@@ -214,11 +214,11 @@ Namespace Symbols
             End If
             Dim strResult As String = String.Empty
             Select Case _intSymbolStyle
-                Case SymbolStyleeEnum.symbolSTyleNone
+                Case SymbolStyleeEnum.SymbolStyleMultiLine
                 Case SymbolStyleeEnum.SymbolStyleCharacter
                 ' For gradient, picture and pattern styles, the fill refers to "#" + ID + suffix.
                 ' The matching definition must carry exactly that id.
-                Case SymbolStyleeEnum.SymbolStyleCSS, SymbolStyleeEnum.SymbolStyleGradient, SymbolStyleeEnum.SymbolStylePicture, SymbolStyleeEnum.SymbolStylePattern
+                Case SymbolStyleeEnum.SymbolStyleCSS, SymbolStyleeEnum.SymbolStyleGradient, SymbolStyleeEnum.SymbolStylePicture, SymbolStyleeEnum.SymbolStyleHatching
                     Dim lstStyles As Dictionary(Of String, String) = AppendCSSStyles(ID, _blnShapeRendering, strSuffix)
                     strResult = "." + ID + strSuffix + " { " + GetStylestring(lstStyles) + " }"
             End Select
@@ -254,7 +254,7 @@ Namespace Symbols
                      ShapeTypeEnum.ShapeTypeRectMarker, ShapeTypeEnum.ShapeTypeDiamondMarker, _
                      ShapeTypeEnum.ShapeTypeUseMarker
                     Select Case _intSymbolStyle
-                        Case SymbolStyleeEnum.SymbolStyleGradient, SymbolStyleeEnum.SymbolStylePicture, SymbolStyleeEnum.SymbolStylePattern
+                        Case SymbolStyleeEnum.SymbolStyleGradient, SymbolStyleeEnum.SymbolStylePicture, SymbolStyleeEnum.SymbolStyleHatching
                             lstStyles.Add("fill", "url(#" + strID + strSuffix + ")")
                         Case Else
                             lstStyles.Add("fill", _strFillColor)

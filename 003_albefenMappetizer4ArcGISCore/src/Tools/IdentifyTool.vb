@@ -208,7 +208,7 @@ Namespace Tools
                     DatagraphTypeEnum.LineGraph, DatagraphTypeEnum.AreaGraph
                     Return True
 
-                Case DatagraphTypeEnum.ScatterGraph, DatagraphTypeEnum.BubbleGraph
+                Case DatagraphTypeEnum.MarkerOnlyGraph, DatagraphTypeEnum.FunctionGraph
                     Return False
 
                 Case Else

@@ -277,12 +277,12 @@ Public Class ParcelSearchTool
     End Function
 
     ''' <summary>
-    ''' Date, numeric and numeric boolean fields count as non-string. Every other value type,
+    ''' Date and numeric fields count as non-string. Every other value type,
     ''' including ones added later, counts as string.
     ''' </summary>
     Private Function IsString(ByVal objMVFieldinfo As MVFieldInfo) As Boolean
         Select Case objMVFieldinfo.ValueType
-            Case FieldValueTypeEnum.ValueTypeDate, FieldValueTypeEnum.ValueTypeNumeric, FieldValueTypeEnum.ValueTypeNumericBoolean
+            Case FieldValueTypeEnum.ValueTypeDate, FieldValueTypeEnum.ValueTypeDouble, FieldValueTypeEnum.ValueTypeInteger, FieldValueTypeEnum.ValueTypeLong
                 Return False
             Case Else
                 Return True
@@ -302,7 +302,7 @@ Public Class ParcelSearchTool
     Private Sub WriteStore(ByVal objWrite As System.IO.StreamWriter, ByVal objMVProject As MVProject, ByVal objMVFeatureLayer As MVFeatureLayer, ByVal intFieldIndex As Integer, ByVal strStoreName As String)
         Dim strFileName As String
         With objWrite
-            If objMVFeatureLayer.DatabaseAccess = DatabaseAccessEnum.DatabaseAccessFile Then
+            If objMVFeatureLayer.DatabaseAccess = DatabaseAccessEnum.DBAccessNone Then
                 strFileName = "./embfiles/" & objMVFeatureLayer.ID & "Parcel_json.js"
                 .WriteLine("<div data-dojo-type=""dojo.data.ItemFileReadStore"" Data-dojo-id=""" & strStoreName & """ data-dojo-props=""url:'" & strFileName & "'""></div>")
             Else

@@ -79,7 +79,7 @@ Friend Class QueryTool
                     ' Layers with shared geometry use the shared layer ID, or their own ID when
                     ' none is found. WriteUniqueValues uses the same rule for its file names, so
                     ' option values and files match.
-                    If objLayer.SharedGeometryType <> SharedGeometryTypeEnum.SharedGeometryNonShared And exportProject.SharedLayers IsNot Nothing Then
+                    If objLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing And exportProject.SharedLayers IsNot Nothing Then
                         layerId = exportProject.SharedLayers.GetSharedLayerIDForLayer(objLayer)
 
                         If String.IsNullOrEmpty(layerId) Then layerId = objLayer.ID
@@ -176,7 +176,7 @@ Friend Class QueryTool
         For Each objLayer As MVFeatureLayer In exportProject.Layers(LayerTypeEnum.LayerTypeFeature, True, True)
             If objLayer.HasQuery Then
                 If String.IsNullOrEmpty(layerID) Then
-                    If objLayer.SharedGeometryType <> SharedGeometryTypeEnum.SharedGeometryNonShared And exportProject.SharedLayers IsNot Nothing Then
+                    If objLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing And exportProject.SharedLayers IsNot Nothing Then
                         layerID = exportProject.SharedLayers.GetSharedLayerIDForLayer(objLayer)
                         If String.IsNullOrEmpty(layerID) Then layerID = objLayer.ID
                     Else
@@ -192,7 +192,7 @@ Friend Class QueryTool
 
     Friend Sub SaveCss(ByVal write As StreamWriter, ByVal dojoTheme As String, ByVal mvProject As MVProject)
         ' The input rule is scoped under the Dojo theme class so it applies inside that theme.
-        write.WriteLine(dojoTheme & " .MVqInput { width:100%; padding-top:2px padding-bottom:2px;}")
+        write.WriteLine(dojoTheme & " .MVqInput { width:100%; padding-top:2px; padding-bottom:2px;}")
         write.WriteLine("#MVrectableContent {")
         write.WriteLine("  margin: 0 25px 5px 5px;")
         write.WriteLine("}")
@@ -251,14 +251,14 @@ Friend Class QueryTool
         Dim fieldType As esriFieldType
         For Each objLayer As MVFeatureLayer In _lstQueryLayers
             objExportProject.DoChangeProgressbar(objLayer.Name & ": Write data for query tool", 0)
-            ' Online layers get no fields or values files.
-            If objLayer.DatabaseAccess <> DatabaseAccessEnum.Online Then
+            ' Database layers get no fields or values files.
+            If objLayer.DatabaseAccess = DatabaseAccessEnum.DBAccessNone Then
                 If objLayer.HyperlinkFieldIndex <> -1 Then hyperlinkFieldIndex = objLayer.HyperlinkFieldIndex
                 Dim alField As New List(Of Integer)
                 Dim alNoKeys As New List(Of Integer)
 
                 Dim strLayerID As String = objLayer.ID
-                If objLayer.SharedGeometryType <> SharedGeometryTypeEnum.SharedGeometryNonShared And objExportProject.SharedLayers IsNot Nothing Then
+                If objLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing And objExportProject.SharedLayers IsNot Nothing Then
                     strLayerID = objExportProject.SharedLayers.GetSharedLayerIDForLayer(objLayer)
                     If String.IsNullOrEmpty(strLayerID) Then strLayerID = objLayer.ID
                 End If
