@@ -87,9 +87,9 @@ Public Class BasemapPageViewModel
 	Public ReadOnly Property IsOverViewAllowed() As Boolean
 		Get
 			Select Case _objLayer.LayerType
-				Case Core.LayerTypeEnum.mvBingMaps
+				Case Core.LayerTypeEnum.LayerTypeBingMap
 					Return False
-				Case Core.LayerTypeEnum.mvWMTSLayers
+				Case Core.LayerTypeEnum.LayerTypeGroupedBasemaps
 					Return False
 				Case Else
 					' An inactive custom layer cannot be shown in the overview.
@@ -106,7 +106,7 @@ Public Class BasemapPageViewModel
 	Public Property BasemapKey() As String
 		Get
 			If _objLayer IsNot Nothing Then
-				If _objLayer.LayerType = Core.LayerTypeEnum.mvBingMaps Then
+				If _objLayer.LayerType = Core.LayerTypeEnum.LayerTypeBingMap Then
 					' The Bing key lives in My.Settings, not on the layer.
 					Return My.Settings.BingMapKey
 				Else
@@ -119,7 +119,7 @@ Public Class BasemapPageViewModel
 		Set(ByVal value As String)
 			If value IsNot Nothing AndAlso _objLayer IsNot Nothing Then   'check for nothing apperantly needed
 
-				If _objLayer.LayerType = Core.LayerTypeEnum.mvBingMaps Then
+				If _objLayer.LayerType = Core.LayerTypeEnum.LayerTypeBingMap Then
 					My.Settings.BingMapKey = value
 				ElseIf _objLayer.IsCustom Then
 					' Non-Bing layers that are not custom ignore key edits.
@@ -135,7 +135,7 @@ Public Class BasemapPageViewModel
 			If _objLayer.IsCustom Then
 				Return _lstCustomBasemaps
 
-			ElseIf _objLayer.LayerType = Core.LayerTypeEnum.mvWMTSLayers Then
+			ElseIf _objLayer.LayerType = Core.LayerTypeEnum.LayerTypeGroupedBasemaps Then
 
 				Dim _lstWMTS As New List(Of CustomBasemap)
 				' Each sublayer is cast to MVMapTileServer; any other type throws.
@@ -266,7 +266,7 @@ Public Class BasemapPageViewModel
 
 	Public ReadOnly Property VisibilityNameOnly() As Visibility
 		Get
-			If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = Core.LayerTypeEnum.mvWMTSLayers Then
+			If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = Core.LayerTypeEnum.LayerTypeGroupedBasemaps Then
 				Return Visibility.Collapsed
 			Else
 				Return Visibility.Visible
@@ -278,7 +278,7 @@ Public Class BasemapPageViewModel
 		Get
 			' Case-insensitive, so a URL ending in "apikey={KEY}" also shows the key field. Bing
 			' layers always show it.
-			If _objLayer IsNot Nothing AndAlso (_objLayer.ServerURL.ToLower.Contains("{key}") Or _objLayer.LayerType = Core.LayerTypeEnum.mvBingMaps) Then
+			If _objLayer IsNot Nothing AndAlso (_objLayer.ServerURL.ToLower.Contains("{key}") Or _objLayer.LayerType = Core.LayerTypeEnum.LayerTypeBingMap) Then
 				Return Visibility.Visible
 			Else
 				Return Visibility.Collapsed
@@ -321,7 +321,7 @@ Public Class BasemapPageViewModel
 		' Projections other than these leave the node name empty.
 		If AOHelpers.IsWebMercator(objProject) Then
 			strNodeBasemap = "WebMercator"
-		ElseIf AOHelpers.IsCoordinateSystem(objProject, Core.CoordinateSytemEnum.mvSwissLV03) Then
+		ElseIf AOHelpers.IsCoordinateSystem(objProject, Core.CoordinateSytemEnum.CH1903_LV03) Then
 			strNodeBasemap = "LV03"
 		End If
 

@@ -56,7 +56,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
             ' Only basemap tile servers get children. Each child node runs this same constructor,
             ' so a sub-layer that is itself a basemap tile server builds its own children.
-            If TypeOf _objLayer Is Layers.MVMapTileServer AndAlso _objLayer.LayerType = LayerTypeEnum.Basemap Then
+            If TypeOf _objLayer Is Layers.MVMapTileServer AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeGroupedBasemaps Then
                 ' Build TreeView
                 _lstChildren = GetChildBasemapsForTreeview(CType(_objLayer, Layers.MVMapTileServer).SubLayers)
             End If
@@ -120,7 +120,7 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 ' Non-basemap layers always report Nothing, even if the Friend setter stored a
                 ' collection.
-                If _objLayer.LayerType <> LayerTypeEnum.Basemap Then
+                If _objLayer.LayerType <> LayerTypeEnum.LayerTypeGroupedBasemaps Then
                     Return Nothing
                 Else
                     Return _lstChildren
@@ -319,7 +319,7 @@ Namespace albefen.Mappetizer4ArcGIS
             End If
 
             Select Case objLayer.LayerType
-                Case LayerTypeEnum.WMSLayer, LayerTypeEnum.OverlayLayer, LayerTypeEnum.MapTileLayer, LayerTypeEnum.InfoLayer, LayerTypeEnum.Basemap, LayerTypeEnum.WMTSLayer, LayerTypeEnum.TileLayer
+                Case LayerTypeEnum.LayerTypeWMS, LayerTypeEnum.LayerTypeTiledServer, LayerTypeEnum.LayerTypeArcGISOnline, LayerTypeEnum.LayerTypeOSM, LayerTypeEnum.LayerTypeGroupedBasemaps, LayerTypeEnum.LayerTypeWMTS, LayerTypeEnum.LayerTypeBingMap
                     uriSource = New System.Uri(".\images\wmslayer" + strValidationColour + ".png", UriKind.Relative)
                 Case Else
                     uriSource = New System.Uri(".\images\default" + strValidationColour + ".png", UriKind.Relative)

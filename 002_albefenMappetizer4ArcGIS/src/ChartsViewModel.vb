@@ -170,13 +170,13 @@ Namespace albefen.Mappetizer4ArcGIS
             uriSource = New System.Uri(".\images\graph" + strValidationColour + ".png", UriKind.Relative)
 
             Select Case objGraph.GraphType
-                Case DatagraphTypeEnum.D3JS
+                Case DatagraphTypeEnum.LineGraph
                     uriSource = New System.Uri(".\images\graph" + strValidationColour + ".png", UriKind.Relative)
-                Case DatagraphTypeEnum.PIEPUNCH, DatagraphTypeEnum.CATEGORIZEDPIEPUNCH
+                Case DatagraphTypeEnum.PieGraph
                     uriSource = New System.Uri(".\images\graph" + strValidationColour + ".png", UriKind.Relative)
-                Case DatagraphTypeEnum.SCATTER
+                Case DatagraphTypeEnum.MarkerGraph
                     uriSource = New System.Uri(".\images\graph" + strValidationColour + ".png", UriKind.Relative)
-                Case DatagraphTypeEnum.GOOGLE
+                Case DatagraphTypeEnum.BarColumnGraph
                     uriSource = New System.Uri(".\images\graph" + strValidationColour + ".png", UriKind.Relative)
             End Select
 

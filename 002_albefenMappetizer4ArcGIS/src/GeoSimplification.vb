@@ -22,13 +22,13 @@ Public Class GeoSimplification
         _intID = ID
         ' Only these three values get a name. Any other value leaves Name as Nothing.
         Select Case ID
-            Case GeoSimplificationEnum.NONE
+            Case GeoSimplificationEnum.GeoSimplificationNone
                 ' The display text comes from the resource strings, so it is localized and not
                 ' taken from the enum member name.
                 _strName = My.Resources.Strings.LayerPageView_GeoSimplificationNone
-            Case GeoSimplificationEnum.GENERALIZE
+            Case GeoSimplificationEnum.GeoSimplificationGeneralize
                 _strName = My.Resources.Strings.LayerPageView_GeoSimplificationGeneralize
-            Case GeoSimplificationEnum.SMOOTH
+            Case GeoSimplificationEnum.GeoSimplificationSmooth
                 _strName = My.Resources.Strings.LayerPageView_GeoSimplificationSmooth
         End Select
     End Sub

@@ -24,9 +24,9 @@ Public Class IdentifyChartViewModel
 
         For Each objFieldInfo As MVFieldInfo In featureLayer.Fields()
             Select Case objFieldInfo.ValueType
-                ' Only yes/no, number and integer fields can feed the chart. Other field types are
+                ' Only double and integer fields can feed the chart. Other field types are
                 ' never offered.
-                Case FieldValueTypeEnum.BooleanField, FieldValueTypeEnum.NumberField, FieldValueTypeEnum.IntegerField
+                Case FieldValueTypeEnum.ValueTypeDouble, FieldValueTypeEnum.ValueTypeInteger, FieldValueTypeEnum.ValueTypeLong
                     objSelectableFieldInfo = New SelectableFieldInfo()
 
                     If featureLayer.IdentifySettings.ChartValueFieldIDs.Contains(objFieldInfo.ID) Then
@@ -111,7 +111,7 @@ Public Class IdentifyChartViewModel
 
     Public ReadOnly Property TitleIsEnabled As Boolean
         Get
-            If Me.ChartType = System.Enum.GetName(GetType(DatagraphTypeEnum), DatagraphTypeEnum.LineDataGraph) Then
+            If Me.ChartType = System.Enum.GetName(GetType(DatagraphTypeEnum), DatagraphTypeEnum.LineGraph) Then
                 Return False
             Else
                 Return True

@@ -130,7 +130,7 @@ Namespace albefen.Mappetizer4ArcGIS
         ''' The chart settings command is enabled only while chart identify is selected.
         ''' </summary>
         Private Function CanIdentifyAsChart(ByVal param As Object) As Boolean
-            Return IdentifyType = IdentifyTypeEnum.chart
+            Return IdentifyType = IdentifyTypeEnum.IdentifyAsChart
         End Function
 
         Private Sub ExecuteIdentifyAsChart(ByVal param As Object)
@@ -235,8 +235,8 @@ Namespace albefen.Mappetizer4ArcGIS
                 Select Case value.ToLower
                     Case "layer_display"
                         ' A tab that is hidden for this layer is refused, and the previous tab
-                        ' stays selected. featureGen layers never get Layer_Display.
-                        If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.featureGen Then Exit Property
+                        ' stays selected. GPX layers never get Layer_Display.
+                        If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeGPX Then Exit Property
                     Case "layer_data"
                         If VisibilityAdvancedAttributeInf = "Collapsed" Then Exit Property
                         ' These values may have changed while another tab was shown, so they are
@@ -272,7 +272,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     Case "layer_info"
                         If VisibilityLayerTypeFeature = "Collapsed" Then Exit Property
                     Case "layer_display"
-                        If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.featureGen Then Exit Property
+                        If _objLayer IsNot Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeGPX Then Exit Property
                         OnPropertyChanged("CanDissolve")
                         OnPropertyChanged("DoDissolve")
                     Case "layer_data"
@@ -300,7 +300,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 ' Selected only for active text feature layers, when no tab is set yet or the tab
                 ' is exactly "Layer_Info".
                 If _objLayer.IsActive Then
-                    If _objLayer.LayerType = LayerTypeEnum.featureText Then
+                    If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                         If String.IsNullOrEmpty(TabName) Then Return True
                         If TabName = "Layer_Info" Then Return True
                     End If
@@ -318,7 +318,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 ' Active layers other than text feature layers default to this tab. Any active
                 ' layer selects it when the tab is exactly "Layer_Display".
                 If _objLayer.IsActive Then
-                    If _objLayer.LayerType <> LayerTypeEnum.featureText Then
+                    If _objLayer.LayerType <> LayerTypeEnum.LayerTypeFeature Then
                         If String.IsNullOrEmpty(TabName) Then Return True
                     End If
                     If TabName = "Layer_Display" Then Return True
@@ -337,7 +337,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilityLegendHandling() As String
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
-                If _objLayer.LayerType = LayerTypeEnum.group Then Return "Collapsed"
+                If _objLayer.LayerType = LayerTypeEnum.LayerTypeGroup Then Return "Collapsed"
                 Return "Visible"
             End Get
         End Property
@@ -346,9 +346,9 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
                 If _objLayer.Legend Is Nothing Then Return "Collapsed"
-                ' The expand option is hidden when the legend is handled externally.
+                ' The expand option is hidden when the legend is handled automatically.
                 ' CanIsLegendExpanded forces expansion on in that case.
-                If Project.LegendTemplate.Handling = LegendHandlingEnum.extern Then Return "Collapsed"
+                If Project.LegendTemplate.Handling = LegendHandlingEnum.LegHandlingAuto Then Return "Collapsed"
                 If _objLayer.IsActive And _objLayer.Legend.CanExpanded Then
                     Return "Visible"
                 End If
@@ -362,8 +362,8 @@ Namespace albefen.Mappetizer4ArcGIS
                 If _objLayer.Legend Is Nothing Then Return "Collapsed"
                 ' Layers that are not combo groups lose the legend settings in legend and
                 ' combobox-group shared modes. Combo-group layers keep them.
-                If _objLayer.LayerType <> LayerTypeEnum.comboGroup And _objLayer.SharedGeometryType = SharedGeometryEnum.legend Then Return "Collapsed"
-                If _objLayer.LayerType <> LayerTypeEnum.comboGroup And _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxGroup Then Return "Collapsed"
+                If _objLayer.LayerType <> LayerTypeEnum.LayerTypeGroup And _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomScaledLegend Then Return "Collapsed"
+                If _objLayer.LayerType <> LayerTypeEnum.LayerTypeGroup And _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then Return "Collapsed"
                 If _objLayer.IsActive And _objLayer.Legend.IsChangeable Then Return "Visible"
                 Return "Collapsed"
             End Get
@@ -375,7 +375,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilityDisplayField() As String
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
-                If Not _objLayer.LayerType = LayerTypeEnum.featureText Then Return "Collapsed"
+                If Not _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then Return "Collapsed"
                 If ExpertMode = False Then Return "Collapsed"
                 Return "Visible"
             End Get
@@ -383,7 +383,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Public Property VisibilityLayerTypeFeature() As String
             Get
-                If _objLayer.LayerType = LayerTypeEnum.featureText And _objLayer.IsActive Then
+                If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature And _objLayer.IsActive Then
                     Return "Visible"
                 End If
                 Return "Collapsed"
@@ -422,7 +422,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Public ReadOnly Property VisibilityLayerTypeRaster() As String
             Get
-                If (_objLayer.LayerType = LayerTypeEnum.rasterCatalog Or _objLayer.LayerType = LayerTypeEnum.rasterDataset) And _objLayer.IsActive Then
+                If (_objLayer.LayerType = LayerTypeEnum.LayerTypeRasterCatalog Or _objLayer.LayerType = LayerTypeEnum.LayerTypeRaster) And _objLayer.IsActive Then
                     Return "Visible"
                 End If
 
@@ -661,7 +661,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilitySharedSlider() As String
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
-                If _objLayer.LayerType = LayerTypeEnum.featureText And _objLayer.SharedGeometryType = SharedGeometryEnum.slider And _objLayer.IsLayerPartOfLegend Then
+                If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature And _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider And _objLayer.IsLayerPartOfLegend Then
                     Return "Visible"
                 End If
                 Return "Collapsed"
@@ -671,7 +671,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilityComboboxGroupLegend() As String
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
-                If _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxGroup Then
+                If _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then
                     Return "Visible"
                 End If
                 Return "Collapsed"
@@ -681,7 +681,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilityComboboxAutoLegend() As String
             Get
                 If _objLayer Is Nothing Then Return "Collapsed"
-                If _objLayer.LayerType = LayerTypeEnum.featureText And _blnShowSharedTypeComboboxAuto Then
+                If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature And _blnShowSharedTypeComboboxAuto Then
                     Return "Visible"
                 End If
                 Return "Collapsed"
@@ -709,8 +709,8 @@ Namespace albefen.Mappetizer4ArcGIS
                 If ExpertMode Then
                     If SharedGeometryType = My.Resources.Strings.LayerPageView_SharedTypeStandard Or SharedGeometryType = My.Resources.Strings.LayerPageView_SharedTypeLegend Then Return "Visible"
                     If _objLayer IsNot Nothing Then
-                        If _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxGroup Then Return "Visible"
-                        If _objLayer.LayerType = LayerTypeEnum.featureText And _blnShowSharedTypeComboboxAuto Then Return "Visible"
+                        If _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then Return "Visible"
+                        If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature And _blnShowSharedTypeComboboxAuto Then Return "Visible"
                     End If
                 End If
                 Return "Collapsed"
@@ -837,7 +837,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 ' none through IdentifyType, which also hands back the chart width. Disabling the
                 ' hotlink does not bring identify back.
                 If value Then
-                    fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.none
+                    fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyNone
                     Me.IdentifyType = fl.IdentifySettings.IdentifyType
                     OnPropertyChanged("HasIdentify")
                 End If
@@ -855,7 +855,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 If fl Is Nothing Then Exit Property
                 ' Enabling identify picks native identify and switches the hotlink off. Disabling
                 ' sets none.
-                If value Then fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.nativ Else fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.none
+                If value Then fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyAsTable Else fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyNone
                 If value Then fl.UseArcMapAttributeHyperlink = False
                 Me.IdentifyType = fl.IdentifySettings.IdentifyType
                 OnPropertyChanged("HasHotlink")
@@ -866,13 +866,13 @@ Namespace albefen.Mappetizer4ArcGIS
         Public Property IdentifyType As IdentifyTypeEnum
             Get
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
-                If fl Is Nothing Then Return IdentifyTypeEnum.none
+                If fl Is Nothing Then Return IdentifyTypeEnum.IdentifyNone
                 Return fl.IdentifySettings.IdentifyType
             End Get
             Set(value As IdentifyTypeEnum)
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If fl IsNot Nothing Then
-                    If value = IdentifyTypeEnum.chart Then
+                    If value = IdentifyTypeEnum.IdentifyAsChart Then
                         ' Chart identify needs at least one chart value field. If none is set, the
                         ' chart dialog opens once so the user can pick some. The flag stops it
                         ' opening again when this setter re-enters.
@@ -882,7 +882,7 @@ Namespace albefen.Mappetizer4ArcGIS
                         ' selected. Unchecking can fire this setter again through its binding,
                         ' which is why the recursion flag is raised first.
                         If fl.IdentifySettings.ChartValueFieldIDs.Count = 0 Then
-                            fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.nativ
+                            fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyAsTable
                             If Not _blnIdentifyTypeIsInRecursivMode Then
                                 _blnIdentifyTypeIsInRecursivMode = True
                                 Dim rb As RadioButton = TryCast(Keyboard.FocusedElement, RadioButton)
@@ -904,7 +904,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     ' other type hands that width back through ResetTabContainerMinimumWidth. The
                     ' fallback path above exits before this step and leaves the width as it was.
                     Project.MainTemplate.TabContainerMinimumWidth = 0
-                    If fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.chart Then
+                    If fl.IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyAsChart Then
                         Project.MainTemplate.TabContainerMinimumWidth = Constants.TabContainerWithChartsWidth
                     Else
                         Project.MainTemplate.ResetTabContainerMinimumWidth(Constants.TabContainerWithChartsWidth)
@@ -1068,7 +1068,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 If CanUseInCombobox() Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeCombobox)
                 ' Auto combobox is offered only for text feature layers that do not come from an
                 ' XY event source.
-                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.featureText AndAlso Not DirectCast(_objLayer, MVFeatureLayer).IsXYEventSource Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto)
+                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature AndAlso Not DirectCast(_objLayer, MVFeatureLayer).IsXYEventSource Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto)
                 ' The slider is offered only when ShowSliderTool is set and the layer allows it.
                 If ShowSliderTool And CanUseSlider() Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeSlider)
                 Return lst
@@ -1081,20 +1081,20 @@ Namespace albefen.Mappetizer4ArcGIS
                 Dim selected As String = My.Resources.Strings.LayerPageView_SharedTypeStandard
                 If _objLayer Is Nothing = False Then
                     Select Case _objLayer.SharedGeometryType
-                        Case SharedGeometryEnum.slider : selected = My.Resources.Strings.LayerPageView_SharedTypeSlider
+                        Case SharedGeometryEnum.SharedGeomAsSlider : selected = My.Resources.Strings.LayerPageView_SharedTypeSlider
                         ' Both combobox enum values show as the single Combobox choice. Which one
                         ' is stored depends on the layer type in the setter.
-                        Case SharedGeometryEnum.combovboxGroupPattern, SharedGeometryEnum.comboboxGroup : selected = My.Resources.Strings.LayerPageView_SharedTypeCombobox
-                        Case SharedGeometryEnum.comboboxAuto : selected = My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto
-                        Case SharedGeometryEnum.legend : selected = My.Resources.Strings.LayerPageView_SharedTypeLegend
-                        Case SharedGeometryEnum.extern : selected = My.Resources.Strings.LayerPageView_SharedTypeStandard
+                        Case SharedGeometryEnum.SharedGeomAsCombobox, SharedGeometryEnum.SharedGeomGroupCombobox : selected = My.Resources.Strings.LayerPageView_SharedTypeCombobox
+                        Case SharedGeometryEnum.SharedGeomUniqueFeatures : selected = My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto
+                        Case SharedGeometryEnum.SharedGeomScaledLegend : selected = My.Resources.Strings.LayerPageView_SharedTypeLegend
+                        Case SharedGeometryEnum.SharedGeomNothing : selected = My.Resources.Strings.LayerPageView_SharedTypeStandard
                     End Select
                     ' Reading this can change the layer. If the stored mode is no longer offered
-                    ' in SharedGeometryTypes, the layer is reset to extern and Standard is shown.
+                    ' in SharedGeometryTypes, the layer is reset to SharedGeomNothing and Standard is shown.
                     ' The legend mode is exempt and is kept even when not offered.
-                    If Not SharedGeometryTypes.Contains(selected) And Not _objLayer.SharedGeometryType = SharedGeometryEnum.legend Then
+                    If Not SharedGeometryTypes.Contains(selected) And Not _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomScaledLegend Then
                         selected = My.Resources.Strings.LayerPageView_SharedTypeStandard
-                        _objLayer.SharedGeometryType = SharedGeometryEnum.extern
+                        _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomNothing
                     End If
                 End If
                 Return selected
@@ -1109,7 +1109,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 If _objLayer Is Nothing = False Then
                     Select Case value
                         Case My.Resources.Strings.LayerPageView_SharedTypeSlider
-                            _objLayer.SharedGeometryType = SharedGeometryEnum.slider
+                            _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider
                             MyBase.Project.MainTemplate.TabContainerMinimumWidth = Constants.TabContainerWidthSlider
                             OnPropertyChanged("VisibilityRasterSettingsSlider")
                             OnPropertyChanged("SliderFromFieldIndex")
@@ -1119,14 +1119,14 @@ Namespace albefen.Mappetizer4ArcGIS
                             ' and not radio. This matches LegendSetting index 0.
                             ResetLegendSettings()
                         Case My.Resources.Strings.LayerPageView_SharedTypeCombobox
-                            If _objLayer.LayerType = LayerTypeEnum.comboGroup Then
-                                _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxGroup
+                            If _objLayer.LayerType = LayerTypeEnum.LayerTypeGroup Then
+                                _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox
                             Else
-                                _objLayer.SharedGeometryType = SharedGeometryEnum.combovboxGroupPattern
+                                _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsCombobox
                             End If
                             ResetLegendSettings()
                         Case My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto
-                            _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxAuto
+                            _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomUniqueFeatures
                             _blnShowSharedTypeComboboxAuto = True
                             If _lstLayerDefQueries Is Nothing Then _lstLayerDefQueries = New ObservableCollection(Of ComboDefQuery)
                             ' With no queries yet, -1 asks CreateDefQueries for a fresh set. With
@@ -1143,14 +1143,14 @@ Namespace albefen.Mappetizer4ArcGIS
                             HasQuery = False
                             OnPropertyChanged("HasQuery")
                         Case My.Resources.Strings.LayerPageView_SharedTypeLegend
-                            _objLayer.SharedGeometryType = SharedGeometryEnum.legend
+                            _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomScaledLegend
                             OnPropertyChanged("VisibilityLegendSettings")
                         Case My.Resources.Strings.LayerPageView_SharedTypeStandard
-                            _objLayer.SharedGeometryType = SharedGeometryEnum.extern
+                            _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomNothing
                     End Select
                     ' Any mode other than auto combobox drops the definition queries. This happens
                     ' locally and in the shared store, where Nothing is written for this layer.
-                    If Not _objLayer.SharedGeometryType = SharedGeometryEnum.comboboxAuto Then
+                    If Not _objLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomUniqueFeatures Then
                         _lstLayerDefQueries = New ObservableCollection(Of ComboDefQuery)
                         Project.SharedLayers.SetDefQueryForLayer(_objLayer.ID, Nothing)
                     End If
@@ -1220,7 +1220,7 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 If _objLayer Is Nothing Then Return False
                 ' Zoom-to is unavailable in auto combobox mode.
-                Return _objLayer.SharedGeometryType <> SharedGeometryEnum.comboboxAuto
+                Return _objLayer.SharedGeometryType <> SharedGeometryEnum.SharedGeomUniqueFeatures
             End Get
         End Property
 
@@ -1269,7 +1269,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property CanIsLegendExpanded As Boolean
             Get
 
-                If Project.LegendTemplate.Handling = LegendHandlingEnum.intern Then
+                If Project.LegendTemplate.Handling = LegendHandlingEnum.LegHandlingAsArcMap Then
                     If _blnLegendIsExpandedDefault.HasValue Then
                         IsLegendExpanded = _blnLegendIsExpandedDefault.Value
                         OnPropertyChanged("IsLegendExpanded")
@@ -1299,11 +1299,11 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property IsOverViewAllowed() As Boolean
             Get
                 Select Case _objLayer.LayerType
-                    Case LayerTypeEnum.comboGroup
+                    Case LayerTypeEnum.LayerTypeGroup
                         Return False
-                    Case LayerTypeEnum.featureGen
+                    Case LayerTypeEnum.LayerTypeGPX
                         Return False
-                    Case LayerTypeEnum.wms, LayerTypeEnum.wmts
+                    Case LayerTypeEnum.LayerTypeWMS, LayerTypeEnum.LayerTypeWMTS
                         Return False
                 End Select
                 Return True
@@ -1383,11 +1383,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If Not fl Is Nothing Then
                     Select Case fl.TilingMode
-                        Case TilingModeEnum.create
+                        Case TilingModeEnum.TilingModeAlways
                             Return My.Resources.Strings.LayerPageView_TilingYes
-                        Case TilingModeEnum.none
+                        Case TilingModeEnum.TilingModeNone
                             Return My.Resources.Strings.LayerPageView_TilingNone
-                        Case TilingModeEnum.auto
+                        Case TilingModeEnum.TilinModeAuto
                             Return My.Resources.Strings.LayerPageView_TilingAuto
                     End Select
                 End If
@@ -1400,11 +1400,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 If Not fl Is Nothing Then
                     Select Case value
                         Case My.Resources.Strings.LayerPageView_TilingAuto
-                            fl.TilingMode = TilingModeEnum.auto
+                            fl.TilingMode = TilingModeEnum.TilinModeAuto
                         Case My.Resources.Strings.LayerPageView_TilingNone
-                            fl.TilingMode = TilingModeEnum.none
+                            fl.TilingMode = TilingModeEnum.TilingModeNone
                         Case My.Resources.Strings.LayerPageView_TilingYes
-                            fl.TilingMode = TilingModeEnum.create
+                            fl.TilingMode = TilingModeEnum.TilingModeAlways
                     End Select
                 End If
                 Return
@@ -1416,11 +1416,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 If _objLayer IsNot Nothing Then
                     ' The auto mode counts as tiling on. With no layer the value also reads True.
                     Select Case _objLayer.TilingMode
-                        Case TilingModeEnum.create
+                        Case TilingModeEnum.TilingModeAlways
                             Return True
-                        Case TilingModeEnum.none
+                        Case TilingModeEnum.TilingModeNone
                             Return False
-                        Case TilingModeEnum.auto
+                        Case TilingModeEnum.TilinModeAuto
                             Return True
                     End Select
 
@@ -1429,13 +1429,13 @@ Namespace albefen.Mappetizer4ArcGIS
             End Get
             Set(value As Boolean)
                 If Not _objLayer Is Nothing Then
-                    ' Setting True stores create, not auto, so the auto state cannot be restored
+                    ' Setting True stores TilingModeAlways, not auto, so the auto state cannot be restored
                     ' through this property.
                     If value = True Then
-                        _objLayer.TilingMode = TilingModeEnum.create
+                        _objLayer.TilingMode = TilingModeEnum.TilingModeAlways
                         Exit Property
                     End If
-                    _objLayer.TilingMode = TilingModeEnum.none
+                    _objLayer.TilingMode = TilingModeEnum.TilingModeNone
                 End If
             End Set
         End Property
@@ -1443,9 +1443,9 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property EnableRasterTiling As Boolean
             Get
                 Dim raster As MVRasterLayer = TryCast(_objLayer, MVRasterLayer)
-                ' Raster layers in any shared mode other than extern cannot toggle tiling. All
+                ' Raster layers in any shared mode other than SharedGeomNothing cannot toggle tiling. All
                 ' other layers can.
-                If raster IsNot Nothing AndAlso raster.SharedGeometryType <> SharedGeometryEnum.extern Then Return False
+                If raster IsNot Nothing AndAlso raster.SharedGeometryType <> SharedGeometryEnum.SharedGeomNothing Then Return False
                 Return True
             End Get
         End Property
@@ -1534,7 +1534,7 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If fl Is Nothing Then Return False
-                If fl.GeoSimplificationMode = GeoSimplificationEnum.extern Then Return False
+                If fl.GeoSimplificationMode = GeoSimplificationEnum.GeoSimplificationNone Then Return False
                 Return True
             End Get
         End Property
@@ -1641,7 +1641,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property OidFields As List(Of MVFieldInfo)
             Get
                 Dim lst As New List(Of MVFieldInfo)
-                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.featureText Then
+                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                     Dim fl As MVFeatureLayer = DirectCast(_objLayer, MVFeatureLayer)
                     Dim oidExist As Boolean = False
                     For Each field As MVFieldInfo In fl.Fields
@@ -1681,7 +1681,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property DisplayFields As List(Of MVFieldInfo)
             Get
                 Dim lst As New List(Of MVFieldInfo)
-                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.featureText Then
+                If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                     Dim fl As MVFeatureLayer = DirectCast(_objLayer, MVFeatureLayer)
                     lst = New List(Of MVFieldInfo)(fl.Fields)
                 Else
@@ -1727,11 +1727,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If fl IsNot Nothing Then
                     Select Case fl.PointClusterSettings.ClusterType
-                        Case ClusterTypeEnum.iconBased
+                        Case ClusterTypeEnum.ClusterTypeImage
                             Return "Image"
-                        Case ClusterTypeEnum.gridBased
+                        Case ClusterTypeEnum.CluterTypeCircle
                             Return "Circle"
-                        Case ClusterTypeEnum.gridIconBased
+                        Case ClusterTypeEnum.ClusterTypeCluster
                             Return "Cluster"
                     End Select
                 End If
@@ -1743,11 +1743,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 If fl Is Nothing Then Exit Property
                 Select Case value
                     Case "Image"
-                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.iconBased
+                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.ClusterTypeImage
                     Case "Circle"
-                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.gridBased
+                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.CluterTypeCircle
                     Case "Cluster"
-                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.gridIconBased
+                        fl.PointClusterSettings.ClusterType = ClusterTypeEnum.ClusterTypeCluster
                 End Select
             End Set
         End Property
@@ -1783,7 +1783,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 If fl IsNot Nothing Then
                     ' Legend rendering from the database applies only in the geometry and
                     ' map-renderer modes.
-                    If fl.DatabaseAccess = DatabaseAccessEnum.geometry Or fl.DatabaseAccess = DatabaseAccessEnum.mapRenderer Then Return True
+                    If fl.DatabaseAccess = DatabaseAccessEnum.DBAccessGeometry Or fl.DatabaseAccess = DatabaseAccessEnum.DBAccessMapRendering Then Return True
                 End If
                 Return False
             End Get
@@ -1798,13 +1798,13 @@ Namespace albefen.Mappetizer4ArcGIS
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If fl Is Nothing Then Exit Property
                 If value Then
-                    fl.DatabaseAccess = DatabaseAccessEnum.attributes
+                    fl.DatabaseAccess = DatabaseAccessEnum.DBAccessAttributes
                     ' Turning access on starts in attributes mode and registers the table
                     ' relationship under the join currently chosen in DataAccessJoin. Turning it
-                    ' off sets extern and removes the layer from the database settings.
+                    ' off sets DBAccessNone and removes the layer from the database settings.
                     Project.DatabaseSettings.AddTableRelationship(fl, DataAccessJoin)
                 Else
-                    fl.DatabaseAccess = DatabaseAccessEnum.extern
+                    fl.DatabaseAccess = DatabaseAccessEnum.DBAccessNone
                     Project.DatabaseSettings.RemoveLayer(fl)
                 End If
                 OnPropertyChanged("IsOidEnabled")
@@ -1926,11 +1926,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 If Not fl Is Nothing And DoDatabaseAccess Then
                     Select Case fl.DatabaseAccess
-                        Case DatabaseAccessEnum.attributes
+                        Case DatabaseAccessEnum.DBAccessAttributes
                             Return My.Resources.Strings.LayerPageView_DataAccessAttributes
-                        Case DatabaseAccessEnum.geometry
+                        Case DatabaseAccessEnum.DBAccessGeometry
                             Return My.Resources.Strings.LayerPageView_DataAccessGeometries
-                        Case DatabaseAccessEnum.mapRenderer
+                        Case DatabaseAccessEnum.DBAccessMapRendering
                             Return My.Resources.Strings.LayerPageView_DataAccessMapRendering
                     End Select
                 End If
@@ -1940,17 +1940,17 @@ Namespace albefen.Mappetizer4ArcGIS
                 If value Is Nothing Then Exit Property
                 Dim fl As MVFeatureLayer = TryCast(_objLayer, MVFeatureLayer)
                 ' Changes apply only while database access is on. A string matching no mode stores
-                ' extern.
+                ' DBAccessNone.
                 If Not fl Is Nothing And DoDatabaseAccess Then
                     Select Case value
                         Case My.Resources.Strings.LayerPageView_DataAccessAttributes
-                            fl.DatabaseAccess = DatabaseAccessEnum.attributes
+                            fl.DatabaseAccess = DatabaseAccessEnum.DBAccessAttributes
                         Case My.Resources.Strings.LayerPageView_DataAccessGeometries
-                            fl.DatabaseAccess = DatabaseAccessEnum.geometry
+                            fl.DatabaseAccess = DatabaseAccessEnum.DBAccessGeometry
                         Case My.Resources.Strings.LayerPageView_DataAccessMapRendering
-                            fl.DatabaseAccess = DatabaseAccessEnum.mapRenderer
+                            fl.DatabaseAccess = DatabaseAccessEnum.DBAccessMapRendering
                         Case Else
-                            fl.DatabaseAccess = DatabaseAccessEnum.extern
+                            fl.DatabaseAccess = DatabaseAccessEnum.DBAccessNone
                     End Select
                 End If
                 OnPropertyChanged("CanUseDataAccessLegend")
@@ -2063,7 +2063,7 @@ Namespace albefen.Mappetizer4ArcGIS
                         Return rasterCatalog.CanUseTransparency
                     Else
                         Dim ll As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                        If Not ll Is Nothing AndAlso ll.SharedGeometryType = SharedGeometryEnum.slider Then
+                        If Not ll Is Nothing AndAlso ll.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
                             ' For slider group layers the first sublayer answers for the whole
                             ' group.
                             Dim rl As MVRasterLayer = DirectCast(ll.SubLayers(0), MVRasterLayer)
@@ -2164,8 +2164,8 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property RasterFormats As String()
             Get
                 Dim raster As MVRasterLayer = TryCast(_objLayer, MVRasterLayer)
-                ' A PNG source offers only "Png". Other sources offer every RasterFormatEnum name.
-                If Not raster Is Nothing AndAlso raster.ImageFileType = RasterTypeEnum.png Then
+                ' A jpg or png source offers only "Png". Other sources offer every RasterFormatEnum name.
+                If Not raster Is Nothing AndAlso raster.ImageFileType = RasterTypeEnum.RasterTypeWWW Then
                     Return New String() {"Png"}
                 Else
                     Return System.Enum.GetNames(GetType(RasterFormatEnum))
@@ -2378,7 +2378,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Private Function CreateAutoComboboxFieldList() As List(Of MVFieldInfo)
             Dim lst As New List(Of MVFieldInfo)
-            If _objLayer.LayerType = LayerTypeEnum.featureText Then
+            If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                 lst = DirectCast(_objLayer, MVFeatureLayer).GetClassFields
             End If
             ' "---" with ID -1 is put first in the auto-combobox field list, for text feature
@@ -2392,7 +2392,7 @@ Namespace albefen.Mappetizer4ArcGIS
             ' Inactive layers get an empty list, without the "---" entry. Active layers always get
             ' "---" (ID -1) first, followed by the fields of text feature layers only.
             If _objLayer.IsActive Then
-                If _objLayer.LayerType = LayerTypeEnum.featureText Then
+                If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                     lst.AddRange(DirectCast(_objLayer, MVFeatureLayer).Fields)
                 End If
                 lst.Insert(0, New MVFieldInfo With {.Name = "---", .ID = -1})
@@ -2421,7 +2421,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Private Sub CreateDoZoomToFields()
             _lstDoZoomToFields = New ObservableCollection(Of MVFieldInfo)
-            If _objLayer.LayerType = LayerTypeEnum.featureText Then
+            If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                 Dim fl As MVFeatureLayer = DirectCast(_objLayer, MVFeatureLayer)
                 ' The advanced list follows the order of the stored zoom-to IDs. A field is added
                 ' once even if its ID repeats.
@@ -2436,7 +2436,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Private Sub CreateCanZoomToFields()
             _lstCanZoomToFields = New ObservableCollection(Of MVFieldInfo)
-            If _objLayer.LayerType = LayerTypeEnum.featureText Then
+            If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                 ' With database access, the fields available there are listed as they come from
                 ' _lstFields. Already chosen zoom-to fields are filtered out only in the
                 ' non-database branch.
@@ -2445,7 +2445,7 @@ Namespace albefen.Mappetizer4ArcGIS
                         _lstCanZoomToFields.Add(fieldinfo)
                     Next
                 Else
-                    If _objLayer.IsActive AndAlso _objLayer.LayerType = LayerTypeEnum.featureText Then
+                    If _objLayer.IsActive AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                         Dim fl As MVFeatureLayer = DirectCast(_objLayer, MVFeatureLayer)
                         For Each fieldinfo As MVFieldInfo In fl.Fields
                             If Not fl.ZoomtoFieldIndex.Contains(fieldinfo.ID) Then
@@ -2479,7 +2479,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property SliderFromFields As ReadOnlyCollection(Of MVFieldInfo)
             Get
                 ' Only integer, short and double fields can drive a slider.
-                Dim lst As List(Of MVFieldInfo) = _lstFields.FindAll(Function(l) l.ValueType = FieldValueTypeEnum.integer Or l.ValueType = FieldValueTypeEnum.short Or l.ValueType = FieldValueTypeEnum.double)
+                Dim lst As List(Of MVFieldInfo) = _lstFields.FindAll(Function(l) l.ValueType = FieldValueTypeEnum.ValueTypeInteger Or l.ValueType = FieldValueTypeEnum.ValueTypeLong Or l.ValueType = FieldValueTypeEnum.ValueTypeDouble)
                 Return New ReadOnlyCollection(Of MVFieldInfo)(lst)
             End Get
         End Property
@@ -2516,7 +2516,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     ' [5, 6], and an unset end becomes 6. An unknown start gives an empty list.
                     For Each field As MVFieldInfo In _lstFields
                         Select Case field.ValueType
-                            Case FieldValueTypeEnum.integer, FieldValueTypeEnum.short, FieldValueTypeEnum.double
+                            Case FieldValueTypeEnum.ValueTypeInteger, FieldValueTypeEnum.ValueTypeLong, FieldValueTypeEnum.ValueTypeDouble
                                 If field.ID = fl.SliderFromFieldIndex Then lstReached = True
                                 If lstReached Then lst.Add(field)
                         End Select
@@ -2554,7 +2554,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 ' Shown only for group layers in slider mode while the tab container is visible.
                 ' Reading it refreshes the slider format list.
                 If group IsNot Nothing And Project.MainTemplate.TabContainerIsVisible Then
-                    If group.SharedGeometryType = SharedGeometryEnum.slider Then
+                    If group.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
                         OnPropertyChanged("SliderRasterFormats")
                         Return "Visible"
                     End If
@@ -2567,10 +2567,10 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 Dim lst As String() = New String() {"Png"}
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                ' The first sublayer decides what is offered. A PNG source offers only "Png";
+                ' The first sublayer decides what is offered. A jpg or png source offers only "Png";
                 ' anything else offers every RasterFormatEnum name.
                 If Not grouplayer Is Nothing AndAlso grouplayer.SubLayers.Count > 0 AndAlso TypeOf grouplayer.SubLayers(0) Is MVRasterLayer Then
-                    If DirectCast(grouplayer.SubLayers(0), MVRasterLayer).ImageFileType <> RasterTypeEnum.png Then
+                    If DirectCast(grouplayer.SubLayers(0), MVRasterLayer).ImageFileType <> RasterTypeEnum.RasterTypeWWW Then
                         lst = System.Enum.GetNames(GetType(RasterFormatEnum))
                     End If
                     ' Reading the format list also assigns the first sublayer's format to
@@ -2585,7 +2585,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public Property SliderRasterFormat As String
             Get
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.slider AndAlso TypeOf grouplayer.SubLayers(0) Is MVRasterLayer Then
+                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider AndAlso TypeOf grouplayer.SubLayers(0) Is MVRasterLayer Then
                     Return System.Enum.GetName(GetType(RasterFormatEnum), DirectCast(grouplayer.SubLayers(0), MVRasterLayer).RasterFormat)
                 Else
                     Return System.Enum.GetName(GetType(RasterFormatEnum), 0)
@@ -2594,7 +2594,7 @@ Namespace albefen.Mappetizer4ArcGIS
             Set(value As String)
                 If value Is Nothing Then Exit Property
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.slider Then
+                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
                     ' The format is applied to all raster sublayers so the slider steps share one
                     ' output format. Sublayers that are not rasters are skipped.
                     For Each sublayer As MVLayer In grouplayer.SubLayers
@@ -2622,14 +2622,14 @@ Namespace albefen.Mappetizer4ArcGIS
         Public Property SliderRasterUseTransparency As Boolean
             Get
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                If Not grouplayer Is Nothing AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.slider AndAlso TypeOf grouplayer.SubLayers(0) Is MVRasterLayer Then
+                If Not grouplayer Is Nothing AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider AndAlso TypeOf grouplayer.SubLayers(0) Is MVRasterLayer Then
                     Return DirectCast(grouplayer.SubLayers(0), MVRasterLayer).UseTransparency
                 End If
                 Return False
             End Get
             Set(value As Boolean)
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.slider Then
+                If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
                     For Each rl As MVRasterLayer In grouplayer.SubLayers
                         rl.UseTransparency = value
                     Next

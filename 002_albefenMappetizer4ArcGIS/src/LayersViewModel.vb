@@ -288,10 +288,10 @@ Public Class LayersViewModel : Implements INotifyPropertyChanged
         End If
 
         Select Case objLayer.LayerType
-            Case LayerTypeEnum.MVAnnoLayer
+            Case LayerTypeEnum.LayerTypeAnnotation
                 uriSource = New Uri(".\images\annolayer" & strActiveAmendment & ".png", UriKind.Relative)
-            Case LayerTypeEnum.MVFeatureLayer
-                ' Any layer reporting MVFeatureLayer must be an MVFeatureLayer instance, or this
+            Case LayerTypeEnum.LayerTypeFeature
+                ' Any layer reporting LayerTypeFeature must be an MVFeatureLayer instance, or this
                 ' cast throws.
                 Select Case CType(objLayer, Layers.MVFeatureLayer).ShapeType
                     Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryMultipoint
@@ -303,13 +303,13 @@ Public Class LayersViewModel : Implements INotifyPropertyChanged
                     Case Else
                         uriSource = New Uri(".\images\default" & strActiveAmendment & ".png", UriKind.Relative)
                 End Select
-            Case LayerTypeEnum.MVGroupLayer
+            Case LayerTypeEnum.LayerTypeGroup
                 uriSource = New Uri(".\images\grouplayer" & strActiveAmendment & ".png", UriKind.Relative)
-            Case LayerTypeEnum.MVRasterLayer
+            Case LayerTypeEnum.LayerTypeRaster
                 uriSource = New Uri(".\images\rasterlayer" & strActiveAmendment & ".png", UriKind.Relative)
-            Case LayerTypeEnum.MVRasterCatalogLayer
+            Case LayerTypeEnum.LayerTypeRasterCatalog
                 uriSource = New Uri(".\images\rastercataloglayer" & strActiveAmendment & ".png", UriKind.Relative)
-            Case LayerTypeEnum.MVWMSMapLayer, LayerTypeEnum.MVMapTileServer, LayerTypeEnum.MVVirtualEarth, LayerTypeEnum.MVBingMaps, LayerTypeEnum.MVGoogleMaps, LayerTypeEnum.MVOSM, LayerTypeEnum.MVImageLayer
+            Case LayerTypeEnum.LayerTypeWMS, LayerTypeEnum.LayerTypeWMTS, LayerTypeEnum.LayerTypeTiledServer, LayerTypeEnum.LayerTypeBingMap, LayerTypeEnum.LayerTypeArcGISOnline, LayerTypeEnum.LayerTypeOSM, LayerTypeEnum.LayerTypeGroupedBasemaps
                 uriSource = New Uri(".\images\wmslayer" & strActiveAmendment & ".png", UriKind.Relative)
             Case Else
                 uriSource = New Uri(".\images\default" & strActiveAmendment & ".png", UriKind.Relative)
@@ -328,7 +328,7 @@ Public Class LayersViewModel : Implements INotifyPropertyChanged
     Private ReadOnly Property UseSlider As Boolean
         Get
             If _objParent IsNot Nothing Then
-                Return Me._objParent.SharedGeometryType = SharedGeometryEnum.Slider
+                Return Me._objParent.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider
             End If
             Return False
         End Get

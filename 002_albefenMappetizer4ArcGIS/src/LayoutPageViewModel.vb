@@ -38,9 +38,9 @@ Namespace albefen.Mappetizer4ArcGIS
             ' Each list is filled from the design file at both DesignManagementFilePath and
             ' DesignManagementFilePath(True). Entries from both files are appended in that order,
             ' and duplicates are kept. A missing file adds nothing.
-            CreateDisplayList(IOHelpers.DesignManagementFilePath, "SelectionColor", _lstHighlightColors)
+            CreateDisplayList(IOHelpers.DesignManagementFilePath(False), "SelectionColor", _lstHighlightColors)
             CreateDisplayList(IOHelpers.DesignManagementFilePath(True), "SelectionColor", _lstHighlightColors)
-            CreateDisplayList(IOHelpers.DesignManagementFilePath, "FontFamily", _lstFontGroup)
+            CreateDisplayList(IOHelpers.DesignManagementFilePath(False), "FontFamily", _lstFontGroup)
             CreateDisplayList(IOHelpers.DesignManagementFilePath(True), "FontFamily", _lstFontGroup)
         End Sub
 #End Region
@@ -127,12 +127,12 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Public ReadOnly Property ContainerTheme As Integer
             Get
-                ' Tundra maps to 1 and claro to 2. Any other container theme returns the Integer
-                ' default of 0.
+                ' TabContainer maps to 1 and AccordionContainer to 2. Any other container theme
+                ' returns the Integer default of 0.
                 Select Case Project.MainTemplate.ContainerTheme
-                    Case ContainerThemeEnum.tundra
+                    Case ContainerThemeEnum.TabContainer
                         Return 1
-                    Case ContainerThemeEnum.claro
+                    Case ContainerThemeEnum.AccordionContainer
                         Return 2
                 End Select
             End Get
@@ -428,11 +428,11 @@ Namespace albefen.Mappetizer4ArcGIS
                 ' values show as visible, and unknown strings in the setter are ignored. The three
                 ' strings must stay distinct.
                 Select Case Project.MainTemplate.TitlePaneVisibility
-                    Case TitlePaneVisibilityEnum.invisible
+                    Case TitlePaneVisibilityEnum.NotVisible
                         Return My.Resources.Strings.LayoutPageView_TitlePaneNotVisible
                     Case TitlePaneVisibilityEnum.visible
                         Return My.Resources.Strings.LayoutPageView_TitlePaneVisible
-                    Case TitlePaneVisibilityEnum.fullscreen
+                    Case TitlePaneVisibilityEnum.VisibleInFullscreen
                         Return My.Resources.Strings.LayoutPageView_TitlePaneVisibleInFullscreen
                     Case Else
                         Return My.Resources.Strings.LayoutPageView_TitlePaneVisible
@@ -441,11 +441,11 @@ Namespace albefen.Mappetizer4ArcGIS
             Set(ByVal value As String)
                 Select Case value
                     Case My.Resources.Strings.LayoutPageView_TitlePaneNotVisible
-                        Project.MainTemplate.TitlePaneVisibility = TitlePaneVisibilityEnum.invisible
+                        Project.MainTemplate.TitlePaneVisibility = TitlePaneVisibilityEnum.NotVisible
                     Case My.Resources.Strings.LayoutPageView_TitlePaneVisible
                         Project.MainTemplate.TitlePaneVisibility = TitlePaneVisibilityEnum.visible
                     Case My.Resources.Strings.LayoutPageView_TitlePaneVisibleInFullscreen
-                        Project.MainTemplate.TitlePaneVisibility = TitlePaneVisibilityEnum.fullscreen
+                        Project.MainTemplate.TitlePaneVisibility = TitlePaneVisibilityEnum.VisibleInFullscreen
                 End Select
             End Set
         End Property
@@ -567,7 +567,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     Return 3
                 End If
 
-                If Project.MainTemplate.TabContainerAlignment = AlignmentEnum.left Then
+                If Project.MainTemplate.TabContainerAlignment = AlignmentEnum.AlignmentLeft Then
                     Return 1
                 Else
                     Return 2
@@ -588,7 +588,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     Return "Collapsed"
                 End If
 
-                If Project.DataGraphs.Count > 1 Then
+                If Project.DataGraphs(True).Count > 1 Then
                     Return "Visible"
                 Else
                     Return "Collapsed"
@@ -603,7 +603,7 @@ Namespace albefen.Mappetizer4ArcGIS
                 End If
 
                 ' A single data graph is enough to offer keeping graphs always visible.
-                If Project.DataGraphs.Count > 0 Then
+                If Project.DataGraphs(True).Count > 0 Then
                     Return "Visible"
                 Else
                     Return "Collapsed"
@@ -841,7 +841,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Public ReadOnly Property VisibilitySharedLegendIsExpanded As String
             Get
                 ' Automatic legend handling hides this regardless of LegendCanExpanded.
-                If Project.LegendTemplate.Handling = LegendHandlingEnum.AcAuto Then
+                If Project.LegendTemplate.Handling = LegendHandlingEnum.LegHandlingAuto Then
                     Return "Collapsed"
                 Else
                     If Project.SharedLayers.LegendCanExpanded = True Then
@@ -868,9 +868,9 @@ Namespace albefen.Mappetizer4ArcGIS
             Get
                 ' The same localized-string mapping applies here, with ArcMap as the fallback.
                 Select Case Project.LegendTemplate.Handling
-                    Case LegendHandlingEnum.ArcMap
+                    Case LegendHandlingEnum.LegHandlingAsArcMap
                         Return My.Resources.Strings.LayoutPageView_LegendHandlingAsArcMap
-                    Case LegendHandlingEnum.AcAuto
+                    Case LegendHandlingEnum.LegHandlingAuto
                         Return My.Resources.Strings.LayoutPageView_LegendHandlingAuto
                     Case Else
                         Return My.Resources.Strings.LayoutPageView_LegendHandlingAsArcMap
@@ -880,9 +880,9 @@ Namespace albefen.Mappetizer4ArcGIS
                 If IsNothing(value) = False Then
                     Select Case value
                         Case My.Resources.Strings.LayoutPageView_LegendHandlingAsArcMap
-                            Project.LegendTemplate.Handling = LegendHandlingEnum.ArcMap
+                            Project.LegendTemplate.Handling = LegendHandlingEnum.LegHandlingAsArcMap
                         Case My.Resources.Strings.LayoutPageView_LegendHandlingAuto
-                            Project.LegendTemplate.Handling = LegendHandlingEnum.AcAuto
+                            Project.LegendTemplate.Handling = LegendHandlingEnum.LegHandlingAuto
                     End Select
                     ' Automatic legend handling always hides the expanded-legend option.
                     OnPropertyChanged("VisibilitySharedLegendIsExpanded")
@@ -905,16 +905,16 @@ Namespace albefen.Mappetizer4ArcGIS
             Select Case param.ToString
                 Case "LegendLeft"
                     Project.MainTemplate.TabContainerIsVisible = True
-                    Project.MainTemplate.TabContainerAlignment = AlignmentEnum.left
+                    Project.MainTemplate.TabContainerAlignment = AlignmentEnum.AlignmentLeft
                 Case "LegendRight"
                     Project.MainTemplate.TabContainerIsVisible = True
-                    Project.MainTemplate.TabContainerAlignment = AlignmentEnum.right
+                    Project.MainTemplate.TabContainerAlignment = AlignmentEnum.AlignmentRight
                 Case "MapOnly"
                     Project.MainTemplate.TabContainerIsVisible = False
                 Case "TabContainer"
-                    Project.MainTemplate.ContainerTheme = ContainerThemeEnum.tundra
+                    Project.MainTemplate.ContainerTheme = ContainerThemeEnum.TabContainer
                 Case "AccContainer"
-                    Project.MainTemplate.ContainerTheme = ContainerThemeEnum.claro
+                    Project.MainTemplate.ContainerTheme = ContainerThemeEnum.AccordionContainer
             End Select
             OnPropertyChanged("HasTabContainer")
             OnPropertyChanged("CanDatagraphsAlwaysVisible")

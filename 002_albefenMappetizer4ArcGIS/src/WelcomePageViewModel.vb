@@ -122,7 +122,7 @@ Public Class WelcomePageViewModel
         If param Is Nothing OrElse String.IsNullOrEmpty(param.ToString) = True Then
 
             'check if user is allowed and has to do an update to get support from the mappetizer team
-            If _blnIsOutOfMaintanance = True And (_intUpdateType = UpdateTypeEnum.AdvisedUpdate Or _intUpdateType = UpdateTypeEnum.MandatoryUpdate) Then
+            If _blnIsOutOfMaintanance = True And (_intUpdateType = UpdateTypeEnum.MajorUpdate Or _intUpdateType = UpdateTypeEnum.MinorUpdate) Then
 
                 MessageBox.Show(My.Resources.Strings.WelcomePageView_MaintananceWarning, "OutOfMaintanance", MessageBoxButton.OK, MessageBoxImage.Error)
 

@@ -6,6 +6,8 @@ Imports System.Windows
 Imports System.Windows.Media.Imaging
 Imports System.Windows.Documents
 Imports System.Windows.Xps.Packaging
+Imports Diagnostics = System.Diagnostics
+Imports Threading = System.Threading
 Imports albefen.Mappetizer4ArcGIS.Core
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
 Imports albefen.Mappetizer4ArcGIS.Core.Layers
@@ -919,7 +921,7 @@ Public Class WizardViewModel
                 OnShowMessage(strMessage)
                 _strCurrentTool = String.Empty
             Case "Feedback".ToLower
-                Email("support@company.example", "Feedback Mappetizer Betatest")
+                SendMail.SendMail("support@company.example", "Feedback Mappetizer Betatest")
             Case "HelpManual".ToLower
                 ShowHelpManual()
             Case "Help".ToLower
@@ -1036,7 +1038,7 @@ Public Class WizardViewModel
 
     Private Sub ExecuteExport(ByVal param As Object)
         ' The configured Dojo source folder is applied only when the template uses a source path.
-        If Project.DojoTemplate.DojoUsage = DojoTypeEnum.SourcePath Then
+        If Project.DojoTemplate.DojoUsage <> DojoTypeEnum.CDNServer Then
             Project.DojoTemplate.SetDojoSourcePathDirectory(My.Settings.DojoSourcePath)
         End If
 

@@ -330,6 +330,17 @@ Public Enum WebServiceTypeEnum
 
     WebServiceTypeCustom
 
+    ''' <summary>
+    ''' OGC services and the attribute editor that the wizard lists; the export writes nothing for them.
+    ''' </summary>
+    WMS
+
+    WFS
+
+    WMTS
+
+    Attributeditor
+
 End Enum
 
 ''' <summary>

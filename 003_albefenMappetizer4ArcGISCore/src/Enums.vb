@@ -99,6 +99,11 @@ Public Enum CoordinateSytemEnum
     ''' <remarks></remarks>
     CH1903_LV03
 
+    ''' <summary>
+    ''' Geographic WGS 1984 (GCS_WGS_1984); the wizard allows basemaps on it
+    ''' </summary>
+    WGS84
+
 End Enum
 
 ''' <summary>

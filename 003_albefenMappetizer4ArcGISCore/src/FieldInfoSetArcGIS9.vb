@@ -1,4 +1,5 @@
 Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
 
 ''' <summary>
 ''' In-memory IFieldInfoSet for OrderedLayerFieldsArcGIS9: field names with their field infos in

@@ -731,6 +731,12 @@ Namespace ESRI.ArcGIS.Carto
             End Get
         End Property
 
+        Public ReadOnly Property CLSID As UID Implements IClass.CLSID
+            Get
+                Return FeatureClass.CLSID
+            End Get
+        End Property
+
         Public Function RowCount(queryFilter As IQueryFilter) As Integer Implements ITable.RowCount
             Return WithDefinition(queryFilter, Function(f) Table.RowCount(f))
         End Function

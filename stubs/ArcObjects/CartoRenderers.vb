@@ -376,7 +376,7 @@ Namespace ESRI.ArcGIS.Carto
         Public Property MinimumBreak As Double
         Public Property SortClassesAscending As Boolean = True Implements IClassBreaksRenderer.SortClassesAscending
         Public Property BackgroundSymbol As IFillSymbol Implements IClassBreaksRenderer.BackgroundSymbol
-        Public Property NumberFormat As INumberFormat Implements IClassBreaksUIProperties.NumberFormat
+        Public Property NumberFormat As INumberFormat = New NumericFormatClass Implements IClassBreaksUIProperties.NumberFormat
         Public Property ShowExclusionClass As Boolean Implements IDataExclusion.ShowExclusionClass
         Public Property ExclusionClause As String Implements IDataExclusion.ExclusionClause
         Public Property ExclusionSymbol As ISymbol Implements IDataExclusion.ExclusionSymbol

@@ -941,7 +941,7 @@ Namespace ESRI.ArcGIS.Display
 
     Public Class BalloonCalloutClass
         Inherits TextBackgroundBase
-        Implements IBalloonCallout
+        Implements IBalloonCallout, IQueryGeometry
         Public Property Symbol As IFillSymbol = New SimpleFillSymbolClass Implements IBalloonCallout.Symbol
     End Class
 

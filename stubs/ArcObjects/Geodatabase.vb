@@ -90,6 +90,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property HasOID As Boolean
         ReadOnly Property OIDFieldName As String
         ReadOnly Property Extension As Object
+        ReadOnly Property CLSID As UID
     End Interface
 
     Public Interface IObjectClass
@@ -123,8 +124,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub Store()
     End Interface
 
-    Public Interface IFeature
+    Public Interface IObject
         Inherits IRow
+    End Interface
+
+    Public Interface IFeature
+        Inherits IObject
         Property Shape As IGeometry
         ReadOnly Property ShapeCopy As IGeometry
     End Interface
@@ -329,6 +334,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public ReadOnly Property HasOID As Boolean = True Implements IClass.HasOID
         Public ReadOnly Property OIDFieldName As String = "OBJECTID" Implements IClass.OIDFieldName
         Public ReadOnly Property Extension As Object Implements IClass.Extension
+        Public ReadOnly Property CLSID As New UID Implements IClass.CLSID
         Public ReadOnly Property HasSubtype As Boolean Implements ISubtypes.HasSubtype
         Public ReadOnly Property SubtypeFieldIndex As Integer = -1 Implements ISubtypes.SubtypeFieldIndex
         Public ReadOnly Property SubtypeName(subtypeCode As Integer) As String Implements ISubtypes.SubtypeName

@@ -201,7 +201,7 @@ Namespace Helpers
         ''' <remarks></remarks>
         Public Shared ReadOnly Property CurrentSoftwareVersionShort As String
             Get
-                Dim vBuilder As New Text.StringBuilder()
+                Dim vBuilder As New System.Text.StringBuilder()
                 vBuilder.Append(My.Application.Info.Version.Major & ".")
                 vBuilder.Append(My.Application.Info.Version.Minor & ".")
                 vBuilder.Append(My.Application.Info.Version.Build)
@@ -216,8 +216,8 @@ Namespace Helpers
         ''' <param name="fromList">List contains string.</param>
         ''' <returns>A stringbuilder with a line for each entry in the list.</returns>
         ''' <remarks></remarks>
-        Public Shared Function ConvertListToString(ByVal fromList As List(Of String)) As Text.StringBuilder
-            Dim currentList As New Text.StringBuilder
+        Public Shared Function ConvertListToString(ByVal fromList As List(Of String)) As System.Text.StringBuilder
+            Dim currentList As New System.Text.StringBuilder
             ' The result always starts with an empty line. For example, {"a","b"} gives a blank
             ' line, then "a", then "b", each followed by a line break.
             currentList.AppendLine(String.Empty)

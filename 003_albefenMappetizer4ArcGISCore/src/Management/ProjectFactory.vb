@@ -1310,11 +1310,11 @@ Public Class ProjectFactory
         Dim objDispLayName As IDisplayName = Nothing
         For Index As Integer = 0 To objMultiLayerMarkerSymbol.LayerCount - 1
             If (objLayerVisible.LayerVisible(Index)) Then
-                Dim objDisplayName As IDisplayName = CType(objMultiLayerMarkerSymbol.Layer(Index), IDisplayName)
+                Dim objLayerDisplayName As IDisplayName = CType(objMultiLayerMarkerSymbol.Layer(Index), IDisplayName)
                 If (objDispLayName Is Nothing) Then
-                    objDispLayName = objDisplayName
+                    objDispLayName = objLayerDisplayName
                 End If
-                If (objDispLayName.NameString <> objDisplayName.NameString) Then Return True
+                If (objDispLayName.NameString <> objLayerDisplayName.NameString) Then Return True
             End If
 
         Next

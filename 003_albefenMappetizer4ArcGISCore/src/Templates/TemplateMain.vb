@@ -354,7 +354,7 @@ Namespace Templates
             settings.ConformanceLevel = ConformanceLevel.Fragment
             settings.IgnoreWhitespace = True
             settings.IgnoreComments = True
-            Dim xmlReader = XmlReader.Create(strDesignManagementFilePath, settings)
+            Dim xmlReader = Xml.XmlReader.Create(strDesignManagementFilePath, settings)
 
             If blnOnlyBlackWhite Then
                 Dim intColors As Integer = 0

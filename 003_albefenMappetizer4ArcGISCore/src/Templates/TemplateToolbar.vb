@@ -406,7 +406,7 @@ Namespace Templates
             'Only if there are at least 2 Maps
             If (lstBasemaps.Count >= 2) Then
                 Dim fntNormal As Font = mvProject.MainTemplate.FontNormal
-                Dim sb As New Text.StringBuilder
+                Dim sb As New System.Text.StringBuilder
                 Dim maxValue As Integer = 0
                 Dim firstone As Boolean = True
                 For Each mvLayer As MVLayer In lstBasemaps
