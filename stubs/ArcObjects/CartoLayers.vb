@@ -858,7 +858,7 @@ Namespace ESRI.ArcGIS.Carto
         Implements IFieldInfo
         Public Property [Alias] As String = String.Empty Implements IFieldInfo.Alias
         Public Property Visible As Boolean = True Implements IFieldInfo.Visible
-        Public Property NumberFormat As INumberFormat Implements IFieldInfo.NumberFormat
+        Public Property NumberFormat As INumberFormat = New NumericFormatClass Implements IFieldInfo.NumberFormat
     End Class
 
     Public Class FieldInfoSetClass

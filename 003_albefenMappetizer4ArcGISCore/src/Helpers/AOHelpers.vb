@@ -438,7 +438,7 @@ Public NotInheritable Class AOHelpers
         End If
         ' ArcObjects cursors hold resources on the data source until released, so the cursor is
         ' freed right after its single read.
-        Marshal.ReleaseComObject(cursor)
+        If Marshal.IsComObject(cursor) Then Marshal.ReleaseComObject(cursor)
         cursor = Nothing
         Return fType
     End Function
@@ -698,7 +698,7 @@ Public NotInheritable Class AOHelpers
             rasterExport.Export(outWorkspace, Path.GetFileName(exportFile), fileExtension)
 
             'ESRI Freigabe
-            Marshal.ReleaseComObject(rasterExport)
+            If Marshal.IsComObject(rasterExport) Then Marshal.ReleaseComObject(rasterExport)
             rasterExport = Nothing
             ' Success is judged only by the target file existing afterwards, so a file left over
             ' from an earlier export also yields True.

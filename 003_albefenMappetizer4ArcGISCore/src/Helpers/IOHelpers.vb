@@ -268,6 +268,8 @@ Namespace Helpers
             End If
 
             Dim di As DirectoryInfo = New DirectoryInfo(path)
+            ' Mono has no access control lists: there a folder is writable unless it reads as read-only.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then Return Not di.Attributes.HasFlag(FileAttributes.ReadOnly)
 
             ' NOTE: MAKE SURE YOU ARE INCLUDING "System.Security.AccessControl" & "System.IO" !!!  
             Dim acl As DirectorySecurity = di.GetAccessControl()

@@ -240,8 +240,11 @@ Namespace Helpers
             Return GetTextLength(text, newFont)
         End Function
 
+        ' Measured with GDI+ (TextRenderer needs a display under Mono).
+        Private Shared ReadOnly _objMeasure As Graphics = Graphics.FromImage(New Bitmap(1, 1))
+
         Public Shared Function GetTextLength(text As String, usedFont As Font) As Integer
-            Return TextRenderer.MeasureText(text, usedFont).Width
+            Return Size.Ceiling(_objMeasure.MeasureString(text, usedFont)).Width
         End Function
 
         Public Shared Function GetTextHeight(text As String, fontFamily As String, fontSize As Double) As Integer
@@ -257,7 +260,7 @@ Namespace Helpers
         End Function
 
         Public Shared Function GetTextHeight(text As String, usedFont As Font) As Integer
-            Return TextRenderer.MeasureText(text, usedFont).Height
+            Return Size.Ceiling(_objMeasure.MeasureString(text, usedFont)).Height
         End Function
 
         Public Shared Function NumberTrim(inNumber As String) As String

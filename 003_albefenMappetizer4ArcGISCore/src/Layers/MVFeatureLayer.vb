@@ -608,7 +608,7 @@ Namespace Layers
           lstSVGElements.AddRange(GetSVGFromFeatures(mvProject, objFeatureCursor))
         End If
       End If
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
+      If System.Runtime.InteropServices.Marshal.IsComObject(objFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
       Return lstSVGElements
     End Function
     Friend Function GetSvgCodeForCharts() As List(Of ArrayList)
@@ -725,7 +725,7 @@ Namespace Layers
           objRow = objCursor.NextRow()
         End While
       End If
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
+      If System.Runtime.InteropServices.Marshal.IsComObject(objCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
 
       objCursor = Nothing
       Dim lstValues As List(Of String) = objDict.Distinct.ToList
@@ -801,7 +801,7 @@ Namespace Layers
           Next
         End If
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
+        If System.Runtime.InteropServices.Marshal.IsComObject(objCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
         objCursor = Nothing
 
         lstValues.Sort(AddressOf CompareValues)
@@ -845,7 +845,7 @@ Namespace Layers
             objFeature = objFeatureCursor.NextFeature
           End While
           objQueryFilter = Nothing
-          System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
+          If System.Runtime.InteropServices.Marshal.IsComObject(objFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
         End If
       End If
     End Sub
@@ -1008,7 +1008,7 @@ Namespace Layers
               DoWorkingText("exporting excel file fails", False)
             End If
           Finally
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pFeatureGeoprocessor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m_pFeatureGeoprocessor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pFeatureGeoprocessor)
             m_pFeatureGeoprocessor = Nothing
           End Try
         End If
@@ -1470,7 +1470,7 @@ Namespace Layers
               lstSumValue.Add(objStatisticsResults.Sum)
               objStatisticsResults = Nothing
             End With
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(objFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objFeatureCursor)
             objFeatureCursor = Nothing
           Next
         End If
@@ -1966,7 +1966,7 @@ Namespace Layers
           DoWorkingText("Dissolving fails", False)
         End If
       Finally
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pFeatureGeoprocessor)
+        If System.Runtime.InteropServices.Marshal.IsComObject(m_pFeatureGeoprocessor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pFeatureGeoprocessor)
         m_pFeatureGeoprocessor = Nothing
       End Try
 

@@ -345,7 +345,7 @@ Public Class MVRasterCatalogLayer
 		Loop While rasterCatalogItem IsNot Nothing
 
 		' The cursor is a COM object and is released explicitly once the loop ends.
-		System.Runtime.InteropServices.Marshal.ReleaseComObject(rasterCatalogItemCursor)
+		If System.Runtime.InteropServices.Marshal.IsComObject(rasterCatalogItemCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rasterCatalogItemCursor)
 		Return lstSubLayers
 	End Function
 

@@ -1,0 +1,32 @@
+Imports albefen.Mappetizer4ArcGIS.Core.Helpers
+
+Public Class DojoUnzipTests
+
+    <Fact>
+    Public Sub DojoZipIsUnpackedWithoutUncompressedFilesOverOlderOnes()
+        Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim zipFile = Path.Combine(folder, "dojo.zip"), target = Path.Combine(folder, "addin")
+        Directory.CreateDirectory(Path.Combine(target, "dojo"))
+        File.WriteAllText(Path.Combine(target, "dojo", "dojo.js"), "old")
+        Using zip As New Ionic.Zip.ZipFile
+            zip.AddEntry("dojo/dojo.js", "new")
+            zip.AddEntry("dojo/dojo.js.uncompressed.js", "skipped")
+            zip.AddEntry("dijit/themes/claro.css", "css")
+            zip.Save(zipFile)
+        End Using
+        Dim message = String.Empty
+        Try
+            Assert.True(IOHelpers.UnzipDojoFile(zipFile, target, message))
+            Assert.Equal("new", File.ReadAllText(Path.Combine(target, "dojo", "dojo.js")))
+            Assert.True(File.Exists(Path.Combine(target, "dijit", "themes", "claro.css")))
+            Assert.False(File.Exists(Path.Combine(target, "dojo", "dojo.js.uncompressed.js")))
+
+            ' A download that is no zip: refused with the library's message.
+            File.WriteAllText(zipFile, "<html>not found</html>")
+            Assert.False(IOHelpers.UnzipDojoFile(zipFile, target, message))
+            Assert.NotEmpty(message)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+End Class
