@@ -753,11 +753,16 @@ Namespace ESRI.ArcGIS.Carto
             Return Table.GetRow(oid)
         End Function
 
-        Public ReadOnly Property DisplayTable As ITable Implements IDisplayTable.DisplayTable
+        ''' <summary>The feature class, or the join (a RelQueryTable) set here.</summary>
+        Public Property DisplayTable As ITable Implements IDisplayTable.DisplayTable
             Get
-                Return Table
+                Return If(_joinTable, Table)
             End Get
+            Set(value As ITable)
+                _joinTable = value
+            End Set
         End Property
+        Private _joinTable As ITable
 
         Public ReadOnly Property FieldCount As Integer Implements ILayerFields.FieldCount
             Get
@@ -935,15 +940,112 @@ Namespace ESRI.ArcGIS.Carto
         End Function
     End Class
 
+    ''' <summary>The map's basemap: a group of basemap sublayers (Add).</summary>
+    Public Class BasemapLayer
+        Inherits GroupLayer
+        Implements IBasemapLayer
+    End Class
+
+    ''' <summary>A sublayer of a basemap, named as the tiled layer it holds.</summary>
+    Public Class BasemapSubLayer
+        Inherits BaseLayer
+        Implements IBasemapSubLayer
+        Public Sub New(layer As ILayer)
+            Me.Layer = layer
+            Name = layer.Name
+        End Sub
+        Public ReadOnly Property Layer As ILayer Implements IBasemapSubLayer.Layer
+    End Class
+
+    ''' <summary>One layer of a WMS service, as its two descriptions tell.</summary>
+    Public Class WMSLayerClass
+        Inherits BaseLayer
+        Implements IWMSLayer
+        Public Property WMSLayerDescription As IWMSLayerDescription Implements IWMSLayer.WMSLayerDescription
+        Public Property WMSServiceDescription As IWMSServiceDescription Implements IWMSLayer.WMSServiceDescription
+    End Class
+
+    ''' <summary>One layer of a WMTS service, as its two descriptions tell.</summary>
+    Public Class WMTSLayerClass
+        Inherits BaseLayer
+        Implements IWMTSLayer
+        Public Property WMTSLayerDescription As IWMTSLayerDescription Implements IWMTSLayer.WMTSLayerDescription
+        Public Property WMTSServiceDescription As IWMTSServiceDescription Implements IWMTSLayer.WMTSServiceDescription
+    End Class
+
+    ''' <summary>A geodatabase annotation layer over an AnnotationFeatureClass; AddClass adds an annotation class as a sublayer.</summary>
+    Public Class FDOGraphicsLayerClass
+        Inherits FeatureLayerClass
+        Implements IAnnotationLayer, IFDOGraphicsLayer, ICompositeLayer
+        Private ReadOnly _classes As New List(Of ILayer)
+
+        Public Sub AddClass(name As String, classID As Integer)
+            _classes.Add(New AnnotationSublayerClass With {.Name = name, .Parent = Me, .AnnotationClassID = classID})
+        End Sub
+
+        Public ReadOnly Property Count As Integer Implements ICompositeLayer.Count
+            Get
+                Return _classes.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Layer(index As Integer) As ILayer Implements ICompositeLayer.Layer
+            Get
+                Return _classes(index)
+            End Get
+        End Property
+    End Class
+
+    Public Class AnnotationSublayerClass
+        Inherits BaseLayer
+        Implements IAnnotationSublayer
+        Public Property Parent As IAnnotationLayer Implements IAnnotationSublayer.Parent
+        Public Property AnnotationClassID As Integer Implements IAnnotationSublayer.AnnotationClassID
+    End Class
+
+    ''' <summary>Annotation features (AddAnnotation): each holds an element, its class ID and Status 0; the shape is the element's envelope.</summary>
+    Public Class AnnotationFeatureClass
+        Inherits FeatureClass
+
+        Public Sub New(name As String)
+            MyBase.New(name, esriGeometryType.esriGeometryPolygon)
+            AddField(New Field With {.Name = "AnnotationClassID", .Type = esriFieldType.esriFieldTypeInteger})
+            AddField(New Field With {.Name = "Status", .Type = esriFieldType.esriFieldTypeInteger})
+        End Sub
+
+        Public Sub AddAnnotation(element As IElement, Optional classID As Integer = 0)
+            Dim feature As New AnnotationFeature(Me, Rows.Count + 1) With {.Annotation = element, .Shape = element.Geometry.Envelope}
+            feature.Value(FindField("AnnotationClassID")) = classID
+            feature.Value(FindField("Status")) = 0
+            feature.Store()
+        End Sub
+    End Class
+
+    Friend Class AnnotationFeature
+        Inherits Feature
+        Implements IAnnotationFeature
+        Public Property Annotation As IElement Implements IAnnotationFeature.Annotation
+
+        Friend Sub New(owner As Table, oid As Integer)
+            MyBase.New(owner, oid)
+        End Sub
+    End Class
+
     ''' <summary>A raster layer over a file (CreateFromFilePath) or a raster dataset; set Raster, AreaOfInterest and Renderer as needed.</summary>
     Public Class RasterLayerClass
         Inherits BaseLayer
-        Implements IRasterLayer, IDataset, ILegendInfo
+        Implements IRasterLayer, IDataset, ILegendInfo, IGeoDataset
         Private _dataset As IRasterDataset
         Private _filePath As String = String.Empty
 
         Public Property Raster As IRaster Implements IRasterLayer.Raster
         Public Property Renderer As IRasterRenderer Implements IRasterLayer.Renderer
+
+        Private ReadOnly Property DatasetSpatialReference As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return SpatialReference
+            End Get
+        End Property
 
         Public Sub CreateFromFilePath(path As String)
             _filePath = path
@@ -953,6 +1055,8 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub CreateFromDataset(rasterDataset As IRasterDataset) Implements IRasterLayer.CreateFromDataset
             _dataset = rasterDataset
             CreateFromFilePath(rasterDataset.CompleteName)
+            Dim ds = TryCast(rasterDataset, RasterDataset)
+            If ds IsNot Nothing Then Raster = ds.Raster : AreaOfInterest = ds.Extent : SpatialReference = ds.SpatialReference
         End Sub
 
         Public Sub CreateFromRaster(raster As IRaster) Implements IRasterLayer.CreateFromRaster
@@ -1007,7 +1111,49 @@ Namespace ESRI.ArcGIS.Carto
         Inherits RasterLayerClass
     End Class
 
-    ''' <summary>No raster engine: a layer's file is copied when it already has the asked format.</summary>
+    ''' <summary>A raster catalog: one raster dataset per row (Datasets), the row index as OID.</summary>
+    Public Class RasterCatalogLayerClass
+        Inherits BaseLayer
+        Implements IRasterCatalogLayer, IRasterCatalogTable
+        Public ReadOnly Property Datasets As New List(Of IRasterDataset)
+        Public Property Renderer As IRasterRenderer Implements IRasterCatalogLayer.Renderer
+
+        Public ReadOnly Property CatalogTable As IRasterCatalogTable Implements IRasterCatalogLayer.CatalogTable
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public ReadOnly Property Size As Integer Implements IRasterCatalogTable.Size
+            Get
+                Return Datasets.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property OID(index As Integer) As Integer Implements IRasterCatalogTable.OID
+            Get
+                Return index
+            End Get
+        End Property
+
+        Public ReadOnly Property RasterDataset(oid As Integer) As IRasterDataset Implements IRasterCatalogTable.RasterDataset
+            Get
+                Return Datasets(oid)
+            End Get
+        End Property
+
+        Public ReadOnly Property RasterName(index As Integer) As String Implements IRasterCatalogTable.RasterName
+            Get
+                Return Datasets(index).CompleteName
+            End Get
+        End Property
+
+        Protected Overrides Function DataExtent() As IEnvelope
+            Return Datasets.Aggregate(CType(Nothing, IEnvelope), Function(e, d) Union(e, TryCast(d, RasterDataset)?.Extent))
+        End Function
+    End Class
+
+    ''' <summary>No raster engine: a layer's file is copied when it already has the asked format, else saved in it (png or jpg).</summary>
     Public Class RasterLayerExport
         Implements IRasterLayerExport
         Public Property RasterLayer As IRasterLayer Implements IRasterLayerExport.RasterLayer
@@ -1020,9 +1166,15 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Function Export(workspace As IWorkspace, name As String, format As String) As IRasterDataset Implements IRasterLayerExport.Export
             Dim source As String = RasterLayer.FilePath
-            If Not File.Exists(source) OrElse Not String.Equals(Path.GetExtension(source).TrimStart("."c), format, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            If Not File.Exists(source) Then Return Nothing
             Dim target As String = Path.Combine(workspace.PathName, name)
-            File.Copy(source, target, True)
+            If String.Equals(Path.GetExtension(source).TrimStart("."c), format, StringComparison.OrdinalIgnoreCase) Then
+                File.Copy(source, target, True)
+            Else
+                Using image As Drawing.Image = Drawing.Image.FromFile(source)
+                    image.Save(target, If(format.ToLowerInvariant() = "jpg", Drawing.Imaging.ImageFormat.Jpeg, Drawing.Imaging.ImageFormat.Png))
+                End Using
+            End If
             Return New RasterDataset With {.CompleteName = target, .Format = format}
         End Function
     End Class
@@ -1258,6 +1410,7 @@ Namespace ESRI.ArcGIS.Carto
     End Class
 
     Public MustInherit Class BaseElement
+        Inherits CloneableBase
         Implements IElement, IElementProperties
         Public Overridable Property Geometry As IGeometry Implements IElement.Geometry
         Public Property Locked As Boolean Implements IElement.Locked
@@ -1273,11 +1426,22 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
+    ''' <summary>Its symbol carries the element's text, as the host's does.</summary>
     Public Class TextElementClass
         Inherits BaseElement
         Implements ITextElement
-        Public Property Symbol As ITextSymbol = New TextSymbolClass Implements ITextElement.Symbol
+        Private _symbol As ITextSymbol = New TextSymbolClass
         Public Property Text As String = String.Empty Implements ITextElement.Text
+
+        Public Property Symbol As ITextSymbol Implements ITextElement.Symbol
+            Get
+                _symbol.Text = Text
+                Return _symbol
+            End Get
+            Set(value As ITextSymbol)
+                _symbol = value
+            End Set
+        End Property
     End Class
 
     Public Class ParagraphTextElementClass
@@ -1398,6 +1562,16 @@ Namespace ESRI.ArcGIS.Carto
         Implements IAnnotateMap, IAnnotateMap2
         Public Sub Label(overposterProperties As IOverposterProperties, annotateMapProperties As IAnnotateMapProperties, map As IMap, trackCancel As ITrackCancel) Implements IAnnotateMap2.Label
         End Sub
+    End Class
+
+    Public Class LabelEngineLayerPropertiesClass
+        Implements IAnnotateLayerProperties
+        Public Property DisplayAnnotation As Boolean = True Implements IAnnotateLayerProperties.DisplayAnnotation
+        Public Property FeatureLayer As IFeatureLayer Implements IAnnotateLayerProperties.FeatureLayer
+        Public Property LabelWhichFeatures As esriLabelWhichFeatures Implements IAnnotateLayerProperties.LabelWhichFeatures
+        Public Property Extent As IEnvelope Implements IAnnotateLayerProperties.Extent
+        Public Property AnnotationMinimumScale As Double Implements IAnnotateLayerProperties.AnnotationMinimumScale
+        Public Property AnnotationMaximumScale As Double Implements IAnnotateLayerProperties.AnnotationMaximumScale
     End Class
 
     Public Class AnnotateMapPropertiesClass

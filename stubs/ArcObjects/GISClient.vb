@@ -125,4 +125,93 @@ Namespace ESRI.ArcGIS.GISClient
         End Property
     End Class
 
+    ''' <summary>A WMTS service: its operation URLs (empty where it has none) and tile matrix sets.</summary>
+    Public Class WMTSServiceDescription
+        Implements IWMTSServiceDescription
+        Public ReadOnly Property OperationUrls As New Dictionary(Of String, String)
+        Public ReadOnly Property TileMatrixSets As New List(Of IWMTSTileMatrixSet)
+        Public Function GetOperationUrl(operation As String) As String Implements IWMTSServiceDescription.GetOperationUrl
+            Return If(OperationUrls.ContainsKey(operation), OperationUrls(operation), String.Empty)
+        End Function
+        Public ReadOnly Property TileMatrixSetCount As Integer Implements IWMTSServiceDescription.TileMatrixSetCount
+            Get
+                Return TileMatrixSets.Count
+            End Get
+        End Property
+        Public ReadOnly Property TileMatrixSet(index As Integer) As IWMTSTileMatrixSet Implements IWMTSServiceDescription.TileMatrixSet
+            Get
+                Return TileMatrixSets(index)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A WMTS layer: identifier, abstract, styles, formats, boxes (CRS, box), matrix set links, dimensions and REST templates by resource type.</summary>
+    Public Class WMTSLayerDescription
+        Implements IWMTSLayerDescription
+        Public Property Identifier As String = String.Empty Implements IWMTSLayerDescription.Identifier
+        Public Property Abstract As String = String.Empty Implements IWMTSLayerDescription.Abstract
+        Public Property WGS84BoundingBox As IEnvelope Implements IWMTSLayerDescription.WGS84BoundingBox
+        Public ReadOnly Property Styles As New List(Of IWMSLayerStyleDescription)
+        Public ReadOnly Property ImageFormats As New List(Of String)
+        Public ReadOnly Property BoundingBoxes As New List(Of KeyValuePair(Of String, IEnvelope))
+        Public ReadOnly Property TileMatrixSetLinks As New List(Of IWMTSTileMatrixSetLink)
+        Public ReadOnly Property Dimensions As New List(Of IWMTSDimension)
+        Public ReadOnly Property RESTResources As New Dictionary(Of String, KeyValuePair(Of String, String))
+        Public ReadOnly Property StyleDescriptionCount As Integer Implements IWMTSLayerDescription.StyleDescriptionCount
+            Get
+                Return Styles.Count
+            End Get
+        End Property
+        Public ReadOnly Property StyleDescription(index As Integer) As IWMSLayerStyleDescription Implements IWMTSLayerDescription.StyleDescription
+            Get
+                Return Styles(index)
+            End Get
+        End Property
+        Public ReadOnly Property ImageFormatCount As Integer Implements IWMTSLayerDescription.ImageFormatCount
+            Get
+                Return ImageFormats.Count
+            End Get
+        End Property
+        Public ReadOnly Property ImageFormat(index As Integer) As String Implements IWMTSLayerDescription.ImageFormat
+            Get
+                Return ImageFormats(index)
+            End Get
+        End Property
+        Public ReadOnly Property BoundingBoxCount As Integer Implements IWMTSLayerDescription.BoundingBoxCount
+            Get
+                Return BoundingBoxes.Count
+            End Get
+        End Property
+        Public Sub BoundingBox(index As Integer, ByRef box As IEnvelope, ByRef crs As String) Implements IWMTSLayerDescription.BoundingBox
+            crs = BoundingBoxes(index).Key
+            box = BoundingBoxes(index).Value
+        End Sub
+        Public ReadOnly Property TileMatrixSetLinkCount As Integer Implements IWMTSLayerDescription.TileMatrixSetLinkCount
+            Get
+                Return TileMatrixSetLinks.Count
+            End Get
+        End Property
+        Public ReadOnly Property TileMatrixSetLink(index As Integer) As IWMTSTileMatrixSetLink Implements IWMTSLayerDescription.TileMatrixSetLink
+            Get
+                Return TileMatrixSetLinks(index)
+            End Get
+        End Property
+        Public ReadOnly Property DimensionCount As Integer Implements IWMTSLayerDescription.DimensionCount
+            Get
+                Return Dimensions.Count
+            End Get
+        End Property
+        Public ReadOnly Property Dimension(index As Integer) As IWMTSDimension Implements IWMTSLayerDescription.Dimension
+            Get
+                Return Dimensions(index)
+            End Get
+        End Property
+        ''' <summary>The template and format held for the resource type, else empty strings.</summary>
+        Public Sub GetRESTResourceInfo(resourceType As String, ByRef urlTemplate As String, ByRef format As String) Implements IWMTSLayerDescription.GetRESTResourceInfo
+            Dim info = If(RESTResources.ContainsKey(resourceType), RESTResources(resourceType), New KeyValuePair(Of String, String)(String.Empty, String.Empty))
+            urlTemplate = info.Key
+            format = info.Value
+        End Sub
+    End Class
+
 End Namespace

@@ -493,6 +493,21 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
+    ''' <summary>A join of a source table to a destination table, as a layer's display table holds it.</summary>
+    Public Class RelQueryTable
+        Inherits Table
+        Implements IRelQueryTable
+        Public Sub New(sourceTable As ITable, destinationTable As ITable, relationshipClass As IRelationshipClass)
+            MyBase.New(CType(sourceTable, IDataset).Name)
+            Me.SourceTable = sourceTable
+            Me.DestinationTable = destinationTable
+            Me.RelationshipClass = relationshipClass
+        End Sub
+        Public ReadOnly Property RelationshipClass As IRelationshipClass Implements IRelQueryTable.RelationshipClass
+        Public ReadOnly Property SourceTable As ITable Implements IRelQueryTable.SourceTable
+        Public ReadOnly Property DestinationTable As ITable Implements IRelQueryTable.DestinationTable
+    End Class
+
     ''' <summary>A relate from an origin class (add it to Table.Relationships) to a destination table.</summary>
     Public Class RelationshipClass
         Implements IRelationshipClass, IDataset
@@ -790,6 +805,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Implements IRasterDataset, IDataset
         Public Property CompleteName As String Implements IRasterDataset.CompleteName
         Public Property Format As String Implements IRasterDataset.Format
+        ''' <summary>What a raster layer made from this dataset (CreateFromDataset) gets.</summary>
+        Public Property Raster As IRaster
+        Public Property Extent As IEnvelope
+        Public Property SpatialReference As ISpatialReference
         Public Property Workspace As IWorkspace Implements IDataset.Workspace
         Public ReadOnly Property FullName As IDatasetName2 Implements IDataset.FullName
         Public ReadOnly Property Name As String Implements IDataset.Name, IDataset.BrowseName

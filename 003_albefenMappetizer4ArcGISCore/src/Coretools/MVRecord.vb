@@ -1220,7 +1220,7 @@ Friend Class MVRecord
         Dim tmpPointY As Double = pointX
         Dim tmpPointX As Double = pointY
 
-        Dim isStyle As Boolean = Me.LegendEntry.HasCSSEntries
+        Dim isStyle As Boolean = Me.LegendEntry.HasCSSEntries Or Me.GraphicShapeType = GraphicShapeEnum.GraphicShapePropSymbol
 
         Select Case Me.LegendEntry.ShapeType
             Case ShapeTypeEnum.ShapeTypeCircleMarker

@@ -21,7 +21,7 @@ Namespace Helpers
                     Case EncodingEnum.EncodingUTf8
                         Return Encoding.UTF8
                     Case EncodingEnum.EncodingUTF8WithoutBOM
-                        Return Encoding.UTF8
+                        Return New UTF8Encoding(False)
                     Case Else
                         Return Encoding.UTF8
                 End Select

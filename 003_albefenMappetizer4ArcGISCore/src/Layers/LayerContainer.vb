@@ -240,7 +240,7 @@ Public Class LayerContainer
             If objMvLayer.IsActiveAndValid Then LookForTiledLayer(objMvLayer, strExportPath, lstConfigs, False)
         Next
 
-        For Each objMvLayer As MVLayer In _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True)
+        For Each objMvLayer As MVLayer In _objMVProject.Layers(LayerTypeEnum.LayerTypeAllTypes, True)
             If objMvLayer.IsActiveAndValid Then LookForTiledLayer(objMvLayer, strExportPath, lstConfigs, True)
         Next
     End Sub
@@ -321,8 +321,8 @@ Public Class LayerContainer
 
         ' Graphic layers are appended after all map layers and in reverse order as well. They
         ' therefore draw above the map, and the first graphic layer ends up on top.
-        For index As Integer = _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True).Count - 1 To 0 Step -1
-            Dim objLayer As MVLayer = _objMVProject.Layers(LayerTypeEnum.LayerTypeGraphics, True).Item(index)
+        For index As Integer = _objMVProject.Layers(LayerTypeEnum.LayerTypeAllTypes, True).Count - 1 To 0 Step -1
+            Dim objLayer As MVLayer = _objMVProject.Layers(LayerTypeEnum.LayerTypeAllTypes, True).Item(index)
 
             If objLayer.IsActiveAndValid Then lstSvgCode.AddRange(objLayer.GetSvgCodeForGraphics(_objMVProject))
         Next

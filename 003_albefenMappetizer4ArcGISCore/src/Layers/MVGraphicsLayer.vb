@@ -410,7 +410,7 @@ Namespace Layers
                 Dim objLabelPoint As IPoint = CType(objGeometry, IArea).LabelPoint
                 ' Moves the label point left by half the text width, measured in the main
                 ' template's normal font.
-                objLabelPoint.X = objLabelPoint.X - StringHelpers.GetTextLength(objTextElement.Text, objFont) / 2 + dblXOffset
+                objLabelPoint.X = objLabelPoint.X - StringHelpers.GetTextLength(objTextElement.Text, objFont) * _objMVProject.GetWindowToMapSizeRatio() * ReferenceScaleRatio / _objMVProject.NormalizeFactor / 2 + dblXOffset
                 Return objLabelPoint
             Else
                 Return CorrectTextPosition(GetTextAngle(objTextSymbol, objGeometry), objGeometry.Envelope)

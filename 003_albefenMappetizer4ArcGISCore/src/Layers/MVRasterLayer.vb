@@ -452,9 +452,9 @@ Namespace Layers
 
             If Not rasterLayerProperties Is Nothing Then
                 'get width
-                Dim widthZoomLevel As Integer = CType(Math.Log(Convert.ToDouble(Math.Ceiling(CType(rasterLayerProperties.Width, Decimal)))) / Math.Log(2), Integer)
+                Dim widthZoomLevel As Integer = CType(Math.Ceiling(Math.Log(Convert.ToDouble(Math.Ceiling(CType(rasterLayerProperties.Width, Decimal)))) / Math.Log(2)), Integer)
                 'get height
-                Dim heightZoomLevel As Integer = CType(Math.Log(Convert.ToDouble(Math.Ceiling(CType(rasterLayerProperties.Height, Decimal)))) / Math.Log(2), Integer)
+                Dim heightZoomLevel As Integer = CType(Math.Ceiling(Math.Log(Convert.ToDouble(Math.Ceiling(CType(rasterLayerProperties.Height, Decimal)))) / Math.Log(2)), Integer)
 
                 Return Math.Max(widthZoomLevel, heightZoomLevel)
             Else

@@ -373,6 +373,7 @@ Namespace Layers
 
                 If xmlChildNode IsNot Nothing Then
                     Dim strTileMatrix As String = xmlChildNode.InnerText
+                    Url = Url.Replace("{TileMatrixSet}", strTileMatrix)
 
                     'try to get zoomlevel
                     Try
@@ -440,6 +441,7 @@ Namespace Layers
                 For j As Integer = 0 To objWmtsLayerDesc.TileMatrixSetLinkCount - 1
                     strTileMatrix = objWmtsLayerDesc.TileMatrixSetLink(j).TileMatrixSet
                 Next
+                Url = Url.Replace("{TileMatrixSet}", strTileMatrix)
                 'try to get zoomlevel
                 Try
                     ' Same "_" rule as the file readers; an empty set name fails to parse and the
@@ -522,6 +524,7 @@ Namespace Layers
 
                 If xmlChildNode IsNot Nothing Then
                     Dim strTileMatrix As String = xmlChildNode.InnerText
+                    Url = Url.Replace("{TileMatrixSet}", strTileMatrix)
 
                     'try to get zoomlevel
                     Try
@@ -626,10 +629,10 @@ Namespace Layers
         Private Function GetUrl(ByVal strUrlTemplate As String, ByVal strTime As String) As String
             strUrlTemplate = strUrlTemplate.Replace("{Time}", strTime)
             ' Plain, case-sensitive substring replacement, so "{TileMatrix}", "{TileRow}" and
-            ' "{TileCol}" keep their braces and become the viewer's "{z}", "{y}" and "{x}". Any
-            ' other text holding these words changes too. "{Time}" is filled first, with empty
+            ' "{TileCol}" keep their braces and become the viewer's "{z}", "{y}" and "{x}";
+            ' "{TileMatrixSet}" is left for the caller to fill. "{Time}" is filled first, with empty
             ' text when no time is given.
-            strUrlTemplate = strUrlTemplate.Replace("TileMatrix", "z")
+            strUrlTemplate = strUrlTemplate.Replace("{TileMatrix}", "{z}")
             strUrlTemplate = strUrlTemplate.Replace("TileRow", "y")
             strUrlTemplate = strUrlTemplate.Replace("TileCol", "x")
 

@@ -1508,7 +1508,7 @@ Partial Public Class MVLegendEntry
         ' the loop.
         If TypeOf lstFillSymbols.Item(0) Is ILineFillSymbol Then
             For intLayerCount As Integer = 0 To lstFillSymbols.Count - 1
-                If TypeOf objMultiLayerFillSymbol.Layer(intLayerCount) Is ISimpleFillSymbol Then
+                If TypeOf lstFillSymbols.Item(intLayerCount) Is ISimpleFillSymbol Then
                     SetSymbolType(CType(lstFillSymbols.Item(intLayerCount), ISymbol))
                     ' Only the first layer with a usable outline sets the stroke.
                     ' SetLineProperties returns False for missing, colourless or zero-width

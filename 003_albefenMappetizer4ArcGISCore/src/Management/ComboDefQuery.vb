@@ -14,8 +14,8 @@ Namespace Management
     ''' </summary>
     Public Class ComboDefQuery
         Inherits DependencyObject
-        Public Shared ReadOnly NameProperty As DependencyProperty = DependencyProperty.Register("Name", GetType(String), GetType(ComboDefQuery), New UIPropertyMetadata(Nothing))
-        Public Shared ReadOnly SqlProperty As DependencyProperty = DependencyProperty.Register("Sql", GetType(String), GetType(ComboDefQuery), New UIPropertyMetadata(Nothing))
+        Public Shared ReadOnly NameProperty As DependencyProperty = DependencyProperty.Register("Name", GetType(String), GetType(ComboDefQuery), New PropertyMetadata(Nothing))
+        Public Shared ReadOnly SqlProperty As DependencyProperty = DependencyProperty.Register("Sql", GetType(String), GetType(ComboDefQuery), New PropertyMetadata(Nothing))
 
         Private _cmdItemAddDefQueryCommand As ICommand
         Private _cmdItemDeleteDefQueryCommand As ICommand

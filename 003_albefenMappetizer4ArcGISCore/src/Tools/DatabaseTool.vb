@@ -131,13 +131,14 @@ Public Class DatabaseTool
 
     ''' <summary>
     ''' Strings start empty so the Replace and IsNullOrEmpty calls during export and save never see
-    ''' Nothing. DataSourceNamePrefix is not initialised here.
+    ''' Nothing.
     ''' </summary>
     Public Sub New()
         MyBase.New()
         Me.UserName = String.Empty
         Me.Password = String.Empty
         Me.DataSourceName = String.Empty
+        Me.DataSourceNamePrefix = String.Empty
         Me.Options = String.Empty
         Me.SQLiteSource = String.Empty
         Me.BrowserUrl = String.Empty
@@ -323,7 +324,7 @@ Public Class DatabaseTool
         ' reach the file when the export path has none yet.
         If IO.File.Exists(strFile) Then Exit Sub
 
-        Using objTextStream = New System.IO.StreamWriter(strFile, False, IOHelpers.GetEncoding(EncodingEnum.EncodingUTf8))
+        Using objTextStream = New System.IO.StreamWriter(strFile, False, IOHelpers.GetEncoding(EncodingEnum.EncodingUTF8WithoutBOM))
             Try
                 'now write the file first top
                 objTextStream.WriteLine("<?php")
@@ -372,7 +373,7 @@ Public Class DatabaseTool
                 objTextStream.WriteLine(String.Concat("$txt_AttributesOf = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/AttributesOf"), """;"))
                 objTextStream.WriteLine(String.Concat("$txt_TableHelp = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/TableHelp"), """;"))
                 objTextStream.WriteLine(String.Concat("$txt_SortDescending = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/SortDescending"), """;"))
-                objTextStream.WriteLine(String.Concat("$txt_SortAscending = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/SortDescending"), """;"))
+                objTextStream.WriteLine(String.Concat("$txt_SortAscending = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/SortAscending"), """;"))
                 objTextStream.WriteLine(String.Concat("$txt_Records = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/Records"), """;"))
                 objTextStream.WriteLine(String.Concat("$txt_No = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/No"), """;"))
                 objTextStream.WriteLine("?>")

@@ -40,7 +40,8 @@ Namespace Attributes
         ''' </summary>
         Friend Sub Save(ByVal layer As MVFeatureLayer, ByVal spatialFilter As ISpatialFilter, ByVal closeTable As Boolean)
             _objLayer = layer
-            _lstFields = New List(Of MVFieldInfo)(layer.Fields)
+            ' Kept only for zoom to object, the columns are the zoom fields ("f0" on), as ZoomToTool reads them.
+            _lstFields = If(layer.NeedXmlTable(True) Or Not layer.DoZoomToObject, New List(Of MVFieldInfo)(layer.Fields), layer.ZoomtoFieldIndex.ConvertAll(Function(id) layer.GetField(id)))
             _objSubtypes = TryCast(CType(layer.Layer, IFeatureLayer).FeatureClass, ISubtypes)
             _intCount = -1
             SaveLayerDescription(layer)
@@ -217,6 +218,8 @@ Namespace Attributes
         ''' format string. All numbers are written with a point.
         ''' </summary>
         Private Function GetValue(ByVal feature As IFeature, ByVal field As MVFieldInfo) As String
+            ' A combination field (parcel number "%4%/%5%") joins the values of the fields it names.
+            If Not String.IsNullOrEmpty(field.CombinationValueString) Then Return Text.RegularExpressions.Regex.Replace(field.CombinationValueString, "%(\d+)%", Function(m) Convert.ToString(feature.Value(CInt(m.Groups(1).Value)), CultureInfo.InvariantCulture))
             Dim objValue As Object = feature.Value(field.ID)
             If objValue Is Nothing OrElse IsDBNull(objValue) Then Return String.Empty
             If field.IsDomain Then objValue = AOHelpers.GetDomainValue(feature.Fields.Field(field.ID), objValue)
