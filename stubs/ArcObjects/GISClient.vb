@@ -125,6 +125,34 @@ Namespace ESRI.ArcGIS.GISClient
         End Property
     End Class
 
+    Public Class WMTSTileMatrix
+        Implements IWMTSTileMatrix
+        Public Property Identifier As String Implements IWMTSTileMatrix.Identifier
+        Public Property ScaleDenominator As Double Implements IWMTSTileMatrix.ScaleDenominator
+    End Class
+
+    Public Class WMTSTileMatrixSet
+        Implements IWMTSTileMatrixSet, IWMTSTileMatrixSetLink
+        Public Property Identifier As String Implements IWMTSTileMatrixSet.Identifier
+        Public ReadOnly Property TileMatrices As New List(Of IWMTSTileMatrix)
+        Public ReadOnly Property TileMatrixCount As Integer Implements IWMTSTileMatrixSet.TileMatrixCount
+            Get
+                Return TileMatrices.Count
+            End Get
+        End Property
+        Public ReadOnly Property TileMatrix(index As Integer) As IWMTSTileMatrix Implements IWMTSTileMatrixSet.TileMatrix
+            Get
+                Return TileMatrices(index)
+            End Get
+        End Property
+        ''' <summary>As a layer's link to this set.</summary>
+        Public ReadOnly Property TileMatrixSet As String Implements IWMTSTileMatrixSetLink.TileMatrixSet
+            Get
+                Return Identifier
+            End Get
+        End Property
+    End Class
+
     ''' <summary>A WMTS service: its operation URLs (empty where it has none) and tile matrix sets.</summary>
     Public Class WMTSServiceDescription
         Implements IWMTSServiceDescription

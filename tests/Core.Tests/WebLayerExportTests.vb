@@ -41,6 +41,16 @@ Public Class WebLayerExportTests
             Dim wmts As New WMTSServiceDescription
             wmts.OperationUrls("GetCapabilities") = "http://127.0.0.1:" & port & "/wmts"
             standIn.Map.AddLayer(New WMTSLayerClass With {.Name = "Relief", .WMTSServiceDescription = wmts, .WMTSLayerDescription = New WMTSLayerDescription With {.Identifier = "relief"}})
+            ' One with a GetTile operation, whose URL is built from the descriptions.
+            Dim grid As New WMTSTileMatrixSet With {.Identifier = "EPSG:3857"}
+            grid.TileMatrices.AddRange({New WMTSTileMatrix With {.Identifier = "EPSG:3857:0", .ScaleDenominator = 559082264}, New WMTSTileMatrix With {.Identifier = "EPSG:3857:1", .ScaleDenominator = 279541132}})
+            Dim kvp As New WMTSServiceDescription
+            kvp.OperationUrls("GetTile") = "http://tiles.test/wmts"
+            kvp.TileMatrixSets.Add(grid)
+            Dim streets As New WMTSLayerDescription With {.Identifier = "streets", .WGS84BoundingBox = New EnvelopeClass With {.XMin = 0, .YMin = 0, .XMax = 5000, .YMax = 4000}}
+            streets.ImageFormats.AddRange({"image/jpeg", "image/png"})
+            streets.TileMatrixSetLinks.Add(grid)
+            standIn.Map.AddLayer(New WMTSLayerClass With {.Name = "Streets", .WMTSServiceDescription = kvp, .WMTSLayerDescription = streets})
             Dim wms As New WMSLayerDescription With {.Name = "roads", .WMSVersion = "1.1.1"}
             wms.SRSList.AddRange({"EPSG:4326", "EPSG:3857"})
             wms.ImageFormats.AddRange({"image/jpeg", "image/png"})
@@ -50,6 +60,7 @@ Public Class WebLayerExportTests
                                             End Sub)("embfiles/variables.js")
             Assert.Contains("Data:""http://maps.test/wms?VERSION=1.1.1&REQUEST=GetMap&LAYERS=roads&STYLES=&SRS=EPSG:3857&FORMAT=image/png&TRANSPARENT=TRUE""", variables)
             Assert.Contains("Data:""http://tiles.test/relief/grid_18/{z}/{y}/{x}.png"",MaxZoom:18", variables)
+            Assert.Contains("LAYER=streets\u0026FORMAT=image/png\u0026TILEMATRIXSET=EPSG:3857\u0026TILEMATRIX=EPSG:3857:{z}\u0026TILEROW={y}\u0026TILECOL={x}"",MaxZoom:1,xMin:0,yMin:0,xMax:5000,yMax:4000,ScaleDenominators:[559082264,279541132]", variables)
         End Using
     End Sub
 
