@@ -433,6 +433,29 @@ Namespace ESRI.ArcGIS.Display
         Public Property XOffset As Double Implements IMarkerSymbol.XOffset
         Public Property YOffset As Double Implements IMarkerSymbol.YOffset
     End Class
+
+    ''' <summary>The layers of a multi-layer symbol, each visible until LayerVisible turns it off.</summary>
+    Public MustInherit Class MultiLayerSymbolBase(Of T)
+        Inherits SymbolBase
+        Implements ILayerVisible
+
+        Protected _layers As New List(Of T)
+        Private _visible As New List(Of Boolean)
+
+        Protected Sub AddToLayers(layer As T)
+            _layers.Add(layer)
+            _visible.Add(True)
+        End Sub
+
+        Public Property LayerVisible(index As Integer) As Boolean Implements ILayerVisible.LayerVisible
+            Get
+                Return _visible(index)
+            End Get
+            Set(value As Boolean)
+                _visible(index) = value
+            End Set
+        End Property
+    End Class
 #End Region
 
 #Region "Colours and colour ramps"
@@ -585,11 +608,8 @@ Namespace ESRI.ArcGIS.Display
 
     ''' <summary>Width is the widest layer; Color is layer 0's. Setting either sets every layer.</summary>
     Public Class MultiLayerLineSymbolClass
-        Inherits SymbolBase
-        Implements MultiLayerLineSymbol, ILayerVisible
-
-        Private _layers As New List(Of ILineSymbol)
-        Private _visible As New List(Of Boolean)
+        Inherits MultiLayerSymbolBase(Of ILineSymbol)
+        Implements MultiLayerLineSymbol
 
         Public ReadOnly Property LayerCount As Integer Implements IMultiLayerLineSymbol.LayerCount
             Get
@@ -604,18 +624,8 @@ Namespace ESRI.ArcGIS.Display
         End Property
 
         Public Sub AddLayer(layer As ILineSymbol) Implements IMultiLayerLineSymbol.AddLayer
-            _layers.Add(layer)
-            _visible.Add(True)
+            AddToLayers(layer)
         End Sub
-
-        Public Property LayerVisible(index As Integer) As Boolean Implements ILayerVisible.LayerVisible
-            Get
-                Return _visible(index)
-            End Get
-            Set(value As Boolean)
-                _visible(index) = value
-            End Set
-        End Property
 
         Public Property Width As Double Implements ILineSymbol.Width
             Get
@@ -770,11 +780,8 @@ Namespace ESRI.ArcGIS.Display
 
     ''' <summary>Color and Outline are layer 0's. Setting either sets every layer.</summary>
     Public Class MultiLayerFillSymbolClass
-        Inherits SymbolBase
-        Implements IMultiLayerFillSymbol, ILayerVisible
-
-        Private _layers As New List(Of IFillSymbol)
-        Private _visible As New List(Of Boolean)
+        Inherits MultiLayerSymbolBase(Of IFillSymbol)
+        Implements IMultiLayerFillSymbol
 
         Public ReadOnly Property LayerCount As Integer Implements IMultiLayerFillSymbol.LayerCount
             Get
@@ -789,18 +796,8 @@ Namespace ESRI.ArcGIS.Display
         End Property
 
         Public Sub AddLayer(layer As IFillSymbol) Implements IMultiLayerFillSymbol.AddLayer
-            _layers.Add(layer)
-            _visible.Add(True)
+            AddToLayers(layer)
         End Sub
-
-        Public Property LayerVisible(index As Integer) As Boolean Implements ILayerVisible.LayerVisible
-            Get
-                Return _visible(index)
-            End Get
-            Set(value As Boolean)
-                _visible(index) = value
-            End Set
-        End Property
 
         Public Property Color As IColor Implements IFillSymbol.Color
             Get
@@ -860,15 +857,12 @@ Namespace ESRI.ArcGIS.Display
 
     ''' <summary>Size is the largest layer's; Color is layer 0's. Setting either sets every layer.</summary>
     Public Class MultiLayerMarkerSymbolClass
-        Inherits SymbolBase
-        Implements IMultiLayerMarkerSymbol, ILayerVisible
+        Inherits MultiLayerSymbolBase(Of IMarkerSymbol)
+        Implements IMultiLayerMarkerSymbol
 
         Public Property Angle As Double Implements IMarkerSymbol.Angle
         Public Property XOffset As Double Implements IMarkerSymbol.XOffset
         Public Property YOffset As Double Implements IMarkerSymbol.YOffset
-
-        Private _layers As New List(Of IMarkerSymbol)
-        Private _visible As New List(Of Boolean)
 
         Public ReadOnly Property LayerCount As Integer Implements IMultiLayerMarkerSymbol.LayerCount
             Get
@@ -883,18 +877,8 @@ Namespace ESRI.ArcGIS.Display
         End Property
 
         Public Sub AddLayer(layer As IMarkerSymbol) Implements IMultiLayerMarkerSymbol.AddLayer
-            _layers.Add(layer)
-            _visible.Add(True)
+            AddToLayers(layer)
         End Sub
-
-        Public Property LayerVisible(index As Integer) As Boolean Implements ILayerVisible.LayerVisible
-            Get
-                Return _visible(index)
-            End Get
-            Set(value As Boolean)
-                _visible(index) = value
-            End Set
-        End Property
 
         Public Property Size As Double Implements IMarkerSymbol.Size
             Get
