@@ -107,9 +107,8 @@ Namespace Helpers
 
         ''' <summary>The text drawn in black on a white bitmap just large enough for it.</summary>
         Public Shared Function StringToBitmap(text As String) As Bitmap
-            Using font As New Font("Arial", 8), measure As Graphics = Graphics.FromImage(New Bitmap(1, 1))
-                Dim size As SizeF = measure.MeasureString(text, font)
-                Dim bmp As New Bitmap(Math.Max(1, CInt(Math.Ceiling(size.Width))), Math.Max(1, CInt(Math.Ceiling(size.Height))))
+            Using font As New Font("Arial", 8)
+                Dim bmp As New Bitmap(Math.Max(1, StringHelpers.GetTextLength(text, font)), Math.Max(1, StringHelpers.GetTextHeight(text, font)))
                 Using g As Graphics = Graphics.FromImage(bmp)
                     g.Clear(Color.White)
                     g.DrawString(text, font, Brushes.Black, 0, 0)
