@@ -297,7 +297,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Public Property SetSelectedTabObjectInformation As Boolean
             Get
-                ' Selected only for active text feature layers, when no tab is set yet or the tab
+                ' Selected only for active feature layers, when no tab is set yet or the tab
                 ' is exactly "Layer_Info".
                 If _objLayer.IsActive Then
                     If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
@@ -315,7 +315,7 @@ Namespace albefen.Mappetizer4ArcGIS
 
         Public Property SetSelectedTabLayerDisplay As Boolean
             Get
-                ' Active layers other than text feature layers default to this tab. Any active
+                ' Active layers other than feature layers default to this tab. Any active
                 ' layer selects it when the tab is exactly "Layer_Display".
                 If _objLayer.IsActive Then
                     If _objLayer.LayerType <> LayerTypeEnum.LayerTypeFeature Then
@@ -1066,7 +1066,7 @@ Namespace albefen.Mappetizer4ArcGIS
                     lst.Add(My.Resources.Strings.LayerPageView_SharedTypeLegend)
                 End If
                 If CanUseInCombobox() Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeCombobox)
-                ' Auto combobox is offered only for text feature layers that do not come from an
+                ' Auto combobox is offered only for feature layers that do not come from an
                 ' XY event source.
                 If Not _objLayer Is Nothing AndAlso _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature AndAlso Not DirectCast(_objLayer, MVFeatureLayer).IsXYEventSource Then lst.Add(My.Resources.Strings.LayerPageView_SharedTypeComboboxAuto)
                 ' The slider is offered only when ShowSliderTool is set and the layer allows it.
@@ -1654,7 +1654,7 @@ Namespace albefen.Mappetizer4ArcGIS
                         lst.Insert(0, New MVFieldInfo With {.Name = "FID", .ID = fl.OidFieldIndex})
                     End If
                 Else
-                    ' Layers that are not text feature layers get a single "FID" entry with ID -1.
+                    ' Layers that are not feature layers get a single "FID" entry with ID -1.
                     lst.Add(New MVFieldInfo With {.Name = "FID", .ID = -1})
                 End If
                 Return lst
@@ -2381,7 +2381,7 @@ Namespace albefen.Mappetizer4ArcGIS
             If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                 lst = DirectCast(_objLayer, MVFeatureLayer).GetClassFields
             End If
-            ' "---" with ID -1 is put first in the auto-combobox field list, for text feature
+            ' "---" with ID -1 is put first in the auto-combobox field list, for feature
             ' layers and all others.
             lst.Insert(0, New MVFieldInfo With {.Name = "---", .ID = -1})
             Return lst
@@ -2390,7 +2390,7 @@ Namespace albefen.Mappetizer4ArcGIS
         Private Function CreateFieldList() As List(Of MVFieldInfo)
             Dim lst As New List(Of MVFieldInfo)
             ' Inactive layers get an empty list, without the "---" entry. Active layers always get
-            ' "---" (ID -1) first, followed by the fields of text feature layers only.
+            ' "---" (ID -1) first, followed by the fields of feature layers only.
             If _objLayer.IsActive Then
                 If _objLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                     lst.AddRange(DirectCast(_objLayer, MVFeatureLayer).Fields)

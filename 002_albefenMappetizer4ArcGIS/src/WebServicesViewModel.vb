@@ -1,6 +1,5 @@
 Imports albefen.Mappetizer4ArcGIS.Core
 Imports albefen.Mappetizer4ArcGIS.Core.Tools
-Imports albefen.Mappetizer4ArcGIS.Core.Helpers
 Imports System.ComponentModel
 
 Namespace albefen.Mappetizer4ArcGIS

@@ -1037,7 +1037,7 @@ Public Class WizardViewModel
 
 
     Private Sub ExecuteExport(ByVal param As Object)
-        ' The configured Dojo source folder is applied only when the template uses a source path.
+        ' The configured Dojo source folder is applied whenever Dojo is copied or referenced locally, not from the CDN.
         If Project.DojoTemplate.DojoUsage <> DojoTypeEnum.CDNServer Then
             Project.DojoTemplate.SetDojoSourcePathDirectory(My.Settings.DojoSourcePath)
         End If

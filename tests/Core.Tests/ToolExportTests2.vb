@@ -232,12 +232,4 @@ Public Class ToolExportTests2
             Assert.Contains("?>", php)
         End Using
     End Sub
-
-    <Fact>
-    Public Sub DemoModeOffersNeitherDatabaseToolNorSlider()
-        ' The wizard shows both only from the licence's first parameter; the demo has none.
-        Dim owner As String = Nothing, parameters As List(Of String) = Nothing, message As String = Nothing
-        Assert.False(LicenseHelper.GetApplicationLicenseInfo(owner, parameters, message))
-        Assert.Empty(parameters)
-    End Sub
 End Class

@@ -8,6 +8,7 @@ Imports albefen.Mappetizer4ArcGIS.Core.Layers
 Imports albefen.Mappetizer4ArcGIS.Core.Legend
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers.Constants
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers.IOHelpers
+Imports albefen.Mappetizer4ArcGIS.Core.Helpers.Utils
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers.AOHelpers
 
 Namespace Management

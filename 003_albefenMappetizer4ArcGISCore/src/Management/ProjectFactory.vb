@@ -1,7 +1,10 @@
 Imports System.Xml.Linq
+Imports albefen.Mappetizer4ArcGIS.Core.Charts
 Imports albefen.Mappetizer4ArcGIS.Core.Coretools
+Imports albefen.Mappetizer4ArcGIS.Core.Extentions
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
 Imports albefen.Mappetizer4ArcGIS.Core.Layers
+Imports PPH = albefen.Mappetizer4ArcGIS.Core.Layers.MVPointPopupHintSettings
 Imports System.IO
 Imports albefen.Mappetizer4ArcGIS.Core.Tools
 Imports ESRI.ArcGIS.Carto

@@ -8,6 +8,7 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers.IOHelpers
 Imports albefen.Mappetizer4ArcGIS.Core.Coretools
+Imports albefen.Mappetizer4ArcGIS.Core.DocumentElements
 Imports albefen.Mappetizer4ArcGIS.Core.Management
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers.ConvertHelpers
 

@@ -3,7 +3,6 @@ Imports System.Runtime.Serialization
 Imports System.Xml
 Imports albefen.Mappetizer4ArcGIS.Core.Layers
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
-Imports albefen.Mappetizer4ArcGIS.Core.Helpers.StringHelpers
 Imports albefen.Mappetizer4ArcGIS.Core.Management
 Imports System.Globalization
 Imports System.Drawing

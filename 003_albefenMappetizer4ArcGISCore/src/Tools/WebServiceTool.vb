@@ -1,5 +1,5 @@
 Imports albefen.Mappetizer4ArcGIS.Core.Helpers
-Imports albefen.Mappetizer4ArcGIS.Core.Helpers.StringHelpers
+Imports albefen.Mappetizer4ArcGIS.Core.Util
 Imports albefen.Mappetizer4ArcGIS.Core.Layers
 Imports System.IO
 Imports System.Xml
