@@ -9,6 +9,7 @@ Public Class ExportFactoryTests
             Dim project = New ProjectFactory().CreateProject(standIn.Application(), messages)
             project.ExportPath = Path.Combine(standIn.Folder, "web")
             project.GetLayerByName("parks").DoLayerInOverview = True
+            project.MainTemplate.UseHtaccess = True
 
             Assert.True(New ExportFactory().ExportArcMapFrame(project))
 
@@ -29,6 +30,7 @@ Public Class ExportFactoryTests
             Assert.Contains("<rect", read("embfiles/legendth1.svg"))
             Assert.Contains("{ fill:rgb(0,255,0);", read("embfiles/legendth1.svg"))
             Assert.True(File.Exists(Path.Combine(project.ExportPath, "embfiles/style.css")))
+            Assert.Contains("AddType image/svg+xml .svg", read(".htaccess"))
         End Using
     End Sub
 End Class
