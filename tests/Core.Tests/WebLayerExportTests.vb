@@ -95,6 +95,11 @@ Public Class WebLayerExportTests
             Next
             Assert.Contains("return ""key-123"";", read("embfiles/bingmapkey.js"))
             Assert.Contains("bingmapkey.js", read("index.html"))
+            ' Basemaps also take a geographic WGS84 map (the wizard's CanHaveBasemaps).
+            Dim project = New ProjectFactory().CreateProject(standIn.Application(), "")
+            Assert.False(AOHelpers.IsCoordinateSystem(project, CoordinateSytemEnum.WGS84))
+            standIn.Map.SpatialReference = New SpatialReferenceClass("GCS_WGS_1984", 4326)
+            Assert.True(AOHelpers.IsCoordinateSystem(project, CoordinateSytemEnum.WGS84))
         End Using
     End Sub
 End Class

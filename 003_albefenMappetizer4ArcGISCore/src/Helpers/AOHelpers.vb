@@ -734,6 +734,10 @@ Public NotInheritable Class AOHelpers
                     Case CoordinateSytemEnum.CH1903_LV03
                         mProjectionName = "LV03"
                         mLayerProjectionName = "LV03"
+
+                    Case CoordinateSytemEnum.WGS84
+                        mProjectionName = "GCS_WGS_1984"
+                        mLayerProjectionName = "GCS_WGS_1984"
                 End Select
                 If mProjectionName <> String.Empty And mLayerProjectionName <> String.Empty Then
                     ' The spatial reference name is matched by substring. For example
