@@ -52,7 +52,8 @@ Module Program
     Private Function ReadLayer(fileName As String, rgb As Integer) As ILayer
         Dim name As String = Path.GetFileNameWithoutExtension(fileName)
         Dim isPoint As Boolean = Shapefile.GetShapeType(fileName) = ShapeType.Point
-        Dim featureClass As New FeatureClass(name, If(isPoint, esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPolygon))
+        Dim isLine As Boolean = Shapefile.GetShapeType(fileName) = ShapeType.PolyLine
+        Dim featureClass As New FeatureClass(name, If(isPoint, esriGeometryType.esriGeometryPoint, If(isLine, esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryPolygon)))
         Using reader = Shapefile.OpenRead(fileName)
             For Each column In reader.Fields
                 featureClass.AddField(New Field With {.Name = column.Name, .Length = column.Length, .Type =
@@ -70,13 +71,25 @@ Module Program
             End While
         End Using
         Dim colour As New RgbColorClass With {.RGB = rgb}
-        Dim symbol As ISymbol = If(isPoint, CType(New SimpleMarkerSymbolClass With {.Color = colour, .Size = 8}, ISymbol), New SimpleFillSymbolClass With {.Color = colour})
+        Dim symbol As ISymbol = If(isPoint, CType(New SimpleMarkerSymbolClass With {.Color = colour, .Size = 8}, ISymbol),
+            If(isLine, CType(New SimpleLineSymbolClass With {.Color = colour, .Width = 2}, ISymbol), New SimpleFillSymbolClass With {.Color = colour}))
         Return New FeatureLayer With {.Name = name, .FeatureClass = featureClass, .Renderer = New SimpleRendererClass With {.Symbol = symbol}}
     End Function
 
-    ''' <summary>A point, or a polygon holding every ring of the (multi)polygon.</summary>
+    ''' <summary>A point, a polyline holding every path of the (multi)line, or a polygon holding every ring of the (multi)polygon.</summary>
     Private Function ToShape(geometry As NTS.Geometry) As IGeometry
         If TypeOf geometry Is NTS.Point Then Return New PointClass(geometry.Coordinate.X, geometry.Coordinate.Y)
+        If TypeOf geometry Is NTS.ILineal Then
+            Dim polyline As New PolylineClass
+            For i = 0 To geometry.NumGeometries - 1
+                Dim shapePath As New PathClass
+                For Each c In geometry.GetGeometryN(i).Coordinates
+                    shapePath.AddPoint(New PointClass(c.X, c.Y))
+                Next
+                polyline.AddGeometry(shapePath)
+            Next
+            Return polyline
+        End If
         Dim polygon As New PolygonClass
         For i = 0 To geometry.NumGeometries - 1
             Dim part = DirectCast(geometry.GetGeometryN(i), NTS.Polygon)
