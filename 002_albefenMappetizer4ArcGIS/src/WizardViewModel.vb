@@ -581,6 +581,9 @@ Public Class WizardViewModel
                 AddHandler value.CurrentTabChanged, AddressOf OnPrepareHelpPage
             End If
             _objCurrentPage = value
+            ' A page that is shown is enabled: a page cached while disabled (by a layer
+            ' deselection or OnShowLayerPage) would otherwise come back greyed.
+            value.IsEnabled = True
             OnPropertyChanged("CurrentPage")
             ' Each page change clears the validation state that export and save check.
             ValidationTextRule.Clear()
