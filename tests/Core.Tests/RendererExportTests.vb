@@ -79,16 +79,22 @@ Public Class RendererExportTests
                 chart.AddSymbol(New SimpleFillSymbolClass With {.Color = Rgb(&HFF00)}) : cr.AddField("B")
                 AddLayer(standIn, chart.NameString, cr, Squares)
             Next
+            AddLayer(standIn, "PsPoly", New ProportionalSymbolRendererClass With {.Field = "A", .MinSymbol = New SimpleMarkerSymbolClass With {.Color = Rgb(&HFF00FF)}, .BackgroundSymbol = New SimpleFillSymbolClass With {.Color = Rgb(&HFF)}, .ValueUnit = ESRI.ArcGIS.esriSystem.esriUnits.esriMeters, .ValueRepresentation = esriValueRepresentations.esriValueRepRadius}, Squares)
+            Dim cbm As New ClassBreaksRendererClass With {.Field = "A", .BreakCount = 2, .BackgroundSymbol = New SimpleFillSymbolClass With {.Color = Rgb(&HFF)}}
+            cbm.Break(0) = 10 : cbm.Symbol(0) = New SimpleMarkerSymbolClass With {.Color = Rgb(&HFF00FF), .Size = 4}
+            cbm.Break(1) = 20 : cbm.Symbol(1) = New SimpleMarkerSymbolClass With {.Color = Rgb(&HFF00FF), .Size = 8}
+            AddLayer(standIn, "CbPoly", cbm, Squares)
 
             Dim read = Export(standIn)
             Dim svg = read("embfiles/map.svg")
-            ' Unique values th2 and class breaks th3: one class per value or break.
+            ' Unique values th2 and class breaks th3: one class per value or break. Polygons th8, th9: one marker each, sized by value.
             For Each expected In {".th2leg0MAP { fill:rgb(255,0,0) }", ".th2leg1MAP { fill:rgb(0,255,0) }", "id=""th2rec2"" class=""th2leg1MAP""",
                                   ".th3leg2MAP { fill:rgb(255,255,0)", "id=""th3rec1"" class=""th3leg1MAP""", "id=""th3rec2"" class=""th3leg2MAP""",
                                   "id=""th4rec2"" class=""th4leg1MAP""", ".th4leg1MAP { fill:rgb(255,0,255) }",
                                   "id=""th5txt0""", "d=""M 0 0 L 80 0 A 80 80 0 1 0 -40 69.282 Z"" onmouseover=""parent.mv_mapTipShow(evt,'A: 10');""",
                                   "<rect class=""th6leg0-1MAP"" x=""120"" y=""0"" width=""120"" height=""26.667""",
-                                  "<rect class=""th7leg0-0MAP"" x=""0"" y=""26.667"" width=""120"" height=""106.667"""}
+                                  "<rect class=""th7leg0-0MAP"" x=""0"" y=""26.667"" width=""120"" height=""106.667""",
+                                  "r=""10"" id=""th8rec1ch""", "r=""20"" id=""th8rec2ch""", "r=""40"" id=""th9rec1ch""", "r=""80"" id=""th9rec2ch"""}
                 Assert.Contains(expected, svg)
             Next
             Assert.Contains(">Uv 2</text>", read("embfiles/legendth2.svg"))

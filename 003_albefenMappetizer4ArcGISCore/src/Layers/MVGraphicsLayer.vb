@@ -285,7 +285,7 @@ Namespace Layers
                     End If
                     Return svgGraphics
 
-                Case LayerTypeEnum.LayerTypeElementChart
+                Case LayerTypeEnum.LayerTypeElementChart, LayerTypeEnum.LayerTypePolygonPoint
 
                     ' Chart types use _objRelationLayer without a null check, so these layers need
                     ' a feature relation layer.
