@@ -61,8 +61,14 @@ Public Class ToolExportTests2
             Assert.Contains("mv_cluster(evt)", svg)
             Assert.DoesNotContain("<circle", svg)
             Assert.Contains("<r id=""rec2"" e=""6666.667,6666.667,5000,5000"">", Read(web, "embfiles/th0.xml"))
-            Assert.Contains("new MV.Layer(""th0"",{Layertype:""ClusterLayer""})", Read(web, "embfiles/variables.js"))
+            Assert.Contains("new MV.Layer(""th0"",{Layertype:""ClusterLayer"",Clusters:[{Min:2,Max:10,Width:30,Height:30,R:15,Color:"""",Source:""clustersym/cyan_30cl.png"",Style:"""",ClickEvent:""zoom"",Type:""image""}]})", Read(web, "embfiles/variables.js"))
             Assert.True(File.Exists(Path.Combine(web, "clustersym/cyan_30cl.png")))
+            Directory.Delete(web, True)
+            web = Export(standIn, Sub(p)
+                                      Towns(p).PointClusterSettings.IsActivated = True
+                                      Towns(p).PointClusterSettings.ClusterType = ClusterTypeEnum.CluterTypeCircle
+                                  End Sub)
+            Assert.Contains("Clusters:[{Min:2,Max:10,Width:30,Height:30,R:15,Color:""cyan"",Source:"""",Style:""fill-opacity:0.8;filter:url(#clusterFilter);stroke:black;stroke-width:2"",ClickEvent:""zoom"",Type:""circle""}]", Read(web, "embfiles/variables.js"))
         End Using
     End Sub
 

@@ -891,6 +891,9 @@ Namespace Layers
       ElseIf DoTile = False Then
         If PointClusterSettings.IsActivated Then
           sbLayerSettings.Append(",Layertype:""ClusterLayer""")
+          ' The count classes of DefineClusterSettings: an image class names its symbol (Source),
+          ' a circle class its Color and Style.
+          sbLayerSettings.Append(",Clusters:[" & String.Join(",", PointClusterSettings.PointClusters.Select(Function(c) String.Format("{{Min:{0},Max:{1},Width:{2},Height:{3},R:{4},Color:""{5}"",Source:""{6}"",Style:""{7}"",ClickEvent:""{8}"",Type:""{9}""}}", c.Min, c.Max, c.Width, c.Height, c.R, c.Color, c.Source, c.Style, c.ClickEvent, c.Type))) & "]")
         ElseIf LayerType <> LayerTypeEnum.LayerTypeFeature Then
           sbLayerSettings.Append(",Layertype:""" & StringHelpers.GetLayerTypeAsText(LayerType) & """")
         End If
