@@ -46,8 +46,13 @@ Public Class ToolExportTests2
     <Fact>
     Public Sub IdentifyAsChartWritesTheChartHandlerAndCopiesChartPage()
         Using standIn As New StandInMap()
-            Dim web = Export(standIn, Sub(p) Towns(p).IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyAsChart)
-            Assert.Contains("mv_identify(evt,'chart')", Read(web, "embfiles/map.svg"))
+            Dim web = Export(standIn, Sub(p)
+                                          With Towns(p).IdentifySettings
+                                              .IdentifyType = IdentifyTypeEnum.IdentifyAsChart : .ChartType = DatagraphTypeEnum.PieGraph
+                                              .ChartValueFieldIDs.Add(Towns(p).GetField("NAME").ID) : .LeftAxisLabel = "Count" : .BottomAxisLabel = "Town"
+                                          End With
+                                      End Sub)
+            Assert.Contains("mv_identify(evt,'chart','Pie','f1','Count','Town')", Read(web, "embfiles/map.svg"))
             Assert.True(File.Exists(Path.Combine(web, "embfiles/chart.html")))
             Assert.True(File.Exists(Path.Combine(web, "embfiles/tools.js")))
         End Using

@@ -1397,7 +1397,7 @@ Friend Class MVRecord
     Private Function IsAngleHorizontal() As Boolean
         Return Me.RotationAngle = 0 Or Me.RotationAngle = 360 Or Me.RotationAngle = -360
     End Function
-    Private Shared Function JsStringContent(ByVal value As String) As String
+    Friend Shared Function JsStringContent(ByVal value As String) As String
         If value Is Nothing Then Return String.Empty
         Dim sb As New StringBuilder(value.Length)
         For Each c As Char In value

@@ -1676,7 +1676,11 @@ Namespace Layers
         If IdentifySettings.IdentifyType = IdentifyTypeEnum.IdentifyAsTable Then
           strAppendChartXML = "parent.mv_identify(evt,'list');"
         Else
-          strAppendChartXML = "parent.mv_identify(evt,'chart');"
+          ' For chart.html: the chart type, the value fields as columns of the layer's table (f1,f3)
+          ' and the left and bottom axis labels.
+          With IdentifySettings
+            strAppendChartXML = String.Format("parent.mv_identify(evt,'chart','{0}','{1}','{2}','{3}');", .ChartTypeAsText, String.Join(",", .ChartValueFieldIDs.Select(Function(id) XMLExport.GetXmlFieldNumber(Fields(), id))), MVRecord.JsStringContent(.LeftAxisLabel), MVRecord.JsStringContent(.BottomAxisLabel))
+          End With
         End If
         objGEle.Add(New XAttribute("onmouseup", strAppendChartXML))
       End If
