@@ -115,6 +115,7 @@ Public Class ToolExportTests
     Public Sub ParcelSearchOfAProjectFileListsTheDistinctParcelValues()
         Using standIn As New StandInMap()
             AddPoints(standIn, "Parcels", {"GMK", "ZAEHLER", "NENNER"}, {1500, 1500, "Au", "7", "1"}, {2500, 2500, "Au", "8", "2"}, {3500, 3500, "Berg", "7", "1"})
+            AddPoints(standIn, "Streets", {"TOWN", "NAME"}, {1500, 1500, "Au", "Bahnweg"})
             Dim id As String = Nothing
             Dim web = Export(standIn, Sub(p)
                                           Dim layer = CType(p.GetLayerByName("parcels"), MVFeatureLayer)
@@ -125,6 +126,8 @@ Public Class ToolExportTests
                                               New XElement("ParcelNumeratorFieldIndex", layer.GetField("ZAEHLER").ID),
                                               New XElement("ParcelDemoniatorFieldIndex", layer.GetField("NENNER").ID)))
                                           Assert.True(p.ParcelSearch.IsActivated)
+                                          Dim streets = CType(p.GetLayerByName("streets"), MVFeatureLayer)
+                                          streets.ZoomtoFieldIndex.AddRange({streets.GetField("TOWN").ID, streets.GetField("NAME").ID})
                                       End Sub)
             Dim values = Read(web, "embfiles/" & id & "Parcel_json.js")
             Assert.Contains("{""name"":""Au""},{""name"":""Berg""}]}", values)
@@ -132,6 +135,9 @@ Public Class ToolExportTests
             Assert.Contains("new MV.SelectDependent({id:""" & id & """,FieldArray:[""f2"",""f5""],", Read(web, "embfiles/variables.js"))
             Assert.Contains("<f2>Au</f2><f3>8</f3><f4>2</f4><f5>8/2</f5>", Read(web, "embfiles/" & id & ".xml"))
             Assert.Contains("Parcel number:<br/><select", Read(web, "index.html"))
+            ' Beside it, the zoom-to of Streets takes index 1 and joins the parcel list.
+            Assert.Contains("mv_selectDependent(this,1); }"" id=""MVselectDependent1_1""", Read(web, "index.html"))
+            Assert.Matches("depArray.push\(\s+new MV.SelectDependent\(.*Index:""1""", Read(web, "embfiles/variables.js"))
         End Using
     End Sub
 

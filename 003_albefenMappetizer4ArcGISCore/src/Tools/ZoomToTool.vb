@@ -176,10 +176,10 @@ Friend Class ZoomToTool
             intQuery += 1
         Next
 
-        ' Dependent panes are numbered from 0 in their own sequence. That number is the index
-        ' mv_selectDependent receives and the Index GetJSSettings writes for the same layer. Both
-        ' walk the list in order and skip the same layers.
-        intQuery = 0
+        ' Dependent panes are numbered in their own sequence, from 1 when parcel search holds 0.
+        ' That number is the index mv_selectDependent receives and the Index GetJSSettings writes
+        ' for the same layer. Both walk the list in order and skip the same layers.
+        intQuery = If(exportProject.ParcelSearch.IsActivated, 1, 0)
         For Each objMVFeatureLayer As MVFeatureLayer In lstAdvanced
             SaveAdvanced(objWrite, exportProject, objMVFeatureLayer, intQuery)
             intQuery += 1
@@ -283,11 +283,12 @@ Friend Class ZoomToTool
         Dim strFinalResult As New StringBuilder()
 
         strFinalResult.AppendLine("  mv_declareClassSelectDependent();")
-        strFinalResult.AppendLine("  var depArray = new Array(")
+        ' With parcel search its entry is index 0 of depArray, and the zoom-to entries join it.
+        strFinalResult.AppendLine(If(exportProject.ParcelSearch.IsActivated, "  depArray.push(", "  var depArray = new Array("))
 
         Dim FirstTime As Boolean = True
 
-        Dim intQuery As Integer = 0
+        Dim intQuery As Integer = If(exportProject.ParcelSearch.IsActivated, 1, 0)
 
         For Each strItem As String In Me._lstZoomToLayers
             Dim objMVFeatureLayer As MVFeatureLayer = TryCast(exportProject.GetLayerById(strItem), MVFeatureLayer)
