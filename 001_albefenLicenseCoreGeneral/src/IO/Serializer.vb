@@ -24,7 +24,7 @@ Namespace IO
         Public Shared Function Save(Of T)(ByVal o As T) As Byte()
             Using ms As MemoryStream = New MemoryStream
                 Save(o, ms)
-                Return ms.GetBuffer
+                Return ms.ToArray
             End Using
         End Function
 
