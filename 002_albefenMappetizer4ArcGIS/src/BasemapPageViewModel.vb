@@ -38,13 +38,13 @@ Public Class BasemapPageViewModel
 
 	Public Overrides ReadOnly Property IsValid() As Boolean
 		Get
-			Return _objLayer.Valid
+			Return _objLayer IsNot Nothing AndAlso _objLayer.Valid
 		End Get
 	End Property
 
 	Public ReadOnly Property CanChangeBasemapSettings() As Boolean
 		Get
-			Return _objLayer.IsActive
+			Return _objLayer IsNot Nothing AndAlso _objLayer.IsActive
 		End Get
 	End Property
 
@@ -86,6 +86,7 @@ Public Class BasemapPageViewModel
 
 	Public ReadOnly Property IsOverViewAllowed() As Boolean
 		Get
+			If _objLayer Is Nothing Then Return False
 			Select Case _objLayer.LayerType
 				Case Core.LayerTypeEnum.LayerTypeBingMap
 					Return False
@@ -132,6 +133,7 @@ Public Class BasemapPageViewModel
 
 	Public ReadOnly Property BasemapServers() As List(Of CustomBasemap)
 		Get
+			If _objLayer Is Nothing Then Return Nothing
 			If _objLayer.IsCustom Then
 				Return _lstCustomBasemaps
 
@@ -170,7 +172,7 @@ Public Class BasemapPageViewModel
 		End Get
 		Set(ByVal value As CustomBasemap)
 			' Selections are ignored for layers that are not custom.
-			If _objLayer.IsCustom And value IsNot Nothing Then
+			If _objLayer IsNot Nothing AndAlso _objLayer.IsCustom AndAlso value IsNot Nothing Then
 				_objLayer.SetServerURL(value.URL)
 				_objLayer.Subdomains = value.Subdomains
 				_objLayer.Credits = value.Credits
@@ -203,7 +205,7 @@ Public Class BasemapPageViewModel
 				If _objLayer.IsCustom Then
 					DoRefreshTreeview(False)
 				End If
-				OnPropertyChanged("BasemapAliasName")
+				OnPropertyChanged("BasemapServerName")
 			End If
 		End Set
 	End Property
