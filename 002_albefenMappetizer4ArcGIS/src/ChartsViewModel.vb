@@ -117,7 +117,7 @@ Namespace albefen.Mappetizer4ArcGIS
                         If intIndex = 0 Then
                             strBuilder.Append(message.Message)
                         Else
-                            strBuilder.AppendLine(message.Message)
+                            strBuilder.AppendLine().Append(message.Message)
                         End If
                         intIndex += 1
                     Next
