@@ -43,7 +43,8 @@ Public Class InstalledBrowsersEntry
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         ' Only Path decides equality. BrowserName and Checked are ignored.
-        Return (DirectCast(obj, InstalledBrowsersEntry)).Path = Me.Path
+        Dim other As InstalledBrowsersEntry = TryCast(obj, InstalledBrowsersEntry)
+        Return other IsNot Nothing AndAlso other.Path = Me.Path
     End Function
 End Class
 End Namespace
