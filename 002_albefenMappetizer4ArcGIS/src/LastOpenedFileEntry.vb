@@ -38,7 +38,9 @@ Public Class LastOpenedFileEntry
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         ' Two entries are equal when their Path is the same.
-        Return (TryCast(obj, LastOpenedFileEntry)).Path = Me.Path
+        Dim other As LastOpenedFileEntry = TryCast(obj, LastOpenedFileEntry)
+        If other Is Nothing Then Return False
+        Return other.Path = Me.Path
     End Function
 
 End Class
