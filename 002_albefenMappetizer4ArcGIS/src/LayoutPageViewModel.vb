@@ -184,6 +184,10 @@ Namespace albefen.Mappetizer4ArcGIS
                         strImgName = "themeTundra.png"
                 End Select
 
+                If String.IsNullOrEmpty(strImgName) Then
+                    Return Nothing
+                End If
+
                 Dim u As New Uri(".\images\" & strImgName, UriKind.Relative)
                 Return New BitmapImage(u)
             End Get
@@ -698,7 +702,9 @@ Namespace albefen.Mappetizer4ArcGIS
                 End If
             End Get
             Set(ByVal value As Integer)
-                Project.Overview.Width = value
+                If IsNothing(Project.Overview) = False Then
+                    Project.Overview.Width = value
+                End If
             End Set
         End Property
 
@@ -917,7 +923,9 @@ Namespace albefen.Mappetizer4ArcGIS
                     Project.MainTemplate.ContainerTheme = ContainerThemeEnum.AccordionContainer
             End Select
             OnPropertyChanged("HasTabContainer")
-            OnPropertyChanged("CanDatagraphsAlwaysVisible")
+            OnPropertyChanged("TabContainerLayout")
+            OnPropertyChanged("VisibilityDatagraphsAlwaysVisible")
+            OnPropertyChanged("VisibilityDatagraphSelectionIsVisible")
         End Sub
 
         Private Sub CreateLayerAcivityIcons()
@@ -952,6 +960,7 @@ Namespace albefen.Mappetizer4ArcGIS
             End If
             Dim strFileName As String = IOHelpers.CreateUniqueFileName(Constants.TempPath, "tmp", New String() {"png"})
             bmp.Save(strFileName, Imaging.ImageFormat.Png)
+            bmp.Dispose()
             _lstLayerActivityIcons.Add(New ActivityIcon With {.IconText = "", .IconSource = New BitmapImage(New Uri(strFileName, UriKind.Absolute))})
         End Sub
 
