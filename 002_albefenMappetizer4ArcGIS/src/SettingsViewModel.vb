@@ -264,9 +264,10 @@ Public Class SettingsViewModel
         Dim strZipFile As String = Constants.TempPath & "\dojo.zip"
 
         Try
-            Dim _objWebClient As New WebClient()
+            Using _objWebClient As New WebClient()
 
-            _objWebClient.DownloadFile("https://download.dojotoolkit.org/release-" & strVersion & "/dojo-release-" & strVersion & ".zip", strZipFile)
+                _objWebClient.DownloadFile("https://download.dojotoolkit.org/release-" & strVersion & "/dojo-release-" & strVersion & ".zip", strZipFile)
+            End Using
 
             If File.Exists(strZipFile) = False Then
                 UpdateFeedback("Dojo " & strVersion & ": download fails")
