@@ -16,8 +16,6 @@ Public Class WebServicesViewModel
         _objMVProject = project
 
         _intWebserviceType = webserviceType
-
-        IsActivated = False
     End Sub
 #End Region
 
