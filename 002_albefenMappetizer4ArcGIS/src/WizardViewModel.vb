@@ -81,6 +81,7 @@ Public Class WizardViewModel
     Private _strExportPath As String = String.Empty
     Private _strLayerId As String = String.Empty
     Private _strHelpPage As IDocumentPaginatorSource = Nothing
+    Private _objHelpXpsDocument As XpsDocument = Nothing
     Private _strCurrentTool As String = String.Empty
 
 #Region "Validation"
@@ -98,17 +99,17 @@ Public Class WizardViewModel
     Public Sub New(ByVal application As ESRI.ArcGIS.Framework.IApplication, ByVal wizard As MappetizerWizard)
         MyBase.New(Nothing)
         _objWizard = wizard
-        ' Runs the switch-off branch of DiagnosticMode while Project is still Nothing, so only the
-        ' trace listener list is touched.
+        ' Sets DiagnosticMode while Project is still Nothing. With no log listener yet, the trace
+        ' listener list is not touched.
         DiagnosticMode = False
         CurrentCursor = Cursors.Arrow
         _blnExportIsRunning = False
         _blnOutOfMaintanance = True
         ShowDatabaseTool = False
         ShowSliderTool = False
-        ReadIniSettings()
         Dim objProjectFactory As New ProjectFactory
         Project = objProjectFactory.CreateProject(application, _strValidationMessages)
+        ReadIniSettings()
         ' When no project could be created, the lists stay Nothing and no page is shown. Only
         ' members that check Project for Nothing can run then.
         If Not Project Is Nothing Then
@@ -227,6 +228,8 @@ Public Class WizardViewModel
             objDocument = objXpsDocument.GetFixedDocumentSequence().References(0).GetDocument(True)
             _strHelpPage = objDocument
             OnPropertyChanged("HelpPage")
+            If Not _objHelpXpsDocument Is Nothing Then _objHelpXpsDocument.Close()
+            _objHelpXpsDocument = objXpsDocument
         End If
     End Sub
 
@@ -435,7 +438,7 @@ Public Class WizardViewModel
                 Listener = New Diagnostics.TextWriterTraceListener(protokollPath)
 
                 Diagnostics.Trace.Listeners.Add(Listener)
-            Else
+            ElseIf Not Listener Is Nothing Then
                 ' Flush and Close write out and release the log file before the list is cleared.
                 ' Close acts on every listener still registered. The saved listeners are then
                 ' restored and the saved list emptied. When nothing was saved, the process-wide
@@ -449,6 +452,7 @@ Public Class WizardViewModel
                     Diagnostics.Trace.Listeners.Add(objTraceListener)
                 Next
                 aTraces = New List(Of Diagnostics.TraceListener)()
+                Listener = Nothing
             End If
 
         End Set
@@ -1089,6 +1093,8 @@ Public Class WizardViewModel
         ' through the DoEvents calls in OnShowMessage and OnChangeProgress.
         Dim exportFactory As New Management.ExportFactory
         'Import Dialog in Hauptfenster anzeigen, Fortschritte anzeigen
+        RemoveHandler Project.WorkTextEvent, AddressOf OnShowMessage
+        RemoveHandler Project.ProgressEvent, AddressOf OnChangeProgress
         AddHandler Project.WorkTextEvent, AddressOf OnShowMessage
         AddHandler Project.ProgressEvent, AddressOf OnChangeProgress
         _blnExportSuccess = exportFactory.ExportArcMapFrame(Project)
@@ -1200,7 +1206,7 @@ Public Class WizardViewModel
             fileDialogSave.Filter = "Mappetizer (*.ampx)|*.ampx"
             fileDialogSave.FileName = _strOpenProjectFile
             If Not SavingAllowed Then
-                fileDialogSave.InitialDirectory = System.IO.Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.MyDocuments)
+                fileDialogSave.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.MyDocuments
             Else
                 fileDialogSave.InitialDirectory = Project.DocumentPath
             End If
@@ -1248,8 +1254,8 @@ Public Class WizardViewModel
     'Find default browser
     'open as singleton in tinyweb all types of files
     Private Sub ExecuteShowExportedMap(ByVal param As Object)
-        ' A Win32Exception from starting the browser is swallowed, so a missing browser produces
-        ' no message. Other exceptions propagate.
+        ' A Win32Exception from starting the browser is shown as a message. Other exceptions
+        ' propagate.
         Try
             Dim defaultBrowser As String = String.Empty
             ' Nothing or "Default" uses the browser from the last call, or the system default on
@@ -1370,7 +1376,7 @@ Public Class WizardViewModel
 
             End If
         Catch ex As System.ComponentModel.Win32Exception
-
+            OnShowMessage("Can not start browser: (" & ex.Message.ToString & ")")
         End Try
     End Sub
 
@@ -1810,11 +1816,11 @@ Public Class WizardViewModel
                 Dim dragSource = TryCast(dropInfo.Data, LayersViewModel)
                 If Not dragSource Is Nothing Then
                     ' InsertIndex counts positions with the dragged item still in the list. When
-                    ' the item sits at or before that index, removing it shifts the target down by
+                    ' the item sits before that index, removing it shifts the target down by
                     ' one. Example: in [A, B, C, D], dragging A to insert index 3 gives 2, and
                     ' after removal [B, C, D] becomes [B, C, A, D].
                     Dim intNewIndex As Integer = dropInfo.InsertIndex
-                    If _lstLayers.IndexOf(dragSource) <= intNewIndex Then
+                    If _lstLayers.IndexOf(dragSource) < intNewIndex Then
                         intNewIndex = Math.Max(0, intNewIndex - 1)
                     End If
                     _lstLayers.Remove(dragSource)
