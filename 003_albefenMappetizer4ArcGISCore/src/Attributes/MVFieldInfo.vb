@@ -192,12 +192,12 @@ Public Class MVFieldInfo
         Select Case intEsriFieldType
             Case esriFieldType.esriFieldTypeDate
                 Return FieldValueTypeEnum.ValueTypeDate
-            ' The object ID and GlobalID types map to integer, while GUID maps to string.
-            Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeOID, esriFieldType.esriFieldTypeGlobalID
+            ' The object ID type maps to integer, while GUID and GlobalID map to string.
+            Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeOID
                 Return FieldValueTypeEnum.ValueTypeInteger
             Case esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble
                 Return FieldValueTypeEnum.ValueTypeDouble
-            Case esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeGUID
+            Case esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeGUID, esriFieldType.esriFieldTypeGlobalID
                 Return FieldValueTypeEnum.ValueTypeString
             Case esriFieldType.esriFieldTypeRaster
                 Return FieldValueTypeEnum.ValueTypeRaster
@@ -227,6 +227,10 @@ Public Class MVFieldInfo
             ' Each '%' toggles between inside and outside a token. Whatever text lies between a
             ' pair of '%' must convert to an integer, or CInt throws.
             If tmp = "%"c Then
+                If blnFieldIndexStart AndAlso Not String.IsNullOrEmpty(strFieldIndex) Then
+                    lstFieldIndexes.Add(CInt(strFieldIndex))
+                    strFieldIndex = String.Empty
+                End If
                 blnFieldIndexStart = Not blnFieldIndexStart
             Else
                 If blnFieldIndexStart Then
@@ -237,8 +241,8 @@ Public Class MVFieldInfo
                 End If
             End If
         Next
-        ' Stores the last index when the template ends with a token, because no later character
-        ' triggers the store.
+        ' Stores the last index when the template ends inside an unclosed token, because no later
+        ' character triggers the store.
         If Not String.IsNullOrEmpty(strFieldIndex) Then
             lstFieldIndexes.Add(CInt(strFieldIndex))
         End If
