@@ -219,6 +219,8 @@ Friend Class MVRecord
                                                             .RotationAngle = Me.RotationAngle, _
                                                             .MaptipText = Me.MaptipText, _
                                                             .UseChartOverposter = Me.UseChartOverposter, _
+                                                            .ChartsScaleFactor = Me.ChartsScaleFactor, _
+                                                            .UseTransparency = Me.UseTransparency, _
                                                             .WindowToMapSizeRatio = Me.WindowToMapSizeRatio}
         Return newRecord
     End Function
@@ -299,7 +301,7 @@ Friend Class MVRecord
         End If
         For Each keyPair As KeyValuePair(Of String, String) In lstCodeStyles
             Dim styleAttribute As New XAttribute(XName.Get(keyPair.Key), keyPair.Value)
-            If Not basicGraphic.Attributes.Contains(styleAttribute) Then
+            If basicGraphic.Attribute(XName.Get(keyPair.Key)) Is Nothing Then
                 basicGraphic.Add(styleAttribute)
             End If
         Next
@@ -444,7 +446,7 @@ Friend Class MVRecord
             For Each dblChartValue As Double In Me.ChartNormalizeValues
                 If Double.IsNaN(dblChartValue) = False Then
                     valueEnd = (dblChartValue) * 360 / totalChartValue
-                    If dblChartValue >= 0 AndAlso (dblChartValue < 0.05 Or dblChartValue > 359.95) Then
+                    If dblChartValue >= 0 AndAlso (valueEnd < 0.05 Or valueEnd > 359.95) Then
                         hasValues = False
                     End If
                 End If
@@ -1128,8 +1130,8 @@ Friend Class MVRecord
         End While
 
         Dim objReturnPoint As ESRI.ArcGIS.Geometry.PointClass = New ESRI.ArcGIS.Geometry.PointClass
-        objReturnPoint.X = dblXNew + dblXOld
-        objReturnPoint.Y = dblYNew + dblYOld
+        objReturnPoint.X = dblXOld
+        objReturnPoint.Y = dblYOld
 
         Return objReturnPoint
 
@@ -1328,7 +1330,7 @@ Friend Class MVRecord
             tObjMTElement.Add(New XAttribute("text-decoration", "line-through"))
         End If
         If blnUnderline = True Then
-            tObjMTElement.Add(New XAttribute("text-decoration", "underline"))
+            tObjMTElement.SetAttributeValue(XName.Get("text-decoration"), If(objSymbol.Font.Strikethrough = True, "line-through underline", "underline"))
         End If
 
         Dim dx As Double = 0
@@ -1631,7 +1633,9 @@ Friend Class MVRecord
                 End If
             End If
             If Me.LegendEntry.SymbolElement = SymbolElementEnum.SymbolElementLine And Me.LegendEntry.StrokeOpacity = 0 Then
-                lstStyles.ContainsKey("pointer-events")
+                If lstStyles.ContainsKey("pointer-events") = False Then
+                    lstStyles.Add("pointer-events", "none")
+                End If
             End If
         End If
 
@@ -1703,6 +1707,9 @@ Friend Class MVRecord
 
             Case GraphicShapeEnum.GraphicShapePropExclusionSymbol
                 Dim strokewidth As Double = Math.Min(ConvertHelpers.RoundPreventZero(Me.LegendEntry.StrokeWidth * Me.GetCorrectionFactor, Me._intPrecision), Constants.MaxStrokeWidth)
+                If lstStyles.ContainsKey("stroke-width") = True Then
+                    lstStyles.Remove("stroke-width")
+                End If
 
                 lstStyles.Add("stroke-width", strokewidth.ToXmlString)
         End Select
