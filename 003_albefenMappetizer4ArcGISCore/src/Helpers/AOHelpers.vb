@@ -214,10 +214,10 @@ Public NotInheritable Class AOHelpers
             Case "World_Imagery".ToLower(), "Imagery".ToLower()
                 urlBuilder.Append(" (Source: Esri, DigitalGlobe, GeoEye, i-cubed, Earthstar Geographics, CNES/Airbus DS, USDA, USGS, AEX, Getmapping, Aerogrid, IGN, IGP, swisstopo, and the GIS User Community)")
 
-            Case "World_Light_Gray_Base".ToLower(), "Light_Gray_Canvas".ToLower(), "World_Light_Gray_Reference".ToLower(), "World_Light_Gray_Canvas_Base".ToLower()
+            Case "World_Light_Gray_Base".ToLower(), "Light_Gray_Canvas".ToLower(), "Light_Gray_Canvas_Base".ToLower(), "World_Light_Gray_Reference".ToLower(), "World_Light_Gray_Canvas_Base".ToLower()
                 urlBuilder.Append(" (Copyright: Esri, HERE, DeLorme, MapmyIndia, © OpenStreetMap contributors, and the GIS user community)")
 
-            Case "World_Dark_Gray_Base".ToLower(), "Dark_Gray_Canvas".ToLower(), "World_Dark_Gray_Reference".ToLower(), "World_Dark_Gray_Canvas_Base".ToLower()
+            Case "World_Dark_Gray_Base".ToLower(), "Dark_Gray_Canvas".ToLower(), "Dark_Gray_Canvas_Base".ToLower(), "World_Dark_Gray_Reference".ToLower(), "World_Dark_Gray_Canvas_Base".ToLower()
                 urlBuilder.Append(" (Copyright: Esri, HERE, DeLorme, MapmyIndia, © OpenStreetMap contributors, and the GIS user community)")
 
             Case "World_Navigation_Charts".ToLower()
@@ -448,7 +448,7 @@ Public NotInheritable Class AOHelpers
             Dim pNF As INumericFormat = TryCast(fieldInfo.NumberFormat, INumericFormat)
             ' Only a rounding by number of decimals gives a count. Significant-digit rounding
             ' gives -1, which callers read as "no fixed decimals".
-            If pNF.RoundingOption = esriRoundingOptionEnum.esriRoundNumberOfDecimals Then
+            If pNF IsNot Nothing AndAlso pNF.RoundingOption = esriRoundingOptionEnum.esriRoundNumberOfDecimals Then
                 Return pNF.RoundingValue
             End If
         End If
