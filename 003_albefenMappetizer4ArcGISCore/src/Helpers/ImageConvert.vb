@@ -38,7 +38,9 @@ Namespace Helpers
                     ' Bitmap.
                     Return System.Drawing.Image.FromHbitmap(New IntPtr(pic.Handle))
                 Catch exc As Runtime.InteropServices.ExternalException
-                    Return New System.Drawing.Bitmap(GetPictureFromIPicture(pic))
+                    Using picture As System.Drawing.Image = GetPictureFromIPicture(pic)
+                        Return New System.Drawing.Bitmap(picture)
+                    End Using
                 End Try
             End Get
         End Property
@@ -58,7 +60,9 @@ Namespace Helpers
             Using graphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(targetImage)
                 ' The background is filled before the image is drawn, so transparent source pixels
                 ' show backColor.
-                graphics.FillRectangle(New System.Drawing.SolidBrush(backColor), 0, 0, imageSource.Width, imageSource.Height)
+                Using backBrush As New System.Drawing.SolidBrush(backColor)
+                    graphics.FillRectangle(backBrush, 0, 0, imageSource.Width, imageSource.Height)
+                End Using
                 graphics.DrawImage(imageSource, 0, 0)
             End Using
             Return targetImage
