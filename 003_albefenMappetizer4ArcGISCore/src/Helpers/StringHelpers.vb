@@ -236,8 +236,9 @@ Namespace Helpers
         Public Shared Function GetTextLength(text As String, usedFont As stdole.IFontDisp) As Integer
             ' Only name and size are taken over. Style such as bold or italic is lost, so measured
             ' widths can be smaller than the rendered text.
-            Dim newFont As New System.Drawing.Font(usedFont.Name, Convert.ToSingle(usedFont.Size))
-            Return GetTextLength(text, newFont)
+            Using newFont As New System.Drawing.Font(usedFont.Name, Convert.ToSingle(usedFont.Size))
+                Return GetTextLength(text, newFont)
+            End Using
         End Function
 
         ' Measured with GDI+ (TextRenderer needs a display under Mono).
@@ -250,13 +251,15 @@ Namespace Helpers
         Public Shared Function GetTextHeight(text As String, fontFamily As String, fontSize As Double) As Integer
             ' The size is at least 1 and rounded to whole points with banker's rounding. For
             ' example, 0.4 gives 1, 10.5 gives 10 and 11.5 gives 12.
-            Dim newFont As New System.Drawing.Font(fontFamily, CInt(Math.Max(fontSize, 1)))
-            Return GetTextHeight(text, newFont)
+            Using newFont As New System.Drawing.Font(fontFamily, CInt(Math.Max(fontSize, 1)))
+                Return GetTextHeight(text, newFont)
+            End Using
         End Function
 
         Public Shared Function GetTextHeight(text As String, usedFont As stdole.IFontDisp) As Integer
-            Dim newFont As New System.Drawing.Font(usedFont.Name, Convert.ToSingle(usedFont.Size))
-            Return GetTextHeight(text, newFont)
+            Using newFont As New System.Drawing.Font(usedFont.Name, Convert.ToSingle(usedFont.Size))
+                Return GetTextHeight(text, newFont)
+            End Using
         End Function
 
         Public Shared Function GetTextHeight(text As String, usedFont As Font) As Integer
