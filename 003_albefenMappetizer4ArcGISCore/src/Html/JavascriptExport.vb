@@ -682,7 +682,7 @@ Namespace Html
                 End If
                 If Project.HasDatagraphs Then .WriteLine("  mv_declareClassDatagraphTP();")
                 If Project.HasClusterSymbolic Then .WriteLine("  mv_declareClassMarkerClusters();")
-                If Not String.IsNullOrEmpty(Project.Credits) Then .WriteLine("  mv_Doc.Copyright = """ & Project.Credits & """;")
+                If Not String.IsNullOrEmpty(Project.Credits) Then .WriteLine("  mv_Doc.Copyright = """ & Project.Credits.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n") & """;")
 
 
                 If Not blnPrintPage Then
