@@ -16,11 +16,13 @@ Namespace Layers
 
         Private _intAnnotationClassID As Integer
         Private _strName As String = String.Empty
+        Private _blnIsBaseSubLayer As Boolean
 
         Public Sub New(ByVal layer As ILayer, ByVal ID As String, ByVal isBaseSubLayer As Boolean)
             MyBase.New(layer, LayerTypeEnum.LayerTypeAnnotation, ID)
             ' Set before the validity check, which builds its where clause from this value.
             _intAnnotationClassID = -1
+            _blnIsBaseSubLayer = isBaseSubLayer
             CheckIfLayerIsValid()
 
             If MyBase.Valid Then
@@ -160,6 +162,7 @@ Namespace Layers
                 If objCursor.NextRow() Is Nothing Then
                     Valid = False
                 End If
+                If System.Runtime.InteropServices.Marshal.IsComObject(objCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
             End If
         End Sub
 
@@ -181,9 +184,14 @@ Namespace Layers
                     If TypeOf (objFLayer) Is ITable Then
                         If (CType(objFLayer, ITable).FindField("Status") <> -1) And (CType(objFLayer, ITable).FindField("AnnotationClassID") <> -1) Then
                             objSpatialFilter = New SpatialFilter()
-                            ' Limit rows to this annotation class and to Status 0, only when both
-                            ' fields exist.
-                            objSpatialFilter.WhereClause = "AnnotationClassID = " & _intAnnotationClassID & " and Status = 0"
+                            ' Limit rows to Status 0 and, when a class is set, to this annotation
+                            ' class, only when both fields exist. The base sublayer keeps class -1,
+                            ' which no row has, as its classes are exported by their own sublayers.
+                            If _intAnnotationClassID = -1 And Not _blnIsBaseSubLayer Then
+                                objSpatialFilter.WhereClause = "Status = 0"
+                            Else
+                                objSpatialFilter.WhereClause = "AnnotationClassID = " & _intAnnotationClassID & " and Status = 0"
+                            End If
                         End If
                     End If
                 Catch ex As Exception
