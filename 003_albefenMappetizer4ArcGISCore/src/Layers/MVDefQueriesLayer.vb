@@ -82,6 +82,7 @@ Namespace Layers
                     doClear = True
                 End If
                 Dim cloneLayer As MVFeatureLayer = Nothing
+                Dim tableCount = Me._lstTables.Count
                 Try
                     cloneLayer = Me.Clone(defQuery.LayerId, defQuery.Sql, doClear)
                     If cloneLayer IsNot Nothing Then
@@ -95,6 +96,10 @@ Namespace Layers
                         Me.CloneReset(cloneLayer)
                     End If
                 Catch ex As Exception
+                    success = False
+                    If Me._lstTables.Count = tableCount Then
+                        Me._lstTables.Add(Nothing)
+                    End If
                     If cloneLayer IsNot Nothing Then
                         Me.CloneReset(cloneLayer)
                     End If
@@ -124,7 +129,9 @@ Namespace Layers
                             Dim tilingscheme = CType(Me._lstTilingSchemes(cnt), VectorTilingScheme)
                             cloneLayer.Tilingscheme = tilingscheme
                             cloneLayer.XmlTable = Me._lstTables(cnt)
-                            cloneLayer.SaveTiles(mvProject, blnGraphics)
+                            If Not cloneLayer.SaveTiles(mvProject, blnGraphics) Then
+                                success = False
+                            End If
                         End If
                         Me.CloneReset(cloneLayer)
                     End If
@@ -293,6 +300,9 @@ Namespace Layers
                     Me._lstTilingSchemes.Add(cloneLayer.Tilingscheme)
                     Me.CloneReset(cloneLayer)
                 Catch ex As Exception
+                    If Me._lstTilingSchemes.Count = cnt Then
+                        Me._lstTilingSchemes.Add(Nothing)
+                    End If
                     If cloneLayer IsNot Nothing Then
                         Me.CloneReset(cloneLayer)
                     End If
