@@ -713,7 +713,10 @@ Namespace Layers
                 objValue = StringHelpers.RemoveDoubleBlanks(objValue)
                 ' A value that looks like a hyperlink makes the whole result empty, so link fields
                 ' offer no unique values.
-                If MVFieldInfo.IsHyperlinkField(objValue) = True Then Return New List(Of String)
+                If MVFieldInfo.IsHyperlinkField(objValue) = True Then
+                  If System.Runtime.InteropServices.Marshal.IsComObject(objCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
+                  Return New List(Of String)
+                End If
                 objDict.Add(objValue)
               Case esriFieldType.esriFieldTypeDate
                 Dim objValue As String = StringHelpers.DateToString(objFieldValue)
@@ -791,7 +794,10 @@ Namespace Layers
               Case esriFieldType.esriFieldTypeString
                 strValue = vValue.ToString.Trim
                 strValue = StringHelpers.RemoveDoubleBlanks(strValue)
-                If MVFieldInfo.IsHyperlinkField(strValue) = True Then Return New List(Of String)
+                If MVFieldInfo.IsHyperlinkField(strValue) = True Then
+                  If System.Runtime.InteropServices.Marshal.IsComObject(objCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objCursor)
+                  Return New List(Of String)
+                End If
               Case esriFieldType.esriFieldTypeDate
                 strValue = StringHelpers.DateToString(vValue)
               Case Else
@@ -1317,6 +1323,7 @@ Namespace Layers
       If Not String.IsNullOrEmpty(strRotationField) Then
         Dim intIndex As Integer = objFeature.Fields.FindField(strRotationField)
         If Not intIndex = -1 Then
+          If IsDBNull(objFeature.Value(intIndex)) Then Return 0
           Dim dblValue As Double = CDbl(objFeature.Value(intIndex))
           If objRotationRenderer.RotationType = esriSymbolRotationType.esriRotateSymbolGeographic Then
             Return (dblValue * -1)
@@ -1409,6 +1416,7 @@ Namespace Layers
           Else
             lstChartValues.Add(String.Empty)
             lstSum.Add(Double.NaN)
+            dblFieldValue = Double.NaN
           End If
 
           If objDataNormalization.NormalizationType = esriDataNormalization.esriNormalizeByField Then
@@ -1942,7 +1950,7 @@ Namespace Layers
       Try
         DoWorkingText(Name + ": dissolving...", False)
         AOHelpers.CreateFgdb(Helpers.Constants.TempFgdbName, "Temp.gdb")
-        Dim strTempFGDBPath As String = IO.Path.Combine(Helpers.Constants.TempFgdbName, IO.Path.GetTempFileName)
+        Dim strTempFGDBPath As String = IO.Path.Combine(Helpers.Constants.TempFgdbName, "Temp.gdb", "Dissolve" + Guid.NewGuid().ToString("N"))
         m_pFeatureGeoprocessor.AddOutputsToMap = False
         m_pFeatureGeoprocessor.OverwriteOutput = True
         Dim arr As IVariantArray = New VarArrayClass
@@ -2107,7 +2115,7 @@ Namespace Layers
           xmlWriter.WriteElementString("DisplayFieldName", GetField(DisplayFieldIndex(1)).Name)
         Catch ex As Exception
           'feature section in legend set to invisible (default)
-          xmlWriter.WriteElementString("DisplayFieldIndex", DisplayFieldIndex.ToString)
+          xmlWriter.WriteElementString("DisplayFieldIndex", DisplayFieldIndex(1).ToString)
         End Try
       End If
       If ZoomtoFieldIndex.Count > 0 Then
@@ -2118,7 +2126,7 @@ Namespace Layers
           Next
           xmlWriter.WriteElementString("ZoomtoFieldName", objStringBuilder.ToString.Substring(1))
         Catch ex As Exception
-          xmlWriter.WriteElementString("ZoomtoFieldIndex", ZoomtoFieldIndex.ToString)
+          xmlWriter.WriteElementString("ZoomtoFieldIndex", ZoomtoFieldIndex(0).ToString)
         End Try
       End If
       If SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
