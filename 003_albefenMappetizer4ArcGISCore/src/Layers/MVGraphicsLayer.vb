@@ -546,7 +546,8 @@ Namespace Layers
             Dim objAnnotateLayerProperties As IAnnotateLayerProperties = Nothing
             For Level As Integer = 0 To objFeatureAnnoPropCol.Count - 1
                 objFeatureAnnoPropCol.QueryItem(Level, objAnnotateLayerProperties, Nothing, Nothing)
-                Dim objFeatureAnnoProp As IAnnotateLayerProperties = objAnnotateLayerProperties
+                Dim objFeatureAnnoProp As IAnnotateLayerProperties =
+                    CType(CType(objAnnotateLayerProperties, IClone).Clone(), IAnnotateLayerProperties)
                 If Not (objFeatureAnnoProp.DisplayAnnotation) Then Continue For
                 objFeatureAnnoProp.FeatureLayer = labelLayer
                 objFeatureAnnoProp.LabelWhichFeatures =
@@ -704,10 +705,10 @@ Namespace Layers
                             objRecord.ReferenceScaleRatio = ReferenceScaleRatio
                             Dim dblAngle As Double = GetTextAngle(objTextSymbol, objGeometry)
                             objRecord.RotationAngle = dblAngle
-                            ' The entry is built from the first marker background met and reused
-                            ' for every later one until GetLabelsAsSVG resets it. On graphics
-                            ' layers it is never reset.
-                            If _objLegendEntry Is Nothing Then
+                            ' On label layers the entry is built from the first marker background
+                            ' met and reused for every later one until GetLabelsAsSVG resets it.
+                            ' Other layers rebuild it for each element.
+                            If _objLegendEntry Is Nothing OrElse Me.LayerType <> LayerTypeEnum.LayerTypeLabel Then
                                 _objLegendEntry = New MVLegendEntry(Nothing,
                                                                     LegendEntryTypeEnum.LegEntryTypeNone,
                                                                     ReferenceScaleRatio)
