@@ -140,11 +140,13 @@ Public Class MVGroupLayer
 
   Default Public Overrides ReadOnly Property IsLayerVisible(ByVal mapScale As Double) As Boolean
     Get
+      Dim blnAnySubVisible As Boolean = False
       For Each ly In _lstSubLayers
         Dim blnSubVisible As Boolean = ly.IsLayerVisible(mapScale)
+        If blnSubVisible Then blnAnySubVisible = True
       Next
-      ' The result ignores mapScale; only the base check with Double.NaN decides.
-      Return MyBase.IsLayerVisible(Double.NaN)
+      ' The group is visible at mapScale only if the base check passes and a sublayer is visible.
+      Return blnAnySubVisible AndAlso MyBase.IsLayerVisible(mapScale)
     End Get
   End Property
 
@@ -304,13 +306,13 @@ Public Class MVGroupLayer
         If objSharedLayers.GetDefQueryForLayer(lyr.ID).Count > 0 Then
           dicLayerToAdd.Add(intIndex, lyr)
         End If
-        ' intIndex counts feature layers only. Each dictionary key is the position a layer's
+        ' intIndex counts every sublayer. Each dictionary key is the position a layer's
         ' def-query replacement is inserted at.
-        intIndex += 1
       End If
       If lyr.LayerType = LayerTypeEnum.LayerTypeGroup Then
         CType(lyr, MVGroupLayer).HandleLayersWithComboForUniqueFeatures(objSharedLayers)
       End If
+      intIndex += 1
     Next
 
     ' All feature layers are removed before any insertion, so the keys apply to the shortened
