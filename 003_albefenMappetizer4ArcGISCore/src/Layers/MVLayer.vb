@@ -344,9 +344,11 @@ Namespace Layers
 
         Private ReadOnly Property IsLayerVisible(ByVal mapScale As Double, ByVal withoutSharedGeometryCheck As Boolean) As Boolean
             Get
-                ' Reading visibility with a real scale changes _blnDoLayerVisible as a side
-                ' effect. Only NaN leaves it untouched.
-                Me.UpdateVisibility(mapScale)
+                ' A real scale outside the layer's range reports the layer as not visible. NaN
+                ' skips this test. The stored flag is left untouched.
+                If Not Double.IsNaN(mapScale) Then
+                    If mapScale < Me.MaximumScale Or mapScale > Me.MinimumScale Then Return False
+                End If
                 If Legend IsNot Nothing Then
                     If Not Legend.IsTurnedOn Then Return False
                 End If
@@ -972,13 +974,14 @@ Namespace Layers
         End Sub
 
         Private Function GetDisplayParameter(ByVal objMvProject As MVProject) As String
+            Dim dblMapScale As Double = Double.NaN
             If objMvProject.HasValidMapUnits Then
-                ' Using the initial map scale here can permanently switch the layer to hidden for
-                ' the rest of the export.
-                UpdateVisibility(objMvProject.GetInitialMapScale())
+                ' The initial map scale only decides the display value and does not change the
+                ' stored visibility.
+                dblMapScale = objMvProject.GetInitialMapScale()
             End If
             Dim strDisplay As String = "inline"
-            If Not Me.IsLayerVisible Then
+            If Not Me.IsLayerVisible(dblMapScale, False) Then
                 strDisplay = "none"
             End If
             Return strDisplay
