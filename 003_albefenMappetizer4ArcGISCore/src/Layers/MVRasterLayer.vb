@@ -160,7 +160,7 @@ Namespace Layers
                         isRGB = True
                     End If
                     If Not String.IsNullOrEmpty(strRasterPath) Then
-                        If System.IO.Path.GetExtension(strRasterPath).ToLower = ".mdb" And System.IO.File.Exists(System.IO.Path.GetDirectoryName(strRasterPath)) Then
+                        If System.IO.Path.GetExtension(System.IO.Path.GetDirectoryName(strRasterPath)).ToLower = ".mdb" And System.IO.File.Exists(System.IO.Path.GetDirectoryName(strRasterPath)) Then
                             isRGB = True
                         End If
                     End If
@@ -233,7 +233,7 @@ Namespace Layers
                 ' Transparency is offered only for PNG output from a non-PNG source.
                 If Me.RasterFormat = RasterFormatEnum.Png Then
                     'source is not already png
-                    If System.IO.Path.GetExtension(Me.RasterFilePath).ToLower() <> ".png" Then
+                    If Not String.Equals(System.IO.Path.GetExtension(Me.RasterFilePath), ".png", StringComparison.OrdinalIgnoreCase) Then
                         Return True
                     End If
                 End If
@@ -525,6 +525,7 @@ Namespace Layers
                 xeOverscope.Add(New XAttribute("image-rendering", "optimizeSpeed"))
                 xeOverscope.Add(New XAttribute("class", "thImg"))
             End If
+            RemoveHandler Me._objTilingScheme.WorkTextEvent, AddressOf Me.DoWorkingText
             AddHandler Me._objTilingScheme.WorkTextEvent, AddressOf Me.DoWorkingText
             ' If the tiling scheme cannot be created, the layer becomes invalid and yields no SVG.
             If Not DirectCast(Me._objTilingScheme, ImageTilingScheme).Create(Me) Then
