@@ -67,13 +67,13 @@ Namespace Layers
             End If
             objUrl.Append("VERSION=" & objWMSLayerDescription.WMSVersion)
             objUrl.Append("&REQUEST=GetMap")
-            objUrl.Append("&LAYERS=" & objWMSLayerDescription.Name)
+            objUrl.Append("&LAYERS=" & System.Uri.EscapeDataString(objWMSLayerDescription.Name))
             objUrl.Append("&STYLES=")
 
             'get proejct factory code
             Dim strSRS As String = String.Empty
             Dim objSRS As ESRI.ArcGIS.Geometry.ISpatialReference = AOHelpers.GetSpatialReferenceFromProject()
-            If objSRS IsNot Nothing Then
+            If objSRS IsNot Nothing AndAlso objSRS.FactoryCode <> 0 Then
                 strSRS = CStr(objSRS.FactoryCode)
             End If
             Dim blnFoundSRS As Boolean = False
@@ -81,14 +81,14 @@ Namespace Layers
             For i As Integer = 0 To objWMSLayerDescription.SRSCount - 1
                 ' The match is by substring, so a factory code of 3857 matches an entry such as
                 ' "EPSG:3857", and that full entry is what goes into the request.
-                If InStr(objWMSLayerDescription.SRS(i), strSRS) > 0 Then
+                If strSRS <> String.Empty AndAlso InStr(objWMSLayerDescription.SRS(i), strSRS) > 0 Then
                     strSRS = objWMSLayerDescription.SRS(i)
                     blnFoundSRS = True
                     Exit For
                 End If
             Next i
             'search web mercator like projections
-            If Not blnFoundSRS AndAlso Not TypeOf objSRS Is ESRI.ArcGIS.Geometry.IUnknownCoordinateSystem Then
+            If Not blnFoundSRS AndAlso objSRS IsNot Nothing AndAlso Not TypeOf objSRS Is ESRI.ArcGIS.Geometry.IUnknownCoordinateSystem Then
                 ' For Web Mercator projects, 900913 or 3857 is tried first; 4326 is the fallback
                 ' only when neither is offered.
                 If InStr(objSRS.Name, "Web_Mercator") > 0 Then
