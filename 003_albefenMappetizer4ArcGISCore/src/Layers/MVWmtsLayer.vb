@@ -322,7 +322,9 @@ Namespace Layers
 
             ' Load is outside the Try, so a response that is not XML raises to the caller instead
             ' of returning False.
-            xdoc.Load(wrp.GetResponseStream)
+            Using wrp
+                xdoc.Load(wrp.GetResponseStream)
+            End Using
 
             Dim xmlRoot As Xml.XmlNode = xdoc.DocumentElement
 
@@ -475,7 +477,9 @@ Namespace Layers
 
             Dim xdoc As New Xml.XmlDocument
 
-            xdoc.Load(wrp.GetResponseStream)
+            Using wrp
+                xdoc.Load(wrp.GetResponseStream)
+            End Using
 
             Dim xmlRoot As Xml.XmlNode = xdoc.DocumentElement
 
@@ -550,7 +554,7 @@ Namespace Layers
             Dim strEpsgCode As String = String.Empty
             Dim srProject As ISpatialReference = AOHelpers.GetSpatialReferenceFromProject()
 
-            If srProject IsNot Nothing Then
+            If srProject IsNot Nothing AndAlso srProject.FactoryCode > 0 Then
                 strEpsgCode = CStr(srProject.FactoryCode)
             End If
 
@@ -562,11 +566,11 @@ Namespace Layers
 
                 ' Substring match on the project's code; the first link whose set name contains it
                 ' is chosen, e.g. 3857 matches "EPSG:3857".
-                If objTileMatrixSetLink.TileMatrixSet.Contains(strEpsgCode) Then Return objTileMatrixSetLink.TileMatrixSet
+                If strEpsgCode.Length > 0 AndAlso objTileMatrixSetLink.TileMatrixSet.Contains(strEpsgCode) Then Return objTileMatrixSetLink.TileMatrixSet
             Next
 
             'if it´s not possible to have the same projection like project then choose the webmercator because it is similar to google;
-            If TypeOf srProject Is IUnknownCoordinateSystem = False _
+            If srProject IsNot Nothing AndAlso TypeOf srProject Is IUnknownCoordinateSystem = False _
             AndAlso InStr(srProject.Name, "Web_Mercator") > 0 Then
                 ' Reached only when no set names the project's own code and the project is a Web
                 ' Mercator system; sets containing 900913 or 3857 are tried before 4326.
