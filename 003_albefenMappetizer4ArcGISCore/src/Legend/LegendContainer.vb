@@ -216,7 +216,7 @@ Namespace Legend
                     ' A slider group whose first sublayer is a raster writes only that sublayer's
                     ' legend, filed under the group's ID, and then stops, so the other sublayers
                     ' get no separate file.
-                    If (objMVGroupLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider And objMVGroupLayer.SubLayers(0).LayerType = LayerTypeEnum.LayerTypeRaster) Then
+                    If (objMVGroupLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider AndAlso objMVGroupLayer.SubLayers.Count > 0 AndAlso objMVGroupLayer.SubLayers(0).LayerType = LayerTypeEnum.LayerTypeRaster) Then
                         WriteSeparateLegendForLayer(objMVGroupLayer.SubLayers(0), objMVGroupLayer.ID, objMVProject)
                         Exit Sub
                     ElseIf (objMVGroupLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomScaledLegend) Then
