@@ -1382,7 +1382,8 @@ Public Class MVLegend
                 Case ShapeTypeEnum.ShapeTypeCircleMarker,
                     ShapeTypeEnum.ShapeTypeDiamondMarker,
                     ShapeTypeEnum.ShapeTypeImageMarker,
-                    ShapeTypeEnum.ShapeTypeRectMarker
+                    ShapeTypeEnum.ShapeTypeRectMarker,
+                    ShapeTypeEnum.ShapeTypeTextMarker
 
                     ' Circles carry a radius; the other marker shapes carry a width and a height.
                     If objLegendEntry.ShapeType = ShapeTypeEnum.ShapeTypeCircleMarker Then
@@ -1392,8 +1393,7 @@ Public Class MVLegend
                         objSymbolValue.Height = objLegendEntry.Height
 
                     End If
-                    ' Text markers are not among the cases of the outer Select, so only image
-                    ' markers get a Source here. The leading "../" is removed so the path is
+                    ' Image and text markers get a Source here. The leading "../" is removed so the path is
                     ' relative to the JSON file's location.
                     If objLegendEntry.ShapeType = ShapeTypeEnum.ShapeTypeImageMarker Or objLegendEntry.ShapeType = ShapeTypeEnum.ShapeTypeTextMarker Then
                         objSymbolValue.Source = objLegendEntry.ImageUri.Replace("../", String.Empty)
@@ -1679,7 +1679,7 @@ Public Class MVLegend
 
                     End If
 
-                    .Write("""name"": """ & Me._objMVLayer.Name & """,")
+                    .Write("""name"": """ & EscapeJsonText(Me._objMVLayer.Name) & """,")
                     ' With no symbols or no field ID, only the name and legHeight are written, for
                     ' example {"name": "Roads","legHeight": "null"}.
                     If lstSymVals.Count = 0 Or String.IsNullOrEmpty(fieldID) Then
@@ -1688,7 +1688,7 @@ Public Class MVLegend
 
 
                     Else
-                        .Write("""desc"": """ & Me._objMVLayer.Description.Replace(vbCrLf, "<br>") & """,")
+                        .Write("""desc"": """ & EscapeJsonText(Me._objMVLayer.Description.Replace(vbCrLf, "<br>")) & """,")
                         If Not Me.RendererType = RendererTypeEnum.RendererTypeOther Then
                             .Write("""field"": """ & fieldID & """,")
                         Else
@@ -1738,13 +1738,13 @@ Public Class MVLegend
                             End If
                             If Not symbolValue.Shape = "text" Then
                                 If Not Double.IsNaN(symbolValue.FromValue) And Not Double.IsNaN(symbolValue.ToValue) Then
-                                    .Write("""value"":""" & symbolValue.Value & """,")
+                                    .Write("""value"":""" & EscapeJsonText(symbolValue.Value) & """,")
                                     ' min and max are written as numbers; the other numeric
                                     ' attributes are written as strings.
                                     .Write("""min"":" & symbolValue.FromValue.ToXmlString(False) & ",")
                                     .Write("""max"":" & symbolValue.ToValue.ToXmlString(False))
                                 Else
-                                    .Write("""value"":""" & symbolValue.Value & """")
+                                    .Write("""value"":""" & EscapeJsonText(symbolValue.Value) & """")
                                 End If
                             Else
                                 ' Header text has its double quotes replaced with single quotes,
@@ -1776,6 +1776,10 @@ Public Class MVLegend
 
 
     End Sub
+    Private Shared Function EscapeJsonText(ByVal text As String) As String
+        If String.IsNullOrEmpty(text) Then Return text
+        Return text.Replace("\", "\\").Replace("""", "\""")
+    End Function
     Friend Sub DeSerialize(ByVal rootEle As XElement)
         Dim legendElem = rootEle.Element("Legend")
         If Not legendElem Is Nothing Then
