@@ -1709,10 +1709,11 @@ Public Class MVProject
 	''' what DeSerialize reads.
 	''' </summary>
 	Public Function Serialize(ByVal outPath As String) As Boolean
+		Dim objXmlWriter As XmlWriter = Nothing
 		Try
 			Dim sWriter As XmlWriterSettings = New XmlWriterSettings
 			sWriter.Indent = True
-			Dim objXmlWriter As XmlWriter = XmlWriter.Create(outPath, sWriter)
+			objXmlWriter = XmlWriter.Create(outPath, sWriter)
 			objXmlWriter.WriteStartElement("Project")
 
 			'get all the properties of the MVProject object  
@@ -1823,6 +1824,7 @@ Public Class MVProject
 		Catch ex As Exception
 			' Failures are reported through WorkTextEvent and give False; the file may be left
 			' partly written.
+			If objXmlWriter IsNot Nothing Then objXmlWriter.Close()
 			DoMessaging(ex.Message, False)
 			Return False
 		End Try
