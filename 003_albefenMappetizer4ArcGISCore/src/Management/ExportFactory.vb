@@ -213,11 +213,11 @@ Public Class ExportFactory
 
         ' remove temporary file geodatabase
         _objProject.DoMessaging("Remove temporary files", False)
-        ' Directory.Delete without the recursive flag only removes an empty folder. Any failure is
+        ' Directory.Delete with the recursive flag removes the folder and its contents. Any failure is
         ' swallowed, so the export still reports success.
         Try
             If Directory.Exists(TempFgdbName) Then ' remove temporary file geodatabase
-                Directory.Delete(TempFgdbName)
+                Directory.Delete(TempFgdbName, True)
             End If
         Catch ex As Exception
 
