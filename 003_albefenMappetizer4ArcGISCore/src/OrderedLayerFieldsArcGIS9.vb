@@ -69,14 +69,14 @@ Friend Class OrderedLayerFieldsArcGIS9
             Next
         End If
         'skip reordering
-        If _objFieldInfoSet.Count = 0 OrElse _objFieldInfoSet.Count + 1 >= layerFields.FieldCount OrElse CorrectFieldOrder() Then
+        If _objFieldInfoSet.Count = 0 OrElse _objFieldInfoSet.Count >= layerFields.FieldCount OrElse CorrectFieldOrder() Then
             ' An empty set, for example when every stored name is stale, stays empty. A set
-            ' one short of the layer's field count is kept without the absent field, because
+            ' as large as the layer's field count is kept as it is, because
             ' OrElse then never calls CorrectFieldOrder.
             Return 'everything done
         End If
 
-        ' This is reached only when at least two fields were missing and the count still
+        ' This is reached only when at least one field was missing and the count still
         ' differs after CorrectFieldOrder appended them.
         For j As Integer = 0 To layerFields.FieldCount - 1
             'add field to map
