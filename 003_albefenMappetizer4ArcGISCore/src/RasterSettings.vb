@@ -120,6 +120,7 @@ Public Class RasterSettings
                 rasterLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat, True), RasterFormatEnum)
             End If
             rasterLayer.RasterTileSize = RasterTileSize
+            rasterLayer.RasterMaxZoomLevel = RasterMaxZoomLevel
             rasterLayer.RasterCompressionRate = RasterCompressionRate
             rasterLayer.UseTransparency = UseTransparency
         Next
@@ -128,6 +129,7 @@ Public Class RasterSettings
                 rasterCatalogLayer.RasterFormat = CType([Enum].Parse(GetType(RasterFormatEnum), Me.RasterFormat, True), RasterFormatEnum)
             End If
             rasterCatalogLayer.RasterTileSize = RasterTileSize
+            rasterCatalogLayer.RasterMaxZoomLevel = RasterMaxZoomLevel
             rasterCatalogLayer.RasterCompressionRate = RasterCompressionRate
             rasterCatalogLayer.UseTransparency = UseTransparency
         Next
