@@ -274,7 +274,7 @@ Namespace Symbols
                                     lstStyles.Add("stroke-width", GeneralHelpers.Between((_dblStrokeWidth * dblLegMapKoeff), 1, Constants.MaxStrokeWidth).ToString)
                                 End If
                             Else
-                                lstStyles.Add("stroke-width", Math.Min(ConvertHelpers.RoundPreventZero(_dblStrokeWidth * dblLegMapKoeff, Constants.MaxStrokeWidth), intPrecision).ToString)
+                                lstStyles.Add("stroke-width", Math.Min(ConvertHelpers.RoundPreventZero(_dblStrokeWidth * dblLegMapKoeff, intPrecision), Constants.MaxStrokeWidth).ToString)
                             End If
                             lstStyles.Add("stroke", _strStrokeColor)
                             If _strStrokeCap <> "" Then lstStyles.Add("stroke-linecap", _strStrokeCap)
@@ -324,7 +324,7 @@ Namespace Symbols
                         If strSuffix.ToLower = "leg" Then 'only in legend
                             lstStyles.Add("stroke-width", GeneralHelpers.Between((_dblStrokeWidth * dblLegMapKoeff), 1, Constants.MaxStrokeWidth).ToString)
                         Else
-                            lstStyles.Add("stroke-width", Math.Min(ConvertHelpers.RoundPreventZero(_dblStrokeWidth * dblLegMapKoeff, Constants.MaxStrokeWidth), intPrecision).ToString)
+                            lstStyles.Add("stroke-width", Math.Min(ConvertHelpers.RoundPreventZero(_dblStrokeWidth * dblLegMapKoeff, intPrecision), Constants.MaxStrokeWidth).ToString)
                         End If
                         If Not String.IsNullOrEmpty(_strStrokeCap) Then lstStyles.Add("stroke-linecap", _strStrokeCap)
                         If Not String.IsNullOrEmpty(_strStrokeJoin) Then lstStyles.Add("stroke-linejoin", _strStrokeJoin)
@@ -703,14 +703,13 @@ Namespace Symbols
         End Function
 
         ''' <summary>
-        ''' Returns False, with nothing set, for a missing symbol, a width of 0 or a missing colour.
+        ''' Returns False, with nothing set, for no symbol, zero width or a colourless non-picture line.
         ''' Width and colour always come from the outer symbol, even when it is multi-layer.
         ''' </summary>
         Private Function SetLineProperties(objLineSymbol As ILineSymbol) As Boolean
             If objLineSymbol Is Nothing Then Return False
             If objLineSymbol.Color Is Nothing And Not TypeOf (objLineSymbol) Is IPictureLineSymbol Then Return False 'at least  color or Picture!!!
             If objLineSymbol.Width = 0 Then Return False
-            If objLineSymbol.Color Is Nothing Then Return False
             _dblStrokeWidth = objLineSymbol.Width
             MakeStrokeColorSettings(objLineSymbol.Color)
             ' For a multi-layer line, dashes, caps and joins are taken from the first visible
