@@ -28,10 +28,8 @@ Namespace Symbols
 
                     AnalyseMultiLayerMarkerSymbol(ID, symbol)
 
-                End If
-
-                'Behandlung der (transformierten) Diagramm-Symbole
-                If TypeOf symbol Is IBarChartSymbol Then
+                    'Behandlung der (transformierten) Diagramm-Symbole
+                ElseIf TypeOf symbol Is IBarChartSymbol Then
 
                     AnalyseBarChartSymbol(ID, symbol)
 
@@ -107,12 +105,14 @@ Namespace Symbols
             If TypeOf objMultiLayerFillSymbol.Layer(0) Is ILineFillSymbol Then
 
                 Dim objPatterns As Patterns = Nothing
+                Dim intSimpleFills As Integer = 0
                 For i As Integer = 0 To objMultiLayerFillSymbol.LayerCount - 1
                     If objLayerVisible.LayerVisible(i) Then
                         If TypeOf objMultiLayerFillSymbol.Layer(i) Is ISimpleFillSymbol Then
                             ' objPatterns is passed as it stands at this point. A simple fill
                             ' visited before any usable line fill therefore gets Nothing.
-                            AddToList(strID, New CSSStyle(objMultiLayerFillSymbol.Layer(i), objPatterns))
+                            AddToList(If(intSimpleFills = 0, strID, String.Concat(strID, i.ToString)), New CSSStyle(objMultiLayerFillSymbol.Layer(i), objPatterns))
+                            intSimpleFills += 1
                         ElseIf TypeOf objMultiLayerFillSymbol.Layer(i) Is ILineFillSymbol Then
                             Dim lineFillSymbol As ILineFillSymbol = objMultiLayerFillSymbol.Layer(i)
                             If lineFillSymbol.LineSymbol IsNot Nothing Then
@@ -203,12 +203,14 @@ Namespace Symbols
                 If TypeOf objMultiLayerMarkerSymbol.Layer(0) Is ICharacterMarkerSymbol Then
                     'Alle Layer eigenständig auflisten, wobei bei der Ausgabe immer die Gesamtgröße der Markers (höchster Font-Size-Wert) ausgegeben wird
                     'Aufzählung zunächst von unten nach oben
+                    Dim intCharMarkers As Integer = 0
                     For i As Integer = objMultiLayerMarkerSymbol.LayerCount - 1 To 0 Step -1
 
                         If objLayerVisible.LayerVisible(i) Then
                             ' Non-character layers are skipped in this mode.
                             If TypeOf objMultiLayerMarkerSymbol.Layer(i) Is ICharacterMarkerSymbol Then
-                                AddToList(strID, New CSSStyle(objMultiLayerMarkerSymbol.Layer(i)))
+                                AddToList(If(intCharMarkers = 0, strID, String.Concat(strID, i.ToString)), New CSSStyle(objMultiLayerMarkerSymbol.Layer(i)))
+                                intCharMarkers += 1
                             End If
                         End If
                     Next
