@@ -168,7 +168,7 @@ Friend Class Character
         ' "none", since SVG's default pointer-events ignore unpainted fill.
         If (_blnChartPointerEventOff) Then
             dicCssSettings.Add("pointer-events", "none")
-        ElseIf (_blnNeedsPointerEvent And _dblFillOpacity = 0 And strSuffix.ToLower = "map") Then
+        ElseIf (_blnNeedsPointerEvent And _strFillColor = "none" And strSuffix.ToLower = "map") Then
             dicCssSettings.Add("pointer-events", "all")
         End If
 
