@@ -154,7 +154,7 @@ Namespace Symbols
                 ' every index otherwise.
                 If blnOnlyFirstLast And i = 0 Or blnOnlyFirstLast And i = objColorRamp.Size - 1 Or Not blnOnlyFirstLast Then
                     ' Single ramp (intStep 0), step 100, Size 5: offsets 0, 25, 50, 75, 100.
-                    Dim strOffset As String = Math.Round(((_dblGradientStepSize * (intStep + 1)) / (objColorRamp.Size - 1)) * i, 2, MidpointRounding.AwayFromZero).ToXmlString & "%"
+                    Dim strOffset As String = Math.Round(_dblGradientStepSize * intStep + (_dblGradientStepSize / (objColorRamp.Size - 1)) * i, 2, MidpointRounding.AwayFromZero).ToXmlString & "%"
                     Dim strStyle As String = "stop-color:" & ConvertHelpers.GetRGBStringFromColor(objColorRamp.Color(i))
 
                     lstRamp.Add(<stop offset=<%= strOffset %> style=<%= strStyle %>
@@ -171,10 +171,10 @@ Namespace Symbols
             Dim lstRamp As New List(Of XElement)
 
             ' Runs from the last colour down so that the offsets rise, since SVG expects
-            ' non-decreasing stop offsets. Example: Size 3, GradientPercentage 60 gives 40%, 70%,
+            ' non-decreasing stop offsets. Example: Size 3, GradientPercentage 0.6 gives 40%, 70%,
             ' 100%. The first ramp colour sits at 100%.
             For i As Integer = ColorRamp.Size - 1 To 0 Step -1
-                Dim strOffset As String = (100.0 - Math.Round((((GradientPercentage) / (ColorRamp.Size - 1)) * i), 2, MidpointRounding.AwayFromZero)).ToXmlString & "%"
+                Dim strOffset As String = (100.0 - Math.Round((((100.0# * GradientPercentage) / (ColorRamp.Size - 1)) * i), 2, MidpointRounding.AwayFromZero)).ToXmlString & "%"
                 Dim strStyle As String = "stop-color:" & ConvertHelpers.GetRGBStringFromColor(ColorRamp.Color(i))
 
                 lstRamp.Add(<stop offset=<%= strOffset %> style=<%= strStyle %>
