@@ -226,11 +226,12 @@ Namespace Templates
 
                     ' The image size is cached here so TitleHeight can use it. An empty path
                     ' resets it to an empty MVSize.
-                    Dim objTitleImage As Bitmap = New Bitmap(value)
+                    Using objTitleImage As Bitmap = New Bitmap(value)
 
-                    If Not objTitleImage Is Nothing Then
-                        Me._objTitleImageSize = New MVSize(objTitleImage.Size.Width, objTitleImage.Size.Height)
-                    End If
+                        If Not objTitleImage Is Nothing Then
+                            Me._objTitleImageSize = New MVSize(objTitleImage.Size.Width, objTitleImage.Size.Height)
+                        End If
+                    End Using
                 End If
                 Me._strTitleImagePath = value
             End Set
@@ -365,7 +366,7 @@ Namespace Templates
                     If xmlReader.IsStartElement() AndAlso xmlReader.HasAttributes Then
                         If xmlReader.Name = "ColorScheme" Then
                             xmlReader.MoveToAttribute("name")
-                            If xmlReader.Value.ToLower = "white" Or xmlReader.Value.ToLower = "anthrazit" Then
+                            If xmlReader.Value.ToLower = "white" Or xmlReader.Value.ToLower = "anthracite" Then
                                 lstAvailableColorSchemes.Add(xmlReader.Value)
                                 intColors += 1
                             End If
