@@ -44,7 +44,10 @@ Public Class TemplateMap
     Public Sub New(ByVal windowSize As Coretools.MVSize)
         SetMapWindowSize(windowSize)
         _objMapWindowSize = New Coretools.MVSize(0R, 0R)
-        _intBoundingThickness = 0
+        BoundingBoxThickness = 0
+        NormalisationBase = 10000
+        BoundingBoxColor = "Black"
+        ResizeMap = True
 	End Sub
 
 	Friend Sub SetMapWindowSize(ByVal windowSize As Coretools.MVSize)
@@ -59,11 +62,11 @@ Public Class TemplateMap
     ''' </summary>
     Friend Sub CorrectWidthAndHeight(ByVal dblSizeRatio As Double)
         If _objOrigMapWindowSize.Height <> 0 Then
-			_objMapWindowSize.Height = _objOrigMapWindowSize.Height - (2 * _intBoundingThickness)
+			_objMapWindowSize.Height = _objOrigMapWindowSize.Height - (2 * BoundingBoxThickness)
 			If _objOrigMapWindowSize.Width = 0 Then
 				_objMapWindowSize.Width = Helpers.ConvertHelpers.ConvertToInteger((dblSizeRatio * _objMapWindowSize.Height))
 			Else
-				_objMapWindowSize.Width = _objOrigMapWindowSize.Width - (2 * _intBoundingThickness)
+				_objMapWindowSize.Width = _objOrigMapWindowSize.Width - (2 * BoundingBoxThickness)
 			End If
 		End If
 	End Sub
