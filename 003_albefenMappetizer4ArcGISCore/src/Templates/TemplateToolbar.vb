@@ -249,7 +249,9 @@ Namespace Templates
                 End If
 
                 'Legend Button 
-                .WriteLine("  dojo.connect(dojo.byId(""MVtoolbar.legend""),""onclick"",mv_showLegendInFP);")
+                If (mvProject.LegendTemplate.IsActivated) Then
+                    .WriteLine("  dojo.connect(dojo.byId(""MVtoolbar.legend""),""onclick"",mv_showLegendInFP);")
+                End If
 
                 'Siteinfo or Help Button
                 If ((ShowHelp = False) And (mvProject.SiteInfo.IsActivated)) Then
@@ -413,9 +415,9 @@ Namespace Templates
                     ' Every active background layer is treated as an MVMapTileServer here. A layer
                     ' of another type cannot be assigned to this variable.
                     Dim tms As MVMapTileServer = mvLayer
-                    ' This tracks the widest layer name in pixels, measured in the template's
-                    ' normal font.
-                    maxValue = System.Math.Max(StringHelpers.GetTextLength(tms.Name, fntNormal), maxValue)
+                    ' This tracks the widest displayed alias name in pixels, measured in the
+                    ' template's normal font.
+                    maxValue = System.Math.Max(StringHelpers.GetTextLength(tms.AliasName, fntNormal), maxValue)
                     ' The option value is the name with spaces replaced by underscores, the same
                     ' key format used by the dropdown variant.
                     Dim value As String = mvLayer.Name.Replace(" ", "_")
