@@ -62,7 +62,7 @@ Namespace Tiling
         End Sub
 
         ''' <summary>
-        ''' A null geometry is ignored. Unless the grid has more than one column and more than one
+        ''' A null geometry is ignored. Unless the grid has more than one column or more than one
         ''' row, everything goes to column 0, row 0 of folder _intFolderNumber.
         ''' </summary>
         Friend Overrides Sub WriteGeometryIntoTile(ByVal vectorShape As ESRI.ArcGIS.Geometry.IGeometry, ByVal svgCode As Generic.List(Of XElement))
@@ -80,7 +80,7 @@ Namespace Tiling
 
             Dim strTileKey As String = String.Format("{0}_{1}_{2}", _intFolderNumber.ToString, "0", "0")
 
-            If CountColumns > 1 And CountRows > 1 Then
+            If CountColumns > 1 Or CountRows > 1 Then
 
                 Select Case vectorShape.GeometryType
 
@@ -289,7 +289,7 @@ Namespace Tiling
                 End If
             End If
 
-            Dim objDataLayer As albefen.Mappetizer4ArcGIS.Core.Layers.MVLayer = CType(_objMVLayer, albefen.Mappetizer4ArcGIS.Core.Layers.MVGraphicsLayer).AssociatedLayer
+            Dim objDataLayer As albefen.Mappetizer4ArcGIS.Core.Layers.MVLayer = If(objGraphicsLayer Is Nothing, Nothing, objGraphicsLayer.AssociatedLayer)
             If Not objDataLayer Is Nothing AndAlso objDataLayer.LayerType = LayerTypeEnum.LayerTypeFeature Then
                 ' For a feature data layer, this number names the level 0 folder when TileFolders
                 ' is 0.
