@@ -159,7 +159,7 @@ Namespace Tiling
                     ' "/" is floating point division in Visual Basic, so a compression rate of 85
                     ' gives a quality of 0.85.
                     Dim dblTQ As Double = CDbl(mvRasterLayer.RasterCompressionRate / 100)
-                    strParams = strParams & " /tq:" & dblTQ.ToString()
+                    strParams = strParams & " /tq:" & dblTQ.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 ' -1 means no maximum level is passed, so the tool picks one.
