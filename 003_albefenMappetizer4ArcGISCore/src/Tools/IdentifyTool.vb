@@ -172,7 +172,7 @@ Namespace Tools
                 ' Names are resolved through the parent layer. Names that no longer exist on the
                 ' layer are dropped.
                 eleChartValueFields = planningToolEle.Element("ChartValueFieldNames")
-                For Each strFieldName In eleChartValueFields.Value.Split(","c)
+                For Each strFieldName In If(eleChartValueFields Is Nothing, String.Empty, eleChartValueFields.Value).Split(","c)
                     If Not String.IsNullOrEmpty(strFieldName) Then
                         Dim objField = parent.GetField(strFieldName)
                         If objField IsNot Nothing Then
