@@ -71,14 +71,14 @@ Public Class ScalingTool
         Dim diffValue As Double 'Wert der Grundlage fuer die Skalierung ist
         Dim segmentWith As Double 'Wert der pro Segment in Map-Units zur Verwendung kommt
 
-        If CLng(tmpPlotMeterValue).ToString.Length = 1 Then
+        If CLng(Math.Floor(tmpPlotMeterValue)).ToString.Length = 1 Then
             multiplikator = CLng(tmpPlotMeterValue)
             diffValue = 1.0
         Else
             ' diffValue is the power of ten below the value's leading digit. Example: 9800 has
             ' four digits, which gives 1000.
             diffValue = 1.0
-            For i As Integer = 1 To CLng(tmpPlotMeterValue).ToString.Length - 1 Step 1
+            For i As Integer = 1 To CLng(Math.Floor(tmpPlotMeterValue)).ToString.Length - 1 Step 1
                 diffValue *= 10.0
             Next
         End If
