@@ -976,7 +976,7 @@ Namespace Tools
         ''' Writes the startup mv_colorMapChange calls, one per handle. Handles are JavaScript
         ''' literals: DefaultHandleId goes out unquoted as the number 1, while group and
         ''' filter-query IDs are wrapped in double quotes. Any exception ends the output for the
-        ''' rest of the list without a message.
+        ''' rest of the list and is traced, so the export goes on.
         ''' </summary>
         Friend Sub WriteJSDocSettings(writeStream As StreamWriter, exportProject As MVProject, printPage As Boolean, layerList As ReadOnlyCollection(Of MVLayer), grouplist As Boolean)
             Dim DatabaseTool As DatabaseTool = exportProject.DatabaseSettings
@@ -1074,6 +1074,7 @@ Namespace Tools
                     Next
                 End If
             Catch ex As Exception
+                Logging.TraceFunctions.TraceInformation("Error in SharedLayersTool.WriteJSDocSettings: " & ex.Message)
             End Try
         End Sub
 
@@ -1165,6 +1166,7 @@ Namespace Tools
                     Next
                 End If
             Catch ex As Exception
+                Logging.TraceFunctions.TraceInformation("Error in SharedLayersTool._WriteJSDocSettings: " & ex.Message)
             End Try
         End Sub
 
