@@ -231,9 +231,9 @@ Namespace Tools
                         .WriteLine("<p>")
 
                         ' Comment
-                        Me.Comment.Replace(vbCrLf, Convert.ToChar(10))
+                        Dim strComment As String = Me.Comment.Replace(vbCrLf, Convert.ToChar(10))
 
-                        For Each strRow As String In Me.Comment.Split(Convert.ToChar(10))
+                        For Each strRow As String In strComment.Split(Convert.ToChar(10))
                             .Write(strRow)
                             .Write("<br>")
                         Next
