@@ -162,7 +162,7 @@ Friend Class ZoomToTool
 
             Dim strWidth As String = Math.Min(intMaxWidth, MaxWidth).ToString()
 
-            Dim strPlaceHolder As String = objMVFeatureLayer.GetField(objMVFeatureLayer.ZoomtoFieldIndex(0)).AliasName
+            Dim strPlaceHolder As String = objMVFeatureLayer.GetField(objMVFeatureLayer.ZoomtoFieldIndex(0)).AliasName.Replace("\", "\\").Replace("'", "\'").Replace("""", "&quot;")
             Dim strChangeAction As String = "function() { " & strFirstAction & " }"
             ' Hyphens become underscores because data-dojo-id makes the store a global JavaScript
             ' name. For example, "lyr-3" gives "lyr_3Store", the same name WriteHtmlStoreDiv
@@ -262,7 +262,7 @@ Friend Class ZoomToTool
             End If
 
             Dim strFirstAction As String = "mv_zoomObjectDojo(this.item,'" & strZoomObjectFieldVerweis & "','" & strLayerID & "'," & strFreie & "," & strZoomTo & ",false," & strHighlight & ");"
-            Dim strPlaceHolder As String = objMVFeatureLayer.GetField(objMVFeatureLayer.ZoomtoFieldIndex(0)).AliasName
+            Dim strPlaceHolder As String = objMVFeatureLayer.GetField(objMVFeatureLayer.ZoomtoFieldIndex(0)).AliasName.Replace("\", "\\").Replace("'", "\'").Replace("""", "&quot;")
             Dim strChangeAction As String = "function() { " & strFirstAction & " }"
             ' The store name comes from GetStoreName and matches the store div written by
             ' WriteHtmlStoreDiv.
@@ -361,7 +361,7 @@ Friend Class ZoomToTool
             intQuery += 1
         Next
 
-        strFinalResult.AppendLine("})")
+        If Not FirstTime Then strFinalResult.AppendLine("})")
         strFinalResult.AppendLine("  );")
         strFinalResult.AppendLine("  mv_Doc.SelectDependents = depArray;")
 
@@ -381,6 +381,7 @@ Friend Class ZoomToTool
     Friend Sub WriteHtmlStoreDiv(objWrite As StreamWriter, exportProject As MVProject)
         For Each strItem As String In Me._lstZoomToLayers
             Dim objMVFeatureLayer As MVFeatureLayer = TryCast(exportProject.GetLayerById(strItem), MVFeatureLayer)
+            If objMVFeatureLayer Is Nothing Then Continue For
 
             If objMVFeatureLayer.DatabaseAccess = DatabaseAccessEnum.DBAccessNone Then
                 Dim strJsonFileName As String = "./embfiles/" + strItem + "_json.js"
@@ -446,6 +447,9 @@ Friend Class ZoomToTool
 
         If objMVFeatureLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsCombobox Or objMVFeatureLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then
             strID = objProject.SharedLayers.GetSharedLayerIDForLayer(objMVFeatureLayer)
+            If String.IsNullOrEmpty(strID) Then
+                strID = objMVFeatureLayer.ID
+            End If
             Dim lyrShared As MVFeatureLayer = DirectCast(objProject.GetLayerById(strID), MVFeatureLayer)
             If lyrShared.NeedXmlTable(True) Then
                 Dim intID As Integer = lyrShared.GetField(objMVFeatureLayer.ZoomtoFieldIndex(0)).ID
@@ -567,7 +571,7 @@ Friend Class ZoomToTool
                     .Write("{")
                     .Write("""name"":""" & strClearText & """,")
                     .Write("""value"":""" & "MVClearSelection" + intID.ToString() & """")
-                    .Write("},")
+                    .Write("}")
                 End If
 
                 Dim intMax = 0
@@ -579,6 +583,7 @@ Friend Class ZoomToTool
                         strItem = strItem.Replace("\", "\\")
                         strItem = strItem.Replace("""", "\""")
                         intMax = intMax + 1
+                        If intMax > 1 Or Not String.IsNullOrEmpty(strClearText) Then .Write(",")
                         .Write("{")
 
 
@@ -591,11 +596,7 @@ Friend Class ZoomToTool
                             .Write("""name"":""" & strItem.Trim() & """")
                         End If
 
-                        If intMax = lstValues.Count Then
-                            .Write("}")
-                        Else
-                            .Write("},")
-                        End If
+                        .Write("}")
                     End If
                 Next
                 .Write("]}")
