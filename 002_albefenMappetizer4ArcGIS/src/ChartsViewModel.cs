@@ -131,7 +131,7 @@ namespace albefen.Mappetizer4ArcGIS
                         }
                         else
                         {
-                            _sbMessages.AppendLine(_objValidationMessage.Message);
+                            _sbMessages.AppendLine().Append(_objValidationMessage.Message);
                         }
                         _intCounter = checked(_intCounter + 1);
                     }
