@@ -2338,7 +2338,7 @@ Partial Public Class MVLegendEntry
                 If Not objBackgroundColor.IsEmpty Then objBitmap.MakeTransparent(objBackgroundColor)
 
                 If coBackgroundColor.IsEmpty = False Then
-                    Using objNewBitmap As New Bitmap(objImageConverter.ChangeBackgroundColor(objBitmap, coBackgroundColor))
+                    Using objBackImage As Image = objImageConverter.ChangeBackgroundColor(objBitmap, coBackgroundColor), objNewBitmap As New Bitmap(objBackImage)
                         SaveImage(objNewBitmap, strPictFilename)
                     End Using
                 Else
