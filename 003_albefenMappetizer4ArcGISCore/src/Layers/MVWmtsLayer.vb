@@ -192,7 +192,7 @@ Namespace Layers
                 sbUrl.Append("SERVICE=WMTS")
                 sbUrl.Append("&VERSION=" & strWmtsVersion)
                 sbUrl.Append("&REQUEST=GetTile")
-                sbUrl.Append("&LAYER=" & objWmtsLayerDesc.Identifier)
+                sbUrl.Append("&LAYER=" & System.Uri.EscapeDataString(objWmtsLayerDesc.Identifier))
 
                 'Add all styles in the description, at the current time and place only one is taken and used.
                 For i As Integer = 0 To objWmtsLayerDesc.StyleDescriptionCount - 1
