@@ -300,7 +300,7 @@ Namespace Symbols
                             ' A fill opacity of 0 leaves the fill "none", which would not receive
                             ' events. "all" makes both fill and visible stroke hit-testable;
                             ' "fill" covers the fill area alone.
-                            If _blnNeedsPointerEvent And _dblFillOpacity = 0 Then
+                            If _blnNeedsPointerEvent And (_dblFillOpacity = 0 Or lstStyles("fill") = "none") Then
                                 If _dblStrokeWidth > 0 And _dblStrokeOpacity > 0 Then
                                     lstStyles.Add("pointer-events", "all")
                                 Else
