@@ -1301,7 +1301,7 @@ Partial Public Class MVLegendEntry
                     ' events in the map.
                     If _blnChartPointerEventOff = True And ShapeType <> ShapeTypeEnum.ShapeTypePolygon Then
                         lstToReturn.Add("pointer-events", "none")
-                    ElseIf _blnNeedsPointerEvent = True And _dblFillOpacity = 0 Then
+                    ElseIf _blnNeedsPointerEvent = True And (_dblFillOpacity = 0 Or lstToReturn("fill") = "none") Then
                         If StrokeWidth > 0 And _dblStrokeOpacity > 0 Then lstToReturn.Add("pointer-events", "all") Else lstToReturn.Add("pointer-events", "fill")
                     End If
                 End If
