@@ -33,4 +33,19 @@ Public Class ExportFactoryTests
             Assert.Contains("AddType image/svg+xml .svg", read(".htaccess"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CreditsWithQuotesAndLineBreaksStayOneScriptString()
+        Using standIn As New StandInMap()
+            Dim application = standIn.Application()
+            CType(application.Document, ESRI.ArcGIS.ArcMapUI.MxDocument).Credits = "Survey ""North"" C:\maps" & vbCrLf & "2014"
+            Dim messages As String = String.Empty
+            Dim project = New ProjectFactory().CreateProject(application, messages)
+            project.ExportPath = Path.Combine(standIn.Folder, "web")
+
+            Assert.True(New ExportFactory().ExportArcMapFrame(project))
+
+            Assert.Contains("mv_Doc.Copyright = ""Survey \""North\"" C:\\maps\r\n2014"";", File.ReadAllText(Path.Combine(project.ExportPath, "embfiles/variables.js")))
+        End Using
+    End Sub
 End Class

@@ -86,6 +86,18 @@ Public Class LayerKindExportTests
     End Sub
 
     <Fact>
+    Public Sub AnAnnotationLayerWithoutClassesReachesTheMap()
+        Using standIn As New StandInMap()
+            Dim fc As New AnnotationFeatureClass("anno")
+            fc.AddAnnotation(New TextElementClass With {.Text = "River", .Geometry = New PointClass(2500, 2500)})
+            standIn.Map.AddLayer(New FDOGraphicsLayerClass With {.Name = "Anno", .FeatureClass = fc})
+
+            Dim svg = Export(standIn)("embfiles/map.svg")
+            Assert.Matches("<desc>Anno</desc>\s*<g[^>]*id=""th2""[^>]*>\s*<text class=""LTxt"" x=""5000"" y=""5000""[^>]*>River</text>", svg)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DefinitionQueriesFilterTheExportedFeatures()
         Using standIn As New StandInMap()
             CType(standIn.Map.Layer(0), FeatureLayer).DefinitionExpression = "NAME <> 'Towns 2'"
@@ -107,6 +119,18 @@ Public Class LayerKindExportTests
             Assert.Matches("<option value=""th1d0"">Parks 1</option>\s*<option value=""th1d1"">Parks 2</option>", read("index.html"))
             Assert.Contains("MV.Layer(""th1d1"",{InLegend:false,TurnedOn:false,Visible:false,Layertype:""TileLayer""})", read("embfiles/variables.js"))
             Assert.Contains("<g id=""legth1"">", read("embfiles/legendth1.svg"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextBothStruckThroughAndUnderlinedIsExported()
+        Using standIn As New StandInMap()
+            Dim symbol As New TextSymbolClass With {.Font = New stdole.StdFont With {.Name = "Arial", .Size = 10, .Strikethrough = True, .Underline = True}}
+            CType(standIn.Map.BasicGraphicsLayer, CompositeGraphicsLayerClass).AddElement(New TextElementClass With {.Text = "Old Town", .Geometry = New PointClass(2000, 3000), .Symbol = symbol})
+
+            Dim read = Export(standIn)
+
+            Assert.Matches("<text [^>]*text-decoration=""line-through underline""[^>]*>Old Town</text>", read("embfiles/map.svg"))
         End Using
     End Sub
 End Class

@@ -146,6 +146,26 @@ Public Class RendererExportTests
     End Sub
 
     <Fact>
+    Public Sub PointsWithoutARotationValueAreExported()
+        Using standIn As New StandInMap()
+            Dim fc As New FeatureClass("signs", esriGeometryType.esriGeometryPoint)
+            fc.AddField(New Field With {.Name = "ANGLE", .Type = esriFieldType.esriFieldTypeDouble})
+            For i = 0 To Points.Length - 1
+                Dim f As IFeature = fc.CreateFeature()
+                f.Shape = Points(i)
+                If i = 0 Then f.Value(fc.FindField("ANGLE")) = 30 ' the second point has no angle
+                f.Store()
+            Next
+            Dim marker As New SimpleMarkerSymbolClass With {.Color = Rgb(&HFF), .Size = 6}
+            standIn.Map.AddLayer(New FeatureLayer With {.Name = "Signs", .FeatureClass = fc, .Renderer = New SimpleRendererClass With {.Symbol = marker, .RotationField = "ANGLE"}})
+
+            Dim svg = Export(standIn)("embfiles/map.svg")
+            Assert.Contains("id=""th2rec1""", svg)
+            Assert.Contains("id=""th2rec2""", svg)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RefusedRenderersAndSymbolsGetTheirMessage()
         Using standIn As New StandInMap()
             Dim mixed As New MultiLayerMarkerSymbolClass

@@ -78,6 +78,17 @@ Public Class ToolExportTests
     End Sub
 
     <Fact>
+    Public Sub ScaleBarJustBelowAPowerOfTenStillHasSegments()
+        Using standIn As New StandInMap()
+            ' A point at x 4366 widens the map so the bar covers 999.6 m, which rounds up to 1000.
+            standIn.AddLayer("Edge", esriGeometryType.esriGeometryPoint, 0, New PointClass(4366, 2000))
+            Dim web = Export(standIn, Sub(p) Assert.True(p.ScalingTool.IsActivated))
+            ' 4 segments of 200 m, 33.214 px each, not 0 segments of NaN px.
+            Assert.Contains("mv_Scalebar.userSettings(4,33.214,200);", Read(web, "embfiles/variables.js"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MapWithoutUnitsGetsNoScaleBarNorScaleInput()
         Using standIn As New StandInMap()
             standIn.Map.MapUnits = esriUnits.esriUnknownUnits
