@@ -1219,8 +1219,8 @@ Friend Class MVRecord
         pointX = pointX + Me.LegendEntry.MarkerXOffset * Me.GetCorrectionFactor
         pointY = pointY - Me.LegendEntry.MarkerYOffset * Me.GetCorrectionFactor
 
-        Dim tmpPointY As Double = pointX
-        Dim tmpPointX As Double = pointY
+        Dim rotateCenterX As Double = pointX
+        Dim rotateCenterY As Double = pointY
 
         Dim isStyle As Boolean = Me.LegendEntry.HasCSSEntries Or Me.GraphicShapeType = GraphicShapeEnum.GraphicShapePropSymbol
 
@@ -1275,7 +1275,7 @@ Friend Class MVRecord
 
         Dim angleValue As Double = (Me.RotationAngle + Me.LegendEntry.Angle) * -1
         If angleValue <> 0 Then
-            pointElement.SetAttributeValue(XName.Get("transform"), "rotate(" & angleValue.ToXmlString & "," & tmpPointY.ToXmlString & "," & tmpPointX.ToXmlString & ")")
+            pointElement.SetAttributeValue(XName.Get("transform"), "rotate(" & angleValue.ToXmlString & "," & rotateCenterX.ToXmlString & "," & rotateCenterY.ToXmlString & ")")
         End If
 
         Return pointElement
@@ -1306,31 +1306,31 @@ Friend Class MVRecord
         End If
 
         'create SVG code
-        Dim tObjMTElement As XElement = Nothing
+        Dim textElement As XElement = Nothing
         Dim lineCount As Integer = 0
 
         If strText.Contains(vbCrLf) = True Then
-            tObjMTElement = <text class=<%= objClass %> x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %>></text>
-            tObjMTElement.Add(Me.MakeMultilineText(strText, pointX, lineCount))
+            textElement = <text class=<%= objClass %> x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %>></text>
+            textElement.Add(Me.MakeMultilineText(strText, pointX, lineCount))
         Else
-            tObjMTElement = <text class=<%= objClass %> x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %>><%= strText.RemoveInvalidXmlChars() %></text>
+            textElement = <text class=<%= objClass %> x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %>><%= strText.RemoveInvalidXmlChars() %></text>
         End If
         If Not TypeOf Me._objGeometry Is IMultipoint Then
             If String.IsNullOrEmpty(_strID) = False Then
-                tObjMTElement.Add(New XAttribute("id", Me._strID))
+                textElement.Add(New XAttribute("id", Me._strID))
             End If
         End If
         If blnBold = True Then
-            tObjMTElement.Add(New XAttribute("font-weight", "bold"))
+            textElement.Add(New XAttribute("font-weight", "bold"))
         End If
         If blnItalic = True Then
-            tObjMTElement.Add(New XAttribute("font-style", "italic"))
+            textElement.Add(New XAttribute("font-style", "italic"))
         End If
         If objSymbol.Font.Strikethrough = True Then
-            tObjMTElement.Add(New XAttribute("text-decoration", "line-through"))
+            textElement.Add(New XAttribute("text-decoration", "line-through"))
         End If
         If blnUnderline = True Then
-            tObjMTElement.SetAttributeValue(XName.Get("text-decoration"), If(objSymbol.Font.Strikethrough = True, "line-through underline", "underline"))
+            textElement.SetAttributeValue(XName.Get("text-decoration"), If(objSymbol.Font.Strikethrough = True, "line-through underline", "underline"))
         End If
 
         Dim dx As Double = 0
@@ -1338,15 +1338,15 @@ Friend Class MVRecord
         If lineCount > 0 Then
             If objSymbol.HorizontalAlignment = esriTextHorizontalAlignment.esriTHACenter _
                 Or (objClass = "LTxtM" And Me.GraphicShapeType = GraphicShapeEnum.GraphicShapeLabelSymbol) Then
-                tObjMTElement.Add(New XAttribute("text-anchor", "middle"))
+                textElement.Add(New XAttribute("text-anchor", "middle"))
             ElseIf objSymbol.HorizontalAlignment = esriTextHorizontalAlignment.esriTHARight Then
-                tObjMTElement.Add(New XAttribute("text-anchor", "end"))
+                textElement.Add(New XAttribute("text-anchor", "end"))
             End If
             dy = (lineCount - 1) * -1
 
 
         ElseIf objClass = "LTxtM" And Me.GraphicShapeType = GraphicShapeEnum.GraphicShapeLabelSymbol Then
-            tObjMTElement.Add(New XAttribute("text-anchor", "middle"))
+            textElement.Add(New XAttribute("text-anchor", "middle"))
         End If
 
         If objSymbol.VerticalAlignment = esriTextVerticalAlignment.esriTVACenter Or (objClass = "LTxtM" And Me.GraphicShapeType = GraphicShapeEnum.GraphicShapeLabelSymbol) Then
@@ -1354,7 +1354,7 @@ Friend Class MVRecord
             dy += 0.4F
         End If
         If dy <> 0 Then
-            tObjMTElement.Add(New XAttribute("dy", dy.ToXmlString & "em"))
+            textElement.Add(New XAttribute("dy", dy.ToXmlString & "em"))
         End If
 
         If formatSymbol IsNot Nothing Then
@@ -1363,7 +1363,7 @@ Friend Class MVRecord
                 charSpacing = CInt(Math.Round(formatSymbol.CharacterSpacing / 20 * Me.GetCorrectionFactor, 0, MidpointRounding.AwayFromZero))
             End If
             If charSpacing <> 0 Then
-                tObjMTElement.Add(New XAttribute("letter-spacing", charSpacing & "px"))
+                textElement.Add(New XAttribute("letter-spacing", charSpacing & "px"))
             End If
         End If
 
@@ -1371,13 +1371,13 @@ Friend Class MVRecord
         Dim groupTransformation As XAttribute = Nothing
         If Not Me.IsAngleHorizontal Then
             groupTransformation = New XAttribute("transform", "rotate(" & (Me.RotationAngle * -1).ToXmlString & "," & pointX.ToXmlString & "," & pointY.ToXmlString & ")")
-            tObjMTElement.Add(groupTransformation)
+            textElement.Add(groupTransformation)
         End If
 
-        tObjMTElement.Add(New XAttribute("font-size", (objSymbol.Size * Me.GetCorrectionFactor * resizeFactor).ToXmlString & "px"))
+        textElement.Add(New XAttribute("font-size", (objSymbol.Size * Me.GetCorrectionFactor * resizeFactor).ToXmlString & "px"))
 
 
-        Return tObjMTElement
+        Return textElement
     End Function
     Private Function MakeMultilineText(ByVal strText As String, ByVal dblLeftAnchor As Double, ByRef intLineCount As Integer) As List(Of XElement)
         Dim sLines() As String = strText.Split(Chr(13))
@@ -1490,16 +1490,16 @@ Friend Class MVRecord
         If Not String.IsNullOrEmpty(Me.HyperlinkText) Then
             If Me.HyperlinkText.Contains("@") = True And Not Me.HyperlinkText.Contains("/") And Not Me.HyperlinkText.Contains("\") Then
                 'create SVG code
-                Dim aObjAElement As XElement = <a xlink:href=<%= "mailto:" & Me.HyperlinkText %> focusHighlight="none"/>
-                Return aObjAElement.CleanUpNS()
+                Dim anchorElement As XElement = <a xlink:href=<%= "mailto:" & Me.HyperlinkText %> focusHighlight="none"/>
+                Return anchorElement.CleanUpNS()
             ElseIf Me.HyperlinkText.Contains("js:") = True Then
                 'create SVG code
-                Dim aObjAElement As XElement = <a xlink:href=<%= "javascript:parent." & Mid(Me.HyperlinkText, 4) %> focusHighlight="none"/>
-                Return aObjAElement.CleanUpNS()
+                Dim anchorElement As XElement = <a xlink:href=<%= "javascript:parent." & Mid(Me.HyperlinkText, 4) %> focusHighlight="none"/>
+                Return anchorElement.CleanUpNS()
             Else
                 'create SVG code
-                Dim aObjAElement As XElement = <a xlink:href=<%= "javascript:mv_showWindow('" & JsStringContent(Me.HyperlinkText.Replace("\", "/")) & "')" %> focusHighlight="none"/>
-                Return aObjAElement.CleanUpNS()
+                Dim anchorElement As XElement = <a xlink:href=<%= "javascript:mv_showWindow('" & JsStringContent(Me.HyperlinkText.Replace("\", "/")) & "')" %> focusHighlight="none"/>
+                Return anchorElement.CleanUpNS()
             End If
         Else
             Return Nothing

@@ -537,12 +537,12 @@ Public NotInheritable Class AOHelpers
         If Not TypeOf layer Is IDataset Then Return String.Empty
         If Not TypeOf layer Is IFeatureLayer Then Return String.Empty
         Dim pDataset As IDataset = DirectCast(layer, IDataset)
-        Dim vFNn As IDatasetName2 = DirectCast(pDataset.FullName, IDatasetName2)
+        Dim objDatasetName As IDatasetName2 = DirectCast(pDataset.FullName, IDatasetName2)
         ' The workspace path and browse name are joined. Only shapefiles get ".shp" appended, so
         ' "C:\data" and "roads" give "C:\data\roads.shp". A geodatabase class gives the
         ' geodatabase path plus the class name.
         Dim strFilePath As String = Path.Combine(pDataset.Workspace.PathName, pDataset.BrowseName)
-        If vFNn.Category.ToLower.Contains("shapefile") Then strFilePath &= ".shp"
+        If objDatasetName.Category.ToLower.Contains("shapefile") Then strFilePath &= ".shp"
         Return strFilePath
     End Function
 

@@ -1277,11 +1277,11 @@ Public Class ProjectFactory
             ' Static locals live for the whole process and are shared by all ProjectFactory
             ' instances. This warning is therefore added at most once per session, to the first
             ' layer found with one of the listed glyph indices of that font.
-            Static ctyrStanding As Boolean = True
+            Static blnCharacterMarkerWarningPending As Boolean = True
             ' The font name is compared case-insensitively because both sides are lowered.
-            If (objCharacterMarkerSymbol.Font.Name.ToLower = "ESRI Default Marker".ToLower) AndAlso ((objCharacterMarkerSymbol.CharacterIndex = 33) Or (objCharacterMarkerSymbol.CharacterIndex = 34) Or (objCharacterMarkerSymbol.CharacterIndex = 88) Or (objCharacterMarkerSymbol.CharacterIndex = 40) Or (objCharacterMarkerSymbol.CharacterIndex = 41) Or (objCharacterMarkerSymbol.CharacterIndex = 87) Or (objCharacterMarkerSymbol.CharacterIndex = 89)) AndAlso (ctyrStanding) Then
+            If (objCharacterMarkerSymbol.Font.Name.ToLower = "ESRI Default Marker".ToLower) AndAlso ((objCharacterMarkerSymbol.CharacterIndex = 33) Or (objCharacterMarkerSymbol.CharacterIndex = 34) Or (objCharacterMarkerSymbol.CharacterIndex = 88) Or (objCharacterMarkerSymbol.CharacterIndex = 40) Or (objCharacterMarkerSymbol.CharacterIndex = 41) Or (objCharacterMarkerSymbol.CharacterIndex = 87) Or (objCharacterMarkerSymbol.CharacterIndex = 89)) AndAlso (blnCharacterMarkerWarningPending) Then
                 objMVFeatureLayer.ValidationMessages.Add(New ValidationMessage() With {.ValidationType = ValidationTypeEnum.ValidationWarning, .Message = My.Resources.Strings.MVLayer_CharacterMarkerSymbol})
-                ctyrStanding = False
+                blnCharacterMarkerWarningPending = False
             End If
         ElseIf (TypeOf objSymbol Is IPictureMarkerSymbol) Then
             objMVFeatureLayer.CanScaleSymbol = True

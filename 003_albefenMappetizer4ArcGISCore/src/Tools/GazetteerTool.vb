@@ -331,21 +331,21 @@ Namespace Tools
 
         Friend Sub DeSerialize(ByVal rootEle As System.Xml.Linq.XElement, ByVal project As MVProject)
             ' The element name "gazetteer" is accepted when "GazetteerTool" is absent.
-            Dim planningToolEle = rootEle.Element("GazetteerTool")
+            Dim toolEle = rootEle.Element("GazetteerTool")
 
-            If planningToolEle Is Nothing Then
-                planningToolEle = rootEle.Element("gazetteer")
+            If toolEle Is Nothing Then
+                toolEle = rootEle.Element("gazetteer")
             End If
 
             'If no gazetteer is defined in the template then return
-            If (planningToolEle Is Nothing) Then Return
+            If (toolEle Is Nothing) Then Return
             Dim eleSearchLayerName As System.Xml.Linq.XElement = Nothing
 
             Try
 
 
                 'Collect the ID of the search layer
-                eleSearchLayerName = planningToolEle.Element("SearchLayerName")
+                eleSearchLayerName = toolEle.Element("SearchLayerName")
                 If Not eleSearchLayerName Is Nothing Then
                     ' SearchLayerName has the form ID_Name, as written by Serialize. For
                     ' "7_main_roads", parts(0) is "7" and the rejoined name is "main_roads", so
@@ -372,7 +372,7 @@ Namespace Tools
                     End If
                 Else
 
-                    If Not GetLayerWithID(planningToolEle, project) Then
+                    If Not GetLayerWithID(toolEle, project) Then
                         Return
                     End If
 
@@ -380,7 +380,7 @@ Namespace Tools
 
             Catch ex As Exception
                 ' Any error while resolving by name falls back to the SearchLayerID element.
-                If Not GetLayerWithID(planningToolEle, project) Then
+                If Not GetLayerWithID(toolEle, project) Then
                     Return
                 End If
 
@@ -388,7 +388,7 @@ Namespace Tools
 
             ' Reached only after a search layer was resolved. The field indexes come from the
             ' stored settings, not from SetSearchFields.
-            IOHelpers.DoDeSerialize(Me, planningToolEle)
+            IOHelpers.DoDeSerialize(Me, toolEle)
 
 
         End Sub

@@ -139,23 +139,23 @@ Namespace Tools
         Friend Sub DeSerialize(ByVal rootEle As System.Xml.Linq.XElement, ByVal parent As MVFeatureLayer)
 
             ' The element name "identify" is accepted when "IdentifyTool" is absent.
-            Dim planningToolEle = rootEle.Element("IdentifyTool")
+            Dim toolEle = rootEle.Element("IdentifyTool")
 
-            If (planningToolEle Is Nothing) Then
-                planningToolEle = rootEle.Element("identify")
+            If (toolEle Is Nothing) Then
+                toolEle = rootEle.Element("identify")
             End If
 
-            If planningToolEle Is Nothing Then Return
+            If toolEle Is Nothing Then Return
 
             ' The general settings are read first. The value-field list is then cleared and
             ' rebuilt, so entries already present never survive a load.
-            IOHelpers.DoDeSerialize(Me, planningToolEle)
+            IOHelpers.DoDeSerialize(Me, toolEle)
 
             ' collect the IDs of the value fields
             Dim eleChartValueFields As XElement = Nothing
 
             Try
-                eleChartValueFields = planningToolEle.Element("ChartValueFields")
+                eleChartValueFields = toolEle.Element("ChartValueFields")
             Catch ex As Exception
 
             End Try
@@ -171,7 +171,7 @@ Namespace Tools
             Else
                 ' Names are resolved through the parent layer. Names that no longer exist on the
                 ' layer are dropped.
-                eleChartValueFields = planningToolEle.Element("ChartValueFieldNames")
+                eleChartValueFields = toolEle.Element("ChartValueFieldNames")
                 For Each strFieldName In If(eleChartValueFields Is Nothing, String.Empty, eleChartValueFields.Value).Split(","c)
                     If Not String.IsNullOrEmpty(strFieldName) Then
                         Dim objField = parent.GetField(strFieldName)
