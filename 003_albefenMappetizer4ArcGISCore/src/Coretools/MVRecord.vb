@@ -711,8 +711,7 @@ Friend Class MVRecord
         Dim rectHeight As Double = objEnvelope.Height * Me._dblNormalizeFactor
 
         'create SVG code
-        Dim robjRElement As XElement = <rect x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %> width=<%= rectWidth.ToXmlString() %> height=<%= rectHeight.ToXmlString() %>/>
-        Return robjRElement
+        Return <rect x=<%= pointX.ToXmlString() %> y=<%= pointY.ToXmlString() %> width=<%= rectWidth.ToXmlString() %> height=<%= rectHeight.ToXmlString() %>/>
     End Function
     Private Function GetCircleElement() As XElement
         Dim objCircularArc As ESRI.ArcGIS.Geometry.ICircularArc = CType(CType(CType(Me._objGeometry, ESRI.ArcGIS.Geometry.IGeometryCollection).Geometry(0), ESRI.ArcGIS.Geometry.ISegmentCollection).Segment(0), ESRI.ArcGIS.Geometry.ICircularArc)

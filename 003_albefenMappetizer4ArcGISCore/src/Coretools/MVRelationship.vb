@@ -62,7 +62,7 @@ Namespace Coretools
             'check if relationship is not null
             If relationshipClass Is Nothing Then Return
             'is only valid if the destination of the relationshipclass is a table
-            If DirectCast(relationshipClass, ESRI.ArcGIS.Geodatabase.IRelationshipClass).DestinationClass Is Nothing Then Return
+            If relationshipClass.DestinationClass Is Nothing Then Return
             'set validity flag
             Me._blnIsValid = True
 

@@ -1800,9 +1800,8 @@ Public Class MVLegend
     ''' </summary>
     Friend Sub Serialize(ByVal xmlWriter As XmlWriter)
         xmlWriter.WriteStartElement("Legend")
-        Dim strXmlWriter = xmlWriter
         IOHelpers.DoSerialize(Me, xmlWriter)
-        strXmlWriter.WriteEndElement()
+        xmlWriter.WriteEndElement()
         xmlWriter.Flush()
 
     End Sub

@@ -119,8 +119,8 @@ Public Class ProjectFactory
     End Function
 
     Private Sub AnalyseMetaInformations(ByVal objMxDocument As IMxDocument)
-        Dim siteInfo As SiteInfoTool = CType(_objMVProject.SiteInfo, SiteInfoTool)
-        Dim objSpatialRef As ISpatialReference = CType(_objMap.SpatialReference, ISpatialReference)
+        Dim siteInfo As SiteInfoTool = _objMVProject.SiteInfo
+        Dim objSpatialRef As ISpatialReference = _objMap.SpatialReference
         If (objSpatialRef IsNot Nothing) AndAlso Not (TypeOf objSpatialRef Is IUnknownCoordinateSystem) Then
             ' Underscores become spaces, e.g. "WGS_1984_Web_Mercator" becomes "WGS 1984 Web
             ' Mercator". An unknown coordinate system leaves Projection unset.
@@ -1067,7 +1067,7 @@ Public Class ProjectFactory
         Try
             Dim objGeoFeatureLayer As IGeoFeatureLayer = CType(objMVLayer.Layer, IGeoFeatureLayer)
             If TypeOf _objMap.AnnotationEngine Is IMaplexAnnotateMap Then
-                objMaplexAnnotateMap = CType(_objMap.AnnotationEngine, IAnnotateMap)
+                objMaplexAnnotateMap = _objMap.AnnotationEngine
                 Dim objAnnotationEngine As IAnnotateMap = New AnnotateMapClass
                 _objMap.AnnotationEngine = objAnnotationEngine
             End If

@@ -189,7 +189,7 @@ Friend Class Character
         Dim dblHypPoint As Double = Math.Sqrt(dblXOffset ^ 2 + dblYOffset ^ 2)
         ' Starts at 2π minus the angle, so adding the offset's bearing turns it back by the symbol
         ' angle.
-        Dim dblAngleInRadiants As Double = ((CInt(360) - _dblAngle) * Math.PI) / 180
+        Dim dblAngleInRadiants As Double = ((360 - _dblAngle) * Math.PI) / 180
         Dim dblAngleFrom As Double = Math.PI / 2
         Dim dblAngleSouth As Double = Math.PI
         Dim dblAngleFromNorth As Double = ((3 * Math.PI) / 2)

@@ -137,7 +137,7 @@ Friend Class ZoomToTool
 
             ' Only these four numeric types pass false. OID, date and every other type are handled
             ' as strings.
-            Select Case CType(FeldTyp, esriFieldType)
+            Select Case FeldTyp
                 Case esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger
                     strNumberString = "false"
                 Case Else
@@ -245,7 +245,7 @@ Friend Class ZoomToTool
                     End If
             End Select
 
-            Select Case CType(FeldTyp, esriFieldType)
+            Select Case FeldTyp
                 Case esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger
                     strFreie = "false"
                 Case Else
