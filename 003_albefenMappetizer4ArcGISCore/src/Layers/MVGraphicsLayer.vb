@@ -224,7 +224,7 @@ Namespace Layers
 
             If LayerType <> LayerTypeEnum.LayerTypeElementChart Then
                 svgLayerGroup.Add(New XAttribute(ProjectFactory.ProjectNamespace + "scaleEle", String.Empty))
-                '<g> must have attribute pointer-events #112
+                '<g> must have attribute pointer-events
                 If LayerType <> LayerTypeEnum.LayerTypeGraphics Then
                     svgLayerGroup.Add(New XAttribute("pointer-events", "none"))
                 End If

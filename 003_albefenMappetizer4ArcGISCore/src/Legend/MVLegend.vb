@@ -897,7 +897,7 @@ Public Class MVLegend
         If Not objMVFeatureLayer Is Nothing Then
             ' Layers with database access that use legend rendering get these lines prefixed with
             ' "//", so the script is present but commented out.
-            If objMVFeatureLayer.DatabaseAccess <> 0 And objMVFeatureLayer.DatabaseAccessUseLegendRendering Then
+            If objMVFeatureLayer.DatabaseAccess <> DatabaseAccessEnum.DBAccessNone And objMVFeatureLayer.DatabaseAccessUseLegendRendering Then
                 strDisabled = "//"
             End If
         End If

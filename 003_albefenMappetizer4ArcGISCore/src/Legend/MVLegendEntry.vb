@@ -720,7 +720,7 @@ Partial Public Class MVLegendEntry
             ' well.
             If ShapeType = ShapeTypeEnum.ShapeTypeSingleLine Or ShapeType = ShapeTypeEnum.ShapeTypeMultiLine Then
                 Select Case _objParentLegend.GraphicShapeType
-                    Case CType(1, GraphicShapeEnum) To CType(3, GraphicShapeEnum), CType(5, GraphicShapeEnum) To CType(7, GraphicShapeEnum)
+                    Case GraphicShapeEnum.GraphicShapePropSymbol To GraphicShapeEnum.GraphicShapePropWidthSymbol, GraphicShapeEnum.GraphicShapePropAreaSymbol To GraphicShapeEnum.GraphicShapePropExclusionSymbol
                         If lstStyles.ContainsKey("stroke-width") = True Then lstStyles.Remove("stroke-width")
                 End Select
             End If
