@@ -1387,9 +1387,7 @@ Public Class WizardViewModel
     ''' <remarks></remarks>
     Private Function BrowserNeedWebServer(ByVal strBrowser As String) As Boolean
         ' Default
-        Dim result As Boolean = True
-
-        Return result
+        Return True
     End Function
 
     Private Sub ResetBasemapSelection()

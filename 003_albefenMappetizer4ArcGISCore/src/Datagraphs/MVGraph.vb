@@ -38,11 +38,11 @@ Namespace Datagraphs
         End Property
 
         ''' <summary>
-        ''' The type of the first series; a graph without series reports the enum's zero value.
+        ''' The type of the first series; a graph without series reports AreaGraph, the enum's first value.
         ''' </summary>
         Public ReadOnly Property GraphType As DatagraphTypeEnum
             Get
-                If _lstSeries.Count = 0 Then Return CType(0, DatagraphTypeEnum)
+                If _lstSeries.Count = 0 Then Return DatagraphTypeEnum.AreaGraph
                 Return _lstSeries(0).GraphType
             End Get
         End Property

@@ -372,7 +372,6 @@ Namespace Helpers
 
 #Region "serialize/deserialize"
         Public Shared Sub DoSerialize(ByVal serializeObject As Object, ByVal xmlWriter As XmlWriter)
-            Dim w As XmlWriter = xmlWriter
             Dim info As Reflection.PropertyInfo() = serializeObject.[GetType]().GetProperties()
             For Each pi As System.Reflection.PropertyInfo In info
                 ' A property whose getter throws, including ToString on a Nothing value, is
@@ -381,15 +380,14 @@ Namespace Helpers
                 If (pi.GetSetMethod(False) IsNot Nothing) AndAlso (pi.GetCustomAttributes(True).Count = 0) Then
                     Try
                         Select Case pi.PropertyType.Name
-                            Case "Double" : w.WriteElementString(pi.Name, CDbl(pi.GetValue(serializeObject, Nothing)).ToXmlString)
-                            Case Else : w.WriteElementString(pi.Name, pi.GetValue(serializeObject, Nothing).ToString())
+                            Case "Double" : xmlWriter.WriteElementString(pi.Name, CDbl(pi.GetValue(serializeObject, Nothing)).ToXmlString)
+                            Case Else : xmlWriter.WriteElementString(pi.Name, pi.GetValue(serializeObject, Nothing).ToString())
                         End Select
                     Catch ex As Exception
-                        w.WriteElementString(pi.Name, String.Empty)
+                        xmlWriter.WriteElementString(pi.Name, String.Empty)
                     End Try
                 End If
             Next
-            w = Nothing
         End Sub
 
         Public Shared Sub DoDeSerialize(ByVal serializeObject As Object, ByVal inXElement As Xml.Linq.XElement)

@@ -547,8 +547,7 @@ Public Class LayerContainer
     End Function
 
     Private Function GetLayerSVGFonts(ByVal objMVLayer As MVLayer) As List(Of XElement)
-        Dim lstSVGFonts As New List(Of XElement)
-        Return lstSVGFonts
+        Return New List(Of XElement)
     End Function
 
     ''' <summary>

@@ -154,9 +154,7 @@ Namespace Legend
         End Function
         Private Shared Function GetLayerSVGFonts(ByVal objMVLayer As MVLayer) As List(Of XElement)
 
-            Dim lstDefs As New List(Of XElement)
-
-            Return lstDefs
+            Return New List(Of XElement)
 
         End Function
 

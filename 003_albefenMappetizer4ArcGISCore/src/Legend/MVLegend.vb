@@ -768,26 +768,25 @@ Public Class MVLegend
             End If
 
             Dim strID As String = String.Empty
-            Dim objWriteStream = writeStream
 
             strID = "MV" & Me._strLegID & "Legend"
-            objWriteStream.WriteLine("<div id=""" & Me._strLegID & "LegDiv"">")
+            writeStream.WriteLine("<div id=""" & Me._strLegID & "LegDiv"">")
             If isGroupLayer Then
 
                 If printGrouplayerName Then
-                    objWriteStream.WriteLine("<div style=""margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
+                    writeStream.WriteLine("<div style=""margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
                 Else
-                    objWriteStream.WriteLine("<div style=""display:none;margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
+                    writeStream.WriteLine("<div style=""display:none;margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
                 End If
 
 
                 If Me._objMVLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then
                     strID = "MVlegend" & Me._strLegID
-                    objWriteStream.WriteLine("<div id=""" & strID & """ style=""margin-left:" & leftMargin & "px;"">")
+                    writeStream.WriteLine("<div id=""" & strID & """ style=""margin-left:" & leftMargin & "px;"">")
 
                 Else
                     strID = Me._strLegID & "Legend"
-                    objWriteStream.WriteLine("<div id=""" & strID & """ style=""margin-left:" & leftMargin & "px;"">")
+                    writeStream.WriteLine("<div id=""" & strID & """ style=""margin-left:" & leftMargin & "px;"">")
                     For Each sublay As MVLayer In CType(Me._objMVLayer, MVGroupLayer).SubLayers
                         If sublay.IsActiveAndValid And Not sublay.Legend Is Nothing Then
                             sublay.Legend.Handling = Me.Handling
@@ -795,23 +794,23 @@ Public Class MVLegend
                         End If
                     Next
                 End If
-                objWriteStream.WriteLine("</div>")
+                writeStream.WriteLine("</div>")
             Else
                 strID = Me._strLegID & "Legend"
                 If Me._objMVLayer.SharedGeometryType = SharedGeometryEnum.SharedGeomGroupCombobox Then
                     strID = "MVlegend" & Me._strLegID
                 Else
-                    objWriteStream.WriteLine("<div style=""margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
+                    writeStream.WriteLine("<div style=""margin:10px 0 10px 0;"">" & Me._objMVLayer.Name.Replace("'", "\'") & "</div>")
                 End If
 
-                objWriteStream.WriteLine("<div id=""" & strID & """>")
+                writeStream.WriteLine("<div id=""" & strID & """>")
                 If Not String.IsNullOrEmpty(Me._strLegendUrl) Then
-                    objWriteStream.WriteLine("<img src=""" & Me._strLegendUrl & """ alt=""Legend"">")
+                    writeStream.WriteLine("<img src=""" & Me._strLegendUrl & """ alt=""Legend"">")
                 End If
 
-                objWriteStream.WriteLine("</div>")
+                writeStream.WriteLine("</div>")
             End If
-            objWriteStream.WriteLine("</div>")
+            writeStream.WriteLine("</div>")
         End If
     End Sub
     ''' <summary>
@@ -821,7 +820,6 @@ Public Class MVLegend
     ''' </summary>
     Private Function GetButtonText(ByVal objExportProject As MVProject, ByRef intButtonCount As Integer, ByVal blnUseAutoCombo As Boolean) As String
         Dim sbButtons As New StringBuilder
-        Dim strButtons As StringBuilder = sbButtons
         Dim sbButtonText As New StringBuilder
 
         ''''' Meta '''''
@@ -834,7 +832,7 @@ Public Class MVLegend
                 strOnClick = "onClick=""mv_layerInfo(this,'" & Me._strLegID & "');"""
 
             End If
-            strButtons.AppendLine("<button class=""" & "MVlegendButton" & """ type=""button""" & strOnClick & "><span class=""faMV""><i class=""fa fa-info""></i></span></button>")
+            sbButtons.AppendLine("<button class=""" & "MVlegendButton" & """ type=""button""" & strOnClick & "><span class=""faMV""><i class=""fa fa-info""></i></span></button>")
             intButtonCount += 1
 
         End If
@@ -847,11 +845,10 @@ Public Class MVLegend
             Else
                 strOnClick = "onClick=""mv_showTable('" & Me._strLegID & "');"""
             End If
-            strButtons.AppendLine("<button class=""" & "MVlegendButton" & """ type=""button""" & strOnClick & "><span class=""faMV""><i class=""fa fa-th""></i></span></button>")
+            sbButtons.AppendLine("<button class=""" & "MVlegendButton" & """ type=""button""" & strOnClick & "><span class=""faMV""><i class=""fa fa-th""></i></span></button>")
             intButtonCount += 1
 
         End If
-        strButtons = Nothing
         Return sbButtons.ToString
     End Function
     Friend Function GetSVGCode() As XElement
