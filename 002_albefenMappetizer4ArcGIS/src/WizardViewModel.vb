@@ -80,7 +80,7 @@ Public Class WizardViewModel
     Private _strOpenProjectFile As String = String.Empty
     Private _strExportPath As String = String.Empty
     Private _strLayerId As String = String.Empty
-    Private _strHelpPage As IDocumentPaginatorSource = Nothing
+    Private _objHelpPage As IDocumentPaginatorSource = Nothing
     Private _objHelpXpsDocument As XpsDocument = Nothing
     Private _strCurrentTool As String = String.Empty
 
@@ -182,7 +182,7 @@ Public Class WizardViewModel
 
     Public ReadOnly Property HelpPage As IDocumentPaginatorSource
         Get
-            Return _strHelpPage
+            Return _objHelpPage
         End Get
     End Property
 
@@ -203,7 +203,7 @@ Public Class WizardViewModel
     End Sub
 
     Private Sub OnPrepareHelpPage(ByVal strAnchor As String)
-        _strHelpPage = Nothing
+        _objHelpPage = Nothing
         If (IsHelpPageActive) Then
             Dim strLanguage As String = Constants.CurrentLanguage(False)
             Dim strBuilder As New Text.StringBuilder
@@ -226,7 +226,7 @@ Public Class WizardViewModel
             Dim objXpsDocument As New XpsDocument(strBuilder.ToString, System.IO.FileAccess.Read)
             ' Only the first document of the XPS sequence is shown.
             objDocument = objXpsDocument.GetFixedDocumentSequence().References(0).GetDocument(True)
-            _strHelpPage = objDocument
+            _objHelpPage = objDocument
             OnPropertyChanged("HelpPage")
             If Not _objHelpXpsDocument Is Nothing Then _objHelpXpsDocument.Close()
             _objHelpXpsDocument = objXpsDocument

@@ -1140,8 +1140,8 @@ Public Class MVProject
 		Next
 
 		Dim lstGroupedLayers As New List(Of MVFeatureLayer)
-		For Each objSlbLayer As MVDefQueriesLayer In Me._lstLayers.FindAll(Function(l As MVLayer) If(l.IsActiveAndValid = False, False, If(l.LayerType = LayerTypeEnum.LayerTypeDefQueries, True, False)))
-			lstGroupedLayers.Add(objSlbLayer.RootLayer)
+		For Each objMVDefQueriesLayer As MVDefQueriesLayer In Me._lstLayers.FindAll(Function(l As MVLayer) If(l.IsActiveAndValid = False, False, If(l.LayerType = LayerTypeEnum.LayerTypeDefQueries, True, False)))
+			lstGroupedLayers.Add(objMVDefQueriesLayer.RootLayer)
 		Next
 
 		If lstGroupedLayers.Count Then

@@ -1177,13 +1177,13 @@ Friend Class MVRecord
                 If Me.LegendEntry.MarkerCharacters.Count = 1 Then
                     pointElement = Me.GetTextMarkerString(CType(objGeometry, IPoint), Me.LegendEntry.MarkerCharacters.Item(0), -1)
                 Else
-                    Dim strgroupElement As XElement = Me.GetTextMarkerString(CType(objGeometry, IPoint), Me.LegendEntry.MarkerCharacters.Item(0), 0)
+                    Dim groupElement As XElement = Me.GetTextMarkerString(CType(objGeometry, IPoint), Me.LegendEntry.MarkerCharacters.Item(0), 0)
                     Dim counter As Integer = 1
                     For Each objCharacter In Me.LegendEntry.MarkerCharacters
-                        strgroupElement.Add((Me.GetTextMarkerString(CType(objGeometry, IPoint), objCharacter, counter)))
+                        groupElement.Add((Me.GetTextMarkerString(CType(objGeometry, IPoint), objCharacter, counter)))
                         counter += 1
                     Next
-                    pointElement = strgroupElement
+                    pointElement = groupElement
                 End If
 
             Case ShapeTypeEnum.ShapeTypeCircleMarker, _

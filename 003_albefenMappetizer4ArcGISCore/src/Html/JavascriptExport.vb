@@ -578,8 +578,8 @@ Namespace Html
             If Project.HasValidMapUnits Then
                 ' Map unit length in cm scaled by ScreenScaleFactor. Without valid map units the
                 ' pair becomes false,1.
-                Dim dblMapUnitCM As String = (ConvertToCm(Project.MapUnits) * Project.ScreenScaleFactor).ToXmlString
-                objSB.Append("true," & dblMapUnitCM)
+                Dim strMapUnitCM As String = (ConvertToCm(Project.MapUnits) * Project.ScreenScaleFactor).ToXmlString
+                objSB.Append("true," & strMapUnitCM)
             Else
                 objSB.Append(("false,1"))
             End If

@@ -343,12 +343,12 @@ Public Class LayerContainer
         Dim strBackgroundColor As String = AOHelpers.GetMapBackgroundColorAsHtml(_objMVProject, String.Empty)
         ' This value ends up as the background rect's fill-opacity. Without a map background color
         ' the rect is white but fully transparent (0); with a color it is opaque (1).
-        Dim blnUseBackgroundColor As Integer = 0
+        Dim intBackgroundOpacity As Integer = 0
         If String.IsNullOrEmpty(strBackgroundColor) Then
             strBackgroundColor = "fill:white"
         Else
             strBackgroundColor = "fill:" & strBackgroundColor
-            blnUseBackgroundColor = 1
+            intBackgroundOpacity = 1
         End If
 
         ' Set up the svg Element
@@ -362,7 +362,7 @@ Public Class LayerContainer
                                                    y="-1280000%"
                                                    width="2560000%"
                                                    height="2560000%"
-                                                   fill-opacity=<%= blnUseBackgroundColor %>
+                                                   fill-opacity=<%= intBackgroundOpacity %>
                                                    style=<%= strBackgroundColor %>/>
                                                <%= From ele As XElement In lstSvgCode Select ele %>
                                            </g>

@@ -1219,12 +1219,12 @@ Namespace Layers
           Dim objGEleArray As List(Of XElement) = objChartRecord.GetSVGCode(tileNumbersListAsString)
 
           If objGEleArray.Count > 0 Then
-            Dim objGConstr As New ArrayList
+            Dim objGraphicEntry As New ArrayList
             ' Each chart entry is a pair: the anchor point at index 0 and the SVG elements at
             ' index 1. GetSvgCodeForCharts hands out these pairs.
-            objGConstr.Add(AOHelpers.GetPointFromGeometry(objGeometry))
-            objGConstr.Add(objGEleArray)
-            _lstGraphicElements.Add(objGConstr)
+            objGraphicEntry.Add(AOHelpers.GetPointFromGeometry(objGeometry))
+            objGraphicEntry.Add(objGEleArray)
+            _lstGraphicElements.Add(objGraphicEntry)
           End If
         End If
 
@@ -1806,13 +1806,13 @@ Namespace Layers
         Dim intLayerFieldIndex As Integer = objLFields.FindField(objOrderedLayerFields.FieldInfos.FieldName(intIndex))
         If intLayerFieldIndex = -1 Then Continue For
 
-        Dim intLayerField As IField = objLFields.Field(intLayerFieldIndex)
+        Dim objLayerField As IField = objLFields.Field(intLayerFieldIndex)
         Dim objMVFieldInfo As New MVFieldInfo
-        If intLayerField.Type = esriFieldType.esriFieldTypeBlob Then Continue For
+        If objLayerField.Type = esriFieldType.esriFieldTypeBlob Then Continue For
 
         Dim strAlias As String = AOHelpers.GetFieldAliasName(objLFields, intLayerFieldIndex)
 
-        Dim intFieldType As esriFieldType = intLayerField.Type
+        Dim intFieldType As esriFieldType = objLayerField.Type
 
         ' The subtype field is typed as String because subtype names replace the codes.
         If intSubTypeFieldIndex > -1 And intSubTypeFieldIndex = intLayerFieldIndex Then
@@ -1825,8 +1825,8 @@ Namespace Layers
           If objFieldInfo.Visible Then
             objMVFieldInfo.ID = intLayerFieldIndex
             objMVFieldInfo.AliasName = strAlias
-            objMVFieldInfo.Name = intLayerField.Name
-            objMVFieldInfo.Length = intLayerField.Length
+            objMVFieldInfo.Name = objLayerField.Name
+            objMVFieldInfo.Length = objLayerField.Length
 
             'HyperlinkFieldIndex is identical with defined field as hyperlink in layer properties.
             If HyperlinkFieldIndex = intLayerFieldIndex Then
@@ -1842,9 +1842,9 @@ Namespace Layers
             End If
 
 
-            If Not intLayerField.Domain Is Nothing Then
+            If Not objLayerField.Domain Is Nothing Then
               objMVFieldInfo.IsDomain = True
-              objMVFieldInfo.SetDomainValueType(intLayerField.Domain.FieldType)
+              objMVFieldInfo.SetDomainValueType(objLayerField.Domain.FieldType)
             End If
             Select Case intSearchFieldType
               Case FieldTypeAggr.FieldTypeNumber

@@ -571,19 +571,19 @@ Namespace Layers
         ''' 50000 and label minimum 25000 give 25000.
         ''' </summary>
         Friend Sub SetDisplayRangeForLableCollection(objAnnotateLayerProperties As IAnnotateLayerProperties)
-            Dim dblMinScale As Long = MinimumScale
-            Dim dblMaxScale As Long = MaximumScale
+            Dim lngMinScale As Long = MinimumScale
+            Dim lngMaxScale As Long = MaximumScale
 
             If objAnnotateLayerProperties.AnnotationMinimumScale > 0 Then
-                dblMinScale = CLng(Math.Min(dblMinScale, objAnnotateLayerProperties.AnnotationMinimumScale))
+                lngMinScale = CLng(Math.Min(lngMinScale, objAnnotateLayerProperties.AnnotationMinimumScale))
             End If
 
             If objAnnotateLayerProperties.AnnotationMaximumScale > 0 Then
-                dblMaxScale = CLng(Math.Max(dblMaxScale, objAnnotateLayerProperties.AnnotationMaximumScale))
+                lngMaxScale = CLng(Math.Max(lngMaxScale, objAnnotateLayerProperties.AnnotationMaximumScale))
             End If
 
-            MinimumScale = dblMinScale
-            MaximumScale = dblMaxScale
+            MinimumScale = lngMinScale
+            MaximumScale = lngMaxScale
         End Sub
 
         Private Function GetFromElementCollection(objMap As IMap, objElementCollection As IElementCollection) _

@@ -157,8 +157,8 @@ Namespace Layers
                 If objWMSLayerDescription.StyleDescriptionCount > 0 Then
                     ' Only the first style's link is used; it is applied to any legend later
                     ' assigned to the layer.
-                    Dim objWSMStyle As ESRI.ArcGIS.GISClient.IWMSLayerStyleDescription = objWMSLayerDescription.StyleDescription(0)
-                    _strLegendUrl = objWSMStyle.URL
+                    Dim objWMSStyle As ESRI.ArcGIS.GISClient.IWMSLayerStyleDescription = objWMSLayerDescription.StyleDescription(0)
+                    _strLegendUrl = objWMSStyle.URL
                 End If
             End If
         End Sub

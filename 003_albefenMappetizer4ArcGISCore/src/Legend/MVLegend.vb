@@ -972,10 +972,10 @@ Public Class MVLegend
     ''' list.
     ''' </summary>
     Friend Function GetColorList() As List(Of SymbolValue)
-        Dim l_lstSymbolValues As New List(Of SymbolValue)
+        Dim lstSymbolValues As New List(Of SymbolValue)
         Dim objFeatLayer As IGeoFeatureLayer = TryCast(Me._objMVLayer.Layer, IGeoFeatureLayer)
         If objFeatLayer Is Nothing Then
-            Return l_lstSymbolValues
+            Return lstSymbolValues
         End If
 
         Dim headingEntry As MVLegendEntry = Me._lstLegendEntries.Find(Function(l) l.EntryType = LegendEntryTypeEnum.LegEntryTypeHeading)
@@ -986,48 +986,48 @@ Public Class MVLegend
             objColorValue.Shape = "text"
             objColorValue.Fill = "black"
             objColorValue.Value = headingEntry.Heading
-            l_lstSymbolValues.Add(objColorValue)
+            lstSymbolValues.Add(objColorValue)
         End If
 
         Dim objRend As IFeatureRenderer = objFeatLayer.Renderer
         Dim objSymRend As ISimpleRenderer = TryCast(objRend, ISimpleRenderer)
         If Not objSymRend Is Nothing Then
             Dim objSym As ISymbol = objSymRend.Symbol
-            Dim dummyLegEntry As MVLegendEntry = Nothing
+            Dim foundLegEntry As MVLegendEntry = Nothing
             Dim objColorValue As New SymbolValue
             objColorValue.Reset()
-            dummyLegEntry = SearchLegendEntry(objSym, False)
-            If Not dummyLegEntry Is Nothing Then
+            foundLegEntry = SearchLegendEntry(objSym, False)
+            If Not foundLegEntry Is Nothing Then
                 objColorValue.Reset()
                 objColorValue.Type = "defSymbol"
-                FillSymbolValue(objColorValue, dummyLegEntry)
+                FillSymbolValue(objColorValue, foundLegEntry)
                 objColorValue.Value = String.Empty
-                l_lstSymbolValues.Add(objColorValue)
+                lstSymbolValues.Add(objColorValue)
             End If
 
             ' A simple renderer yields at most one defSymbol item, with an empty value.
-            Return l_lstSymbolValues
+            Return lstSymbolValues
         End If
 
         Dim objUniqueRend As IUniqueValueRenderer = TryCast(objRend, IUniqueValueRenderer)
         If Not objUniqueRend Is Nothing Then
-            Dim dummyLegEntry As MVLegendEntry = Nothing
+            Dim foundLegEntry As MVLegendEntry = Nothing
             Dim objColorValue As New SymbolValue
             objColorValue.Reset()
             objColorValue.Type = "defSymbol"
             ' The default-symbol item is always emitted first. Its value is the default label, or
             ' "none" when the renderer has no default symbol.
             If objUniqueRend.UseDefaultSymbol Then
-                dummyLegEntry = SearchLegendEntry(objUniqueRend.DefaultSymbol, False)
-                If Not dummyLegEntry Is Nothing Then
-                    objColorValue.Value = dummyLegEntry.Label
+                foundLegEntry = SearchLegendEntry(objUniqueRend.DefaultSymbol, False)
+                If Not foundLegEntry Is Nothing Then
+                    objColorValue.Value = foundLegEntry.Label
 
                 End If
             Else
                 objColorValue.Value = "none"
             End If
-            FillSymbolValue(objColorValue, dummyLegEntry)
-            l_lstSymbolValues.Add(objColorValue)
+            FillSymbolValue(objColorValue, foundLegEntry)
+            lstSymbolValues.Add(objColorValue)
             For ii As Integer = 0 To objUniqueRend.ValueCount - 1
                 Dim strValue As String = objUniqueRend.Value(ii)
                 Dim strRefValue As String = String.Empty
@@ -1045,35 +1045,35 @@ Public Class MVLegend
                     objSym = objUniqueRend.Symbol(strRefValue)
                 End If
                 ' Values whose symbol matches no legend entry are left out of the list.
-                dummyLegEntry = SearchLegendEntry(objSym, False)
-                If Not dummyLegEntry Is Nothing Then
+                foundLegEntry = SearchLegendEntry(objSym, False)
+                If Not foundLegEntry Is Nothing Then
                     objColorValue.Reset()
                     objColorValue.Type = "symbol"
-                    FillSymbolValue(objColorValue, dummyLegEntry)
+                    FillSymbolValue(objColorValue, foundLegEntry)
                     objColorValue.Value = strValue
-                    l_lstSymbolValues.Add(objColorValue)
+                    lstSymbolValues.Add(objColorValue)
                 End If
             Next
-            Return l_lstSymbolValues
+            Return lstSymbolValues
 
         End If
 
         Dim objGradRend As IClassBreaksRenderer = TryCast(objRend, IClassBreaksRenderer)
         If Not objGradRend Is Nothing Then
-            Dim dummyLegEntry As MVLegendEntry = Nothing
+            Dim foundLegEntry As MVLegendEntry = Nothing
             Dim objColorValue As New SymbolValue
             objColorValue.Reset()
             objColorValue.Type = "defSymbol"
 
             If Not Me.ExclusionSymbol Is Nothing Then
-                dummyLegEntry = SearchLegendEntry(Me.ExclusionSymbol, False)
-                If Not dummyLegEntry Is Nothing Then
-                    objColorValue.Value = dummyLegEntry.Label
+                foundLegEntry = SearchLegendEntry(Me.ExclusionSymbol, False)
+                If Not foundLegEntry Is Nothing Then
+                    objColorValue.Value = foundLegEntry.Label
                 End If
 
             End If
-            FillSymbolValue(objColorValue, dummyLegEntry)
-            l_lstSymbolValues.Add(objColorValue)
+            FillSymbolValue(objColorValue, foundLegEntry)
+            lstSymbolValues.Add(objColorValue)
 
             ' The class breaks renderer is also read through its UI properties, because the low
             ' break and the number format live there.
@@ -1088,13 +1088,13 @@ Public Class MVLegend
                     breakIndex = objGradRend.BreakCount - 1 - ii
                 End If
 
-                dummyLegEntry = SearchLegendEntry(objGradRend.Symbol(breakIndex), False)
-                If Not dummyLegEntry Is Nothing Then
+                foundLegEntry = SearchLegendEntry(objGradRend.Symbol(breakIndex), False)
+                If Not foundLegEntry Is Nothing Then
                     objColorValue = Nothing
                     objColorValue.Reset()
                     objColorValue.Type = "symbol"
-                    objColorValue.Value = dummyLegEntry.Label
-                    FillSymbolValue(objColorValue, dummyLegEntry)
+                    objColorValue.Value = foundLegEntry.Label
+                    FillSymbolValue(objColorValue, foundLegEntry)
                     Dim strBreak As String = String.Empty
                     If ii = 0 Then
                         ' Break values are formatted with the renderer's number format and parsed
@@ -1122,16 +1122,16 @@ Public Class MVLegend
                         objColorValue.ToValue = objGradRend.Break(ii)
                     End If
 
-                    l_lstSymbolValues.Add(objColorValue)
+                    lstSymbolValues.Add(objColorValue)
                 End If
 
             Next
-            Return l_lstSymbolValues
+            Return lstSymbolValues
 
         End If
 
 
-        Return l_lstSymbolValues
+        Return lstSymbolValues
 
     End Function
     ''' <summary>
@@ -1432,9 +1432,9 @@ Public Class MVLegend
             ' Without an entry, the shape comes from the first box or colour-ramp entry, and fill
             ' and stroke are "none". The default-symbol item then draws as an empty outline of the
             ' right shape, or with shape "none" when no such entry exists.
-            Dim dummyLegEntry = Me._lstLegendEntries.Find(Function(l) l.EntryType = LegendEntryTypeEnum.LegEntryTypeBox Or l.EntryType = LegendEntryTypeEnum.LegEntryTypeColorRamp)
-            If Not dummyLegEntry Is Nothing Then
-                Select Case dummyLegEntry.ShapeType
+            Dim firstLegEntry = Me._lstLegendEntries.Find(Function(l) l.EntryType = LegendEntryTypeEnum.LegEntryTypeBox Or l.EntryType = LegendEntryTypeEnum.LegEntryTypeColorRamp)
+            If Not firstLegEntry Is Nothing Then
+                Select Case firstLegEntry.ShapeType
 
                     Case ShapeTypeEnum.ShapeTypeCircleMarker
                         objSymbolValue.Shape = "circle"

@@ -374,13 +374,13 @@ Namespace Symbols
             End If
             ' ToXmlString is used here instead of ToString, so the numbers follow XML number
             ' formatting.
-            Dim dblTemp As String = "M " + dblStartX.ToXmlString + " " + dblStartY.ToXmlString + " L " + dblEndX.ToXmlString + " " + dblEndY.ToXmlString
+            Dim strPathData As String = "M " + dblStartX.ToXmlString + " " + dblStartY.ToXmlString + " L " + dblEndX.ToXmlString + " " + dblEndY.ToXmlString
             Dim strStyle As String = "fill:none; stroke-width:" + _
                                      Math.Min((_dblStrokeWidth * dblWinToMapSizeRatio), Constants.MaxStrokeWidth).ToXmlString + _
                                      "; stroke:" + _strStrokeColor + "; stroke-opacity:" + _dblStrokeOpacity.ToXmlString + _
                                      "; shape-rendering:optimizeSpeed"
             Dim xelt As New XElement(XName.Get("path"))
-            xelt.Add(New XAttribute(XName.Get("d"), dblTemp))
+            xelt.Add(New XAttribute(XName.Get("d"), strPathData))
             xelt.Add(New XAttribute(XName.Get("style"), strStyle))
             Return xelt.CleanUpNS
         End Function

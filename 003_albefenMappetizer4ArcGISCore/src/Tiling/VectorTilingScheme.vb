@@ -238,7 +238,7 @@ Namespace Tiling
             Dim intZoom As Integer = Me.TileFoldersCount
 
             Dim objGeometry As ESRI.ArcGIS.Geometry.IGeometry
-            Dim perTilesXmlStr As New Dictionary(Of String, List(Of XElement))
+            Dim dicPiecesPerTile As New Dictionary(Of String, List(Of XElement))
             For intTileRow As Integer = intTileRowTopLeft To intTileRowBottomRight
                 For intTileColumn As Integer = intTileColumnTopLeft To intTileColumnBottomRight
                     objGeometry = Me.Clip(intTileRow, intTileColumn, objPolyCurve)
@@ -253,7 +253,7 @@ Namespace Tiling
 
                                 ' Each row and column pair is visited once, so Add never sees a
                                 ' duplicate key.
-                                perTilesXmlStr.Add(strKey, Me.GetLineSVGCode(strKey, objGeometry, objSvgRecord))
+                                dicPiecesPerTile.Add(strKey, Me.GetLineSVGCode(strKey, objGeometry, objSvgRecord))
 
                             End If
 
@@ -270,13 +270,13 @@ Namespace Tiling
             ' recIds naming every tile the line reached.
             If blnDoInfoInTiles Then
                 Dim xmlns As XNamespace = ProjectFactory.ProjectNamespace
-                For Each elresult As KeyValuePair(Of String, List(Of XElement)) In perTilesXmlStr
+                For Each elresult As KeyValuePair(Of String, List(Of XElement)) In dicPiecesPerTile
                     For Each elfeature As XElement In elresult.Value
                         elfeature.Add(New XAttribute(XNamespace.Xmlns + "mvns", xmlns.NamespaceName))
                         elfeature.Add(New XAttribute(xmlns + "recIds", TileNumbersListAsString))
                     Next
                     ' No ContainsKey check is needed, because only keys already found in
-                    ' _lstTileEntries went into perTilesXmlStr.
+                    ' _lstTileEntries went into dicPiecesPerTile.
                     _lstTileEntries(elresult.Key).AddRange(elresult.Value)
                 Next
             End If

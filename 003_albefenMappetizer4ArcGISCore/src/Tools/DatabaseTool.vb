@@ -458,14 +458,14 @@ Public Class DatabaseTool
                 Try
                     ' If TableDestination is missing, Element returns Nothing and the exception is
                     ' swallowed, so the layer stays without a join.
-                    Dim eleDestinationTable = eleTableRelations.Element("TableDestination").Value.ToString
-                    Dim relationship = objMVFeatureLayer.GetTableJoin(eleDestinationTable)
+                    Dim strDestinationTable = eleTableRelations.Element("TableDestination").Value.ToString
+                    Dim relationship = objMVFeatureLayer.GetTableJoin(strDestinationTable)
                     If Not relationship Is Nothing Then
                         If _lstLayerDatabaseSettings.ContainsKey(layer.ID) Then _lstLayerDatabaseSettings.Remove(layer.ID)
                         _lstLayerDatabaseSettings.Add(layer.ID, relationship)
                         ' TableName first takes the destination name. A saved TableName element
                         ' then overrides it.
-                        TableName(layer) = eleDestinationTable
+                        TableName(layer) = strDestinationTable
                     End If
 
                     Dim eleTableName = eleTableRelations.Element("TableName")
