@@ -11,7 +11,7 @@ Imports ESRI.ArcGIS.Geometry
 
 ''' <summary>Tools of the web map (identify, clusters, shared layers, site info, web services, data graphs,
 ''' database) turned on in a project made from the stand-in map, exported, and followed to their files.</summary>
-Public Class ToolExportTests2
+Public Class PanelToolExportTests
 
     ''' <summary>Creates the project, lets configure set the tools, exports and returns the export folder.</summary>
     Private Shared Function Export(standIn As StandInMap, configure As Action(Of MVProject), Optional app As IApplication = Nothing) As String
