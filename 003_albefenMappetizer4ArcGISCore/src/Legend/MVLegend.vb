@@ -1676,7 +1676,7 @@ Public Class MVLegend
 
                     End If
 
-                    .Write("""name"": """ & EscapeJsonText(Me._objMVLayer.Name) & """,")
+                    .Write("""name"": """ & MVRecord.JsStringContent(Me._objMVLayer.Name) & """,")
                     ' With no symbols or no field ID, only the name and legHeight are written, for
                     ' example {"name": "Roads","legHeight": "null"}.
                     If lstSymVals.Count = 0 Or String.IsNullOrEmpty(fieldID) Then
@@ -1685,7 +1685,7 @@ Public Class MVLegend
 
 
                     Else
-                        .Write("""desc"": """ & EscapeJsonText(Me._objMVLayer.Description.Replace(vbCrLf, "<br>")) & """,")
+                        .Write("""desc"": """ & MVRecord.JsStringContent(Me._objMVLayer.Description.Replace(vbCrLf, "<br>")) & """,")
                         If Not Me.RendererType = RendererTypeEnum.RendererTypeOther Then
                             .Write("""field"": """ & fieldID & """,")
                         Else
@@ -1735,13 +1735,13 @@ Public Class MVLegend
                             End If
                             If Not symbolValue.Shape = "text" Then
                                 If Not Double.IsNaN(symbolValue.FromValue) And Not Double.IsNaN(symbolValue.ToValue) Then
-                                    .Write("""value"":""" & EscapeJsonText(symbolValue.Value) & """,")
+                                    .Write("""value"":""" & MVRecord.JsStringContent(symbolValue.Value) & """,")
                                     ' min and max are written as numbers; the other numeric
                                     ' attributes are written as strings.
                                     .Write("""min"":" & symbolValue.FromValue.ToXmlString(False) & ",")
                                     .Write("""max"":" & symbolValue.ToValue.ToXmlString(False))
                                 Else
-                                    .Write("""value"":""" & EscapeJsonText(symbolValue.Value) & """")
+                                    .Write("""value"":""" & MVRecord.JsStringContent(symbolValue.Value) & """")
                                 End If
                             Else
                                 ' Header text has its double quotes replaced with single quotes,
@@ -1773,10 +1773,6 @@ Public Class MVLegend
 
 
     End Sub
-    Private Shared Function EscapeJsonText(ByVal text As String) As String
-        If String.IsNullOrEmpty(text) Then Return text
-        Return text.Replace("\", "\\").Replace("""", "\""")
-    End Function
     Friend Sub DeSerialize(ByVal rootEle As XElement)
         Dim legendElem = rootEle.Element("Legend")
         If Not legendElem Is Nothing Then
