@@ -94,6 +94,13 @@ Namespace albefen.Mappetizer4ArcGIS
             ' The ID is the layer ID plus "d" plus the current count. Example: layer "L3" with two
             ' queries gives "L3d2" for the next one.
             Dim id As String = _objLayer.ID & "d" & _lstLayerDefQueries.Count
+            ' After a delete that number can still be held by a query; then the next free number is
+            ' taken.
+            Dim intNumber As Integer = _lstLayerDefQueries.Count
+            Do While _lstLayerDefQueries.Any(Function(q) q.LayerId = id)
+                intNumber += 1
+                id = _objLayer.ID & "d" & intNumber
+            Loop
             Dim name As String = _objLayer.Name & " - New"
             ' Each query carries the add and delete handlers, so its own controls call back into
             ' this view model.
@@ -2063,8 +2070,8 @@ Namespace albefen.Mappetizer4ArcGIS
                         Return rasterCatalog.CanUseTransparency
                     Else
                         Dim ll As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
-                        If Not ll Is Nothing AndAlso ll.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
-                            ' For slider group layers the first sublayer answers for the whole
+                        If Not ll Is Nothing AndAlso ll.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider AndAlso TypeOf ll.SubLayers(0) Is MVRasterLayer Then
+                            ' For slider group layers a raster first sublayer answers for the whole
                             ' group.
                             Dim rl As MVRasterLayer = DirectCast(ll.SubLayers(0), MVRasterLayer)
                             Return rl.CanUseTransparency
@@ -2630,7 +2637,7 @@ Namespace albefen.Mappetizer4ArcGIS
             Set(value As Boolean)
                 Dim grouplayer As MVGroupLayer = TryCast(_objLayer, MVGroupLayer)
                 If grouplayer Is Nothing = False AndAlso grouplayer.SharedGeometryType = SharedGeometryEnum.SharedGeomAsSlider Then
-                    For Each rl As MVRasterLayer In grouplayer.SubLayers
+                    For Each rl As MVRasterLayer In grouplayer.SubLayers.OfType(Of MVRasterLayer)()
                         rl.UseTransparency = value
                     Next
                 End If
