@@ -146,6 +146,21 @@ Public Class RendererExportTests
     End Sub
 
     <Fact>
+    Public Sub HalfTransparentFillKeepsADecimalPointInTheLegendUnderACommaCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Using standIn As New StandInMap()
+                AddLayer(standIn, "Glass", Simple(New SimpleFillSymbolClass With {.Color = New RgbColorClass With {.RGB = &HFF, .Transparency = 128}}), Squares)
+                Dim legend = Export(standIn)("embfiles/legendth2.svg")
+                Assert.Matches("fill-opacity:0\.\d", legend)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PointsWithoutARotationValueAreExported()
         Using standIn As New StandInMap()
             Dim fc As New FeatureClass("signs", esriGeometryType.esriGeometryPoint)

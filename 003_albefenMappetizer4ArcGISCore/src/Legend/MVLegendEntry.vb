@@ -1288,9 +1288,9 @@ Partial Public Class MVLegendEntry
                 ' use opacity, which applies to the whole element, instead of fill-opacity.
                 If strSuffix.ToLower = "leg" AndAlso (_dblFillOpacity > 0 And _dblFillOpacity < 1) Then
                     If SymbolStyle = SymbolStyleeEnum.SymbolStylePicture Then
-                        lstToReturn.Add("opacity", _dblFillOpacity.ToString)
+                        lstToReturn.Add("opacity", _dblFillOpacity.ToXmlString)
                     Else
-                        lstToReturn.Add("fill-opacity", _dblFillOpacity.ToString)
+                        lstToReturn.Add("fill-opacity", _dblFillOpacity.ToXmlString)
                     End If
                 End If
                 ' Unrotated squares get optimizeSpeed here already.
@@ -1332,7 +1332,7 @@ Partial Public Class MVLegendEntry
                     If _lstDashs.Count > 0 Then lstToReturn.Add("stroke-dasharray", GetDashArray(dblSizeRelation))
                     If strSuffix.ToLower = "leg" Then
                         ' Deckung von Linien nur für die Legende berücksichtigen
-                        If _dblStrokeOpacity > 0 And _dblStrokeOpacity < 1 Then lstToReturn.Add("stroke-opacity", _dblStrokeOpacity.ToString)
+                        If _dblStrokeOpacity > 0 And _dblStrokeOpacity < 1 Then lstToReturn.Add("stroke-opacity", _dblStrokeOpacity.ToXmlString)
                     End If
                 End If
                 ' Lines with chart pointer events off and an invisible stroke still react on their
@@ -1522,7 +1522,7 @@ Partial Public Class MVLegendEntry
                     'neuer LegendEntry
                     Dim objPatternLegendEntry As ILineFillSymbol = CType(lstFillSymbols.Item(intLayerCount), ILineFillSymbol)
 
-                    Dim legendEntry As New MVLegendEntry(_objParentLegend, _intLegEntryType)
+                    Dim legendEntry As New MVLegendEntry(_objParentLegend, _intLegEntryType, ReferenceScaleRatio)
                     legendEntry.Initialize(CType(objPatternLegendEntry, ISymbol))
 
                     'Properties with general validity
@@ -1583,7 +1583,7 @@ Partial Public Class MVLegendEntry
                 If i = intLayerMax Then SetSymbolType(CType(lstLineSymbols.Item(i), ISymbol))
 
                 Dim objLineLegendEntry As ILineSymbol = lstLineSymbols.Item(i)
-                Dim legendEntry As New MVLegendEntry(_objParentLegend, _intLegEntryType)
+                Dim legendEntry As New MVLegendEntry(_objParentLegend, _intLegEntryType, ReferenceScaleRatio)
 
                 legendEntry.Initialize(CType(objLineLegendEntry, ISymbol))
                 ' Sub-entry IDs get a letter counted from the highest layer. With three layers,
@@ -1950,7 +1950,7 @@ Partial Public Class MVLegendEntry
     Private Function AddChartSublayer(objSymbol As ISymbol, strID As String) As MVLegendEntry
         ' ID is set before Initialize so that names derived from it during the analysis, such as
         ' character IDs, already carry it.
-        Dim entry As New MVLegendEntry(_objParentLegend, _intLegEntryType)
+        Dim entry As New MVLegendEntry(_objParentLegend, _intLegEntryType, ReferenceScaleRatio)
         entry.ID = strID
         entry.Initialize(objSymbol)
 
@@ -2454,8 +2454,9 @@ Partial Public Class MVLegendEntry
                 If strFontFamily.ToUpper.Contains("ESRI") = False Then intYOffset = intYOffset + CInt((m.FontSize / 10.0) * dblFontScale)
                 Dim strCharIndex As String = Convert.ToChar(m.CharIndex)
                 ' A double quote is escaped with a backslash because the whole draw argument is
-                ' enclosed in double quotes.
-                If m.CharIndex = 34 Then strCharIndex = "\" & strCharIndex
+                ' enclosed in double quotes; an apostrophe or backslash, because the text is
+                ' enclosed in single quotes.
+                If m.CharIndex = 34 OrElse m.CharIndex = 39 OrElse m.CharIndex = 92 Then strCharIndex = "\" & strCharIndex
                 sb.Append(" -draw " & """" & strRotation & "gravity Center text " & intXOffset & "," & intYOffset & " '" & strCharIndex & "'""")
             End If
         Next

@@ -285,7 +285,7 @@ Namespace Symbols
                     ' Only partial opacity is written. A value of 1 is the default, and 0 has
                     ' already turned the fill into "none".
                     If strSuffix.ToLower = "leg" Then 'only in legend
-                        If _dblFillOpacity > 0 And _dblFillOpacity < 1 Then lstStyles.Add("fill-opacity", _dblFillOpacity.ToString)
+                        If _dblFillOpacity > 0 And _dblFillOpacity < 1 Then lstStyles.Add("fill-opacity", _dblFillOpacity.ToXmlString)
                     End If
                     ' optimizeSpeed keeps square edges crisp but renders rotated squares badly. It
                     ' is therefore added only for unrotated rect markers.
@@ -330,7 +330,7 @@ Namespace Symbols
                         If Not String.IsNullOrEmpty(_strStrokeJoin) Then lstStyles.Add("stroke-linejoin", _strStrokeJoin)
                         If _lstDashs.Count > 0 Then lstStyles.Add("stroke-dasharray", GetDashArray(dblLegMapKoeff))
                         If strSuffix.ToLower = "leg" Then 'only in legend
-                            If _dblStrokeOpacity > 0 And _dblStrokeOpacity < 1 Then lstStyles.Add("stroke-opacity", _dblStrokeOpacity.ToString)
+                            If _dblStrokeOpacity > 0 And _dblStrokeOpacity < 1 Then lstStyles.Add("stroke-opacity", _dblStrokeOpacity.ToXmlString)
                         End If
                     End If
                     ' This check is not restricted to the map, so it also applies to legend
