@@ -242,5 +242,14 @@ Public Class PanelToolExportTests
             Assert.Contains("$conn = new PDO(""mysql:host=db;dbname=towns"",$db_user,$db_pwd);", php)
             Assert.Contains("?>", php)
         End Using
+        ' An unset prefix breaks the file off: no partial file stays for later exports to keep.
+        Using standIn As New StandInMap()
+            Dim web = JoinOwners(standIn, Sub(p)
+                                              p.DatabaseSettings.DataSourceNamePrefix = Nothing
+                                              p.DatabaseSettings.DataSourceName = "towns.db"
+                                          End Sub)
+            Assert.True(File.Exists(Path.Combine(web, "embfiles/th0link.xml")))
+            Assert.False(File.Exists(Path.Combine(web, "connection_data.php")))
+        End Using
     End Sub
 End Class

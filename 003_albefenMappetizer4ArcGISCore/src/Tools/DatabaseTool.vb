@@ -378,7 +378,10 @@ Public Class DatabaseTool
                 objTextStream.WriteLine(String.Concat("$txt_No = """, StringHelpers.GetLanguageText(objMVProject.Language, "AttributeTable/No"), """;"))
                 objTextStream.WriteLine("?>")
             Catch ex As Exception
-
+                ' A partial file is removed, so that the next export writes it again.
+                objTextStream.Close()
+                IO.File.Delete(strFile)
+                Logging.TraceFunctions.TraceInformation("Error in DatabaseTool.WriteConnectionDataPhp: " & ex.Message)
             End Try
         End Using
     End Sub
