@@ -273,21 +273,24 @@ Namespace Helpers
 
             ' NOTE: MAKE SURE YOU ARE INCLUDING "System.Security.AccessControl" & "System.IO" !!!  
             Dim acl As DirectorySecurity = di.GetAccessControl()
-            Dim rules As AuthorizationRuleCollection = acl.GetAccessRules(True, True, Type.GetType("System.Security.Principal.NTAccount"))
+            Dim rules As AuthorizationRuleCollection = acl.GetAccessRules(True, True, GetType(SecurityIdentifier))
+            Dim identity As WindowsIdentity = WindowsIdentity.GetCurrent()
 
             For Each rule As FileSystemAccessRule In rules
                 Console.WriteLine(rule.IdentityReference.Value)
                 Console.Write("Access Control Type: ")
                 Console.WriteLine(IIf(rule.AccessControlType = AccessControlType.Allow, "Allow", "Deny"))
 
-                ' Rules are checked in order, including inherited ones. The first rule holding
-                ' FullControl or WriteData returns True.
+                ' Rules are checked in order, including inherited ones, and only those for the
+                ' current user or one of its groups count. The first rule holding FullControl or
+                ' WriteData decides: an allow rule returns True, a deny rule False.
+                If Not (rule.IdentityReference.Equals(identity.User) OrElse identity.Groups.Contains(rule.IdentityReference)) Then Continue For
                 If (rule.FileSystemRights And FileSystemRights.FullControl) = FileSystemRights.FullControl Then
-                    Return True
+                    Return rule.AccessControlType = AccessControlType.Allow
                 End If
 
                 If (rule.FileSystemRights And FileSystemRights.WriteData) = FileSystemRights.WriteData Then
-                    Return True
+                    Return rule.AccessControlType = AccessControlType.Allow
                 End If
             Next
 
@@ -406,10 +409,10 @@ Namespace Helpers
                                 Select Case pi.PropertyType.Name
                                     Case "String" : pi.SetValue(serializeObject, xe.Value, Nothing)
                                     Case "Nullable", "Nullable`1", "Boolean"
-                                        If xe.Value Is Nothing Then
+                                        If xe.Value = String.Empty AndAlso Nullable.GetUnderlyingType(pi.PropertyType) IsNot Nothing Then
                                             pi.SetValue(serializeObject, Nothing, Nothing)
                                         Else
-                                            pi.SetValue(serializeObject, Boolean.Parse(xe.Value), Nothing)
+                                            pi.SetValue(serializeObject, Convert.ChangeType(xe.Value, If(Nullable.GetUnderlyingType(pi.PropertyType), pi.PropertyType)), Nothing)
                                         End If
                                     Case "Int32" : pi.SetValue(serializeObject, CInt(xe.Value), Nothing)
                                     Case "Int64" : pi.SetValue(serializeObject, CLng(xe.Value), Nothing)
